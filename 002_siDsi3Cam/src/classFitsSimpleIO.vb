@@ -1,0 +1,6 @@
+''' <summary>
+''' Has no members; it performs no image file reading or writing.
+''' </summary>
+Public Class classFitsSimpleIO
+
+End Class
