@@ -81,6 +81,53 @@ namespace OblaTra.welnoRix
 
         public class Site
         {
+            /// <summary>
+            /// The row's SitesIndex; 0 for a site not yet stored.
+            /// </summary>
+            public int ID;
+            public string Name;
+            public string Description;
+            public string Longitude;
+            public string Latitude;
+            public double ElevationMeters;
+            public double TimeZone;
+            public double TemperatureC;
+            public double PressureMb;
+            public double HumidityPercent;
+
+            /// <summary>
+            /// Names match case-insensitively, and "id" maps to ID. Any other name returns null.
+            /// </summary>
+            public object GetProperty(string propName)
+            {
+                switch (propName.ToLower())
+                {
+                    case "id":
+                        return this.ID;
+                    case "name":
+                        return this.Name;
+                    case "description":
+                        return this.Description;
+                    case "longitude":
+                        return this.Longitude;
+                    case "latitude":
+                        return this.Latitude;
+                    case "elevationmeters":
+                        return this.ElevationMeters;
+                    case "timezone":
+                        return this.TimeZone;
+                    case "temperaturec":
+                        return this.TemperatureC;
+                    case "pressuremb":
+                        return this.PressureMb;
+                    case "humiditypercent":
+                        return this.HumidityPercent;
+                    default:
+                        break;
+                }
+                return null;
+            }
+
             public Site()
             {
                 
@@ -104,7 +151,7 @@ namespace OblaTra.welnoRix
             new CreateTableDef("Horizons", "CREATE TABLE `Horizons` (`HorizonsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL UNIQUE,`Property`	TEXT NOT NULL,`Value`	TEXT)"),
             new CreateTableDef("ParkPositions", "CREATE TABLE `ParkPositions` (`ParkPositionsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT NOT NULL,`Description`	TEXT,`IsAltAz`	INTEGER NOT NULL,`ParkCounterweightUp`	INTEGER NOT NULL,`Altitude`	TEXT,`Azimuth`	TEXT,`HourAngle`	TEXT,`Declination`	TEXT)"),
             new CreateTableDef("MeridianLimits", "CREATE TABLE `MeridianLimits` (`MeridianLimitsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT,`Description`	TEXT,`SitesIndex`	INTEGER,`TelescopeIndex`	INTEGER,`IsEast`	INTEGER,`MeridianInclination`	REAL,`HourAngleLimit`	REAL)"),
-            new CreateTableDef("PropertyChangedEvent", "CREATE TABLE `PropertyChangedEvent` (`PropertyChangedEventIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`DateTime`	TEXT NOT NULL,`ChangedBy`	TEXT,`Table`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`OldValue`	TEXT`NewValue`	TEXT)"),
+            new CreateTableDef("PropertyChangedEvent", "CREATE TABLE `PropertyChangedEvent` (`PropertyChangedEventIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`DateTime`	TEXT NOT NULL,`ChangedBy`	TEXT,`Table`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`OldValue`	TEXT,`NewValue`	TEXT)"),
             new CreateTableDef("Sites", "CREATE TABLE `Sites` (`SitesIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT UNIQUE NOT NULL,`Description`	TEXT,`Longitude`	TEXT,`Latitude`	TEXT,`ElevationMeters`	REAL,`TimeZone`	REAL,`TemperatureC`	REAL,`PressureMb`	REAL,`HumidityPercent`	REAL)")
         };
 
@@ -168,6 +215,8 @@ namespace OblaTra.welnoRix
                     // insert below.
                     if (Convert.ToInt32(dbCmd.ExecuteNonQuery()) == 0)
                         isNew = true;
+                    else
+                        return true;
                 }
 
                 if (isNew)//Could be new, or a failed update
@@ -313,7 +362,7 @@ namespace OblaTra.welnoRix
         }
 
         /// <summary>
-        /// -1 means failure, with LastError set. Any other value is the count from ExecuteNonQuery.
+        /// -1 means failure, with LastError set; 0 means the transaction began.
         /// </summary>
         public int BeginTransaction()
         {
@@ -325,7 +374,8 @@ namespace OblaTra.welnoRix
                 {
                     SQLiteCommand dbCmd = (SQLiteCommand)this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "BEGIN TRANSACTION";
-                    changed = dbCmd.ExecuteNonQuery();
+                    // The provider answers -1 for BEGIN, which this method keeps for failure.
+                    dbCmd.ExecuteNonQuery();
                 }
                 else { throw (new Exception("Database not open!")); }
             }
@@ -351,7 +401,7 @@ namespace OblaTra.welnoRix
                 {
                     SQLiteCommand dbCmd = (SQLiteCommand)this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "COMMIT TRANSACTION";
-                    changed = dbCmd.ExecuteNonQuery();
+                    dbCmd.ExecuteNonQuery();
                 }
                 else { throw (new Exception("Database not open!")); }
             }

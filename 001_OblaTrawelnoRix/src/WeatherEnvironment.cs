@@ -194,7 +194,8 @@ namespace OblaTra.welnoRix
 
                     sqlite_cmd.CommandText = "BEGIN TRANSACTION";
 
-                    ret = sqlite_cmd.ExecuteNonQuery();
+                    // The provider answers -1 for BEGIN, which this method keeps for failure.
+                    sqlite_cmd.ExecuteNonQuery();
                 }
                 else
                     throw new Exception("Database not open!");
@@ -226,7 +227,7 @@ namespace OblaTra.welnoRix
 
                     sqlite_cmd.CommandText = "COMMIT TRANSACTION";
 
-                    ret = sqlite_cmd.ExecuteNonQuery();
+                    sqlite_cmd.ExecuteNonQuery();
                 }
                 else
                     throw new Exception("Database not open!");
