@@ -93,7 +93,7 @@ namespace Valvinex.ScopeConnect
 			result = Port.Connect(address, type, portNum);
 			// Short pause after connecting before the first query is sent.
 			System.Threading.Thread.Sleep(100);
-			if (result == Result.Ok)
+			if (result == Result.OK)
 			{
 				len = 2;
 				// The reply's last character is kept as the mount type, which the guiding check
@@ -374,7 +374,7 @@ namespace Valvinex.ScopeConnect
 			// A length of 0 with a 100 ms timeout sends without waiting for a reply.
 			int len = 0;
 			string rtnStr;
-			if(port.SendString(sndStr, out rtnStr, ref len, 100) == Result.Ok)
+			if(port.SendString(sndStr, out rtnStr, ref len, 100) == Result.OK)
 				return true;
 			return false;
 		}
