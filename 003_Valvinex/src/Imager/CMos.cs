@@ -227,7 +227,7 @@ namespace Valvinex.Imager
                 exposureTime = value;
                 bool success;
                 success = true;
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     // Seconds to driver units: 0.25 s becomes 250 after rounding.
                     int et = (int)Math.Round(exposureTime * 1000.0, 0);
@@ -264,7 +264,7 @@ namespace Valvinex.Imager
                 bool auto;
                 bool success = true;
 
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     CallGetImagerControl(ref success, (uint)Control.Exposure, out val, out auto);
                     if (success)
@@ -284,7 +284,7 @@ namespace Valvinex.Imager
             {
                 exposureSetting = value;
                 bool success = true;
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     int et = (int)Math.Round(exposureTime * 1000.0, 0);
                     CallSetImagerControl(ref success, (uint)Control.Exposure, et, (exposureSetting == AImager.ExposureType.AutoExposure));
@@ -300,7 +300,7 @@ namespace Valvinex.Imager
                 bool auto;
                 bool success = true;
 
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     CallGetImagerControl(ref success, (uint)Control.Gain, out val, out auto);
                     // Inverse of the setter mapping; this divides by zero if the driver reported
@@ -314,7 +314,7 @@ namespace Valvinex.Imager
                 gain = value;
 
                 bool success = true;
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     // The value is cast with truncation, not rounding, so a logical gain may read
                     // back slightly lower than it was written.
@@ -334,7 +334,7 @@ namespace Valvinex.Imager
                 bool auto;
                 bool success = true;
 
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     CallGetImagerControl(ref success, (uint)Control.Offset, out val, out auto);
                     // Inverse of the setter mapping; this divides by zero if the driver reported
@@ -348,7 +348,7 @@ namespace Valvinex.Imager
                 offset = value;
                 bool success = true;
 
-                if (imagerStatus != ImagerStatusType.NotInitialized)
+                if (imagerStatus != ImagerStatusType.NoImager)
                 {
                     CallSetImagerControl(ref success, (uint)Control.Offset, (int)(offset * offsetFac + offsetOs), false);
                 }
@@ -363,7 +363,7 @@ namespace Valvinex.Imager
 
             // Only the first call opens the camera. Later calls return Error or NoError without
             // touching the driver, so ImagerList can call this again safely.
-            if (imagerStatus == ImagerStatusType.NotInitialized)
+            if (imagerStatus == ImagerStatusType.NoImager)
             {
                 // A false return means the driver call threw, which is reported as a connection
                 // failure; success == false means the driver answered but refused.

@@ -2,7 +2,7 @@ using System;
 using System.Windows.Forms;
 using System.Runtime.CompilerServices;
 using Valvinex;
-using DSI;
+using Dsi;
 
 namespace Valvinex.Imaging
 {
@@ -291,7 +291,7 @@ namespace Valvinex.Imaging
 						}
 						// Backlash take-up pulses N and W together. The backlash state waits for
 						// these frames to pass before calibration starts.
-						theScope.Guide(ScopeConnect.Autostar.Direction.N, (int)milSec, ScopeConnect.Autostar.Direction.W, (int)milSec);
+						theScope.Guide(ScopeConnect.Autostar.Direction.North, (int)milSec, ScopeConnect.Autostar.Direction.West, (int)milSec);
 						BLT = DateTime.Now;
 						sentCorrection = waitFrames(milSec);
 					}
@@ -356,8 +356,8 @@ namespace Valvinex.Imaging
 						refY/=avgCnt;
 						// Calibrates the east/west axis first with a west-only pulse from the
 						// averaged reference.
-						theScope.Guide(ScopeConnect.Autostar.Direction.N, 0,
-						               ScopeConnect.Autostar.Direction.W,(int)milSec);
+						theScope.Guide(ScopeConnect.Autostar.Direction.North, 0,
+						               ScopeConnect.Autostar.Direction.West,(int)milSec);
 						sentCorrection = waitFrames(milSec);
 						curState = state.waitMov;
 						imageCount = 0;
@@ -434,8 +434,8 @@ namespace Valvinex.Imaging
 						
 						blY = centroid.YCentroid;
 						blX = centroid.XCentroid;
-						theScope.Guide(ScopeConnect.Autostar.Direction.N, (int)milSec,
-						               ScopeConnect.Autostar.Direction.W, 0);
+						theScope.Guide(ScopeConnect.Autostar.Direction.North, (int)milSec,
+						               ScopeConnect.Autostar.Direction.West, 0);
 						imageCount++;
 						sentCorrection = waitFrames(milSec);
 						
@@ -447,8 +447,8 @@ namespace Valvinex.Imaging
 						// after scaling by mag. Until then the axis direction is not measured.
 						if(Math.Sqrt(Math.Pow(difY,2)+Math.Pow(difX,2)) * mag < calShift*0.8)
 						{
-							theScope.Guide(ScopeConnect.Autostar.Direction.N, (int)milSec,
-					               		ScopeConnect.Autostar.Direction.W, 0);
+							theScope.Guide(ScopeConnect.Autostar.Direction.North, (int)milSec,
+					               		ScopeConnect.Autostar.Direction.West, 0);
 					  		sentCorrection = waitFrames(milSec);
 							return;
 						}
@@ -533,23 +533,23 @@ namespace Valvinex.Imaging
 							sentCorrection = 1;
 							if(milSec > 0)
 							{
-								dirEW = ScopeConnect.Autostar.Direction.W;
+								dirEW = ScopeConnect.Autostar.Direction.West;
 								mEW = (int)milSec;
 							}
 							else
 							{
-								dirEW = ScopeConnect.Autostar.Direction.E;
+								dirEW = ScopeConnect.Autostar.Direction.East;
 								mEW = (int)-milSec;
 							}
 							milSec = difY * secPerPix * 1000;
 							if(milSec > 0)
 							{
-								dirNS = ScopeConnect.Autostar.Direction.N;
+								dirNS = ScopeConnect.Autostar.Direction.North;
 		               			mNS = (int)milSec;
 							}
 							else
 							{
-								dirNS = ScopeConnect.Autostar.Direction.S;
+								dirNS = ScopeConnect.Autostar.Direction.South;
 			               		mNS = (int)-milSec;
 							}
 							
@@ -634,7 +634,7 @@ namespace Valvinex.Imaging
 			{
 
 				// Connects through the COM port stored in user settings.
-				if(!theScope.Connect("com"+userSettings.Com.ToString(), ScopeConnect.ClientType.Imager, 0))
+				if(!theScope.Connect("com"+userSettings.Com.ToString(), ScopeConnect.ClientType.Guider, 0))
 				{
 					if(!userSettings.RemoteOn)
 					{

@@ -2102,11 +2102,12 @@ namespace Valvinex.Imaging
                             double thisVal = m1DataP[i - xOffset + (j - yOffset) * width];
                             // Hot-pixel test on the dark frame along a row. A dark sample is
                             // subtracted when there is no accepted predecessor (lastVal 0), when
-                            // it falls, or when its rise over lastVal is under half of its height
-                            // above darkMin. Example with darkMin 100 and lastVal 200: a dark of
-                            // 260 gives 60/160 = 0.375 and is subtracted. A dark of 500 gives
-                            // 300/400 = 0.75, and the pixel is replaced from a neighbour instead.
-                            if(lastVal == 0 || (thisVal < lastVal) || (thisVal-lastVal)/(thisVal-darkMin) < 0.5)
+                            // it does not rise, or when its rise over lastVal is under half of its
+                            // height above darkMin. Example with darkMin 100 and lastVal 200: a
+                            // dark of 260 gives 60/160 = 0.375 and is subtracted. A dark of 500
+                            // gives 300/400 = 0.75, and the pixel is replaced from a neighbour
+                            // instead.
+                            if(lastVal == 0 || (thisVal <= lastVal) || (thisVal-lastVal)/(thisVal-darkMin) < 0.5)
                             {
                                 if (hasRaw())
                                 {
@@ -2590,7 +2591,7 @@ namespace Valvinex.Imaging
                                             case 6:continue;
                                         }
                                     }
-                                    if(i==width)
+                                    if(i==width-1)
                                     {
                                         switch(ii)
                                         {
@@ -2683,7 +2684,7 @@ namespace Valvinex.Imaging
                                             case 6:continue;
                                         }
                                     }
-                                    if(i==width)
+                                    if(i==width-1)
                                     {
                                         switch(ii)
                                         {

@@ -1,0 +1,52 @@
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using Valvinex.Imager;
+using Valvinex.Imaging;
+using Xunit;
+
+public class FileImagerTests
+{
+    static readonly UserSettingsFixture Env = new UserSettingsFixture();
+
+    [Fact]
+    public void ReplaysFilesThroughBothProcessorListsAndMarksTheEnd()
+    {
+        string dir = TestEnv.Dir("replay");
+        var files = new List<string>();
+        foreach (int level in new[] { 40, 120, 200 })
+        {
+            var image = new ValvinexImage(16, 12, 16);
+            image.math(ValvinexImage.mathType.Copy, level);
+            string file = Path.Combine(dir, "frame" + level + ".png");
+            Assert.Equal(0, image.SaveToFile(file, ValvinexImage.FileType.Png));
+            files.Add(file);
+        }
+        var imager = new FileImager();
+        Assert.Equal(AImager.ErrorCode.NoError, imager.InitImager(null));
+        var raw = new Histogram();
+        var filter = new KernelFilter(KernelFilter.filterType.EdgeEnhanceHard, 0);
+        filter.InitProcess();
+        imager.TheRawImageProcessorList = new ArrayList { raw };
+        imager.TheImageProcessorList = new ArrayList { filter };
+        imager.FileList = files.ToArray();
+        var levels = new List<double>();
+        var names = new List<string>();
+        imager.OnNewImage += (s, e) =>
+        {
+            if (e == null)
+                return;
+            levels.Add(raw.Avg);
+            names.Add(imager.CurrentImageName);
+            // The main list's filter hands on its own image.
+            Assert.Same(filter.LastImage, e.theImage);
+        };
+        var frames = new ImageCatcher(imager);
+        imager.BeginImaging(false);
+        Assert.True(frames.WaitFor(3));
+        Assert.True(frames.WaitForEnd());
+        Assert.Equal(AImager.ImagerStatusType.Idle, imager.ImagerStatus);
+        Assert.Equal(new double[] { 40, 120, 200 }, levels);
+        Assert.Equal(files, names);
+    }
+}
