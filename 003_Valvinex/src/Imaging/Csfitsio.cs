@@ -1,5 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
+using System.Text;
 
 /*
  *  This file contains an array based mostly on readable C cfitsio methods.
@@ -57,48 +58,60 @@ namespace Valvinex.Imaging
         /// <summary>
         /// Handle set by CallFitsCreateFile or CallFitsOpenFile, and zero until one of them runs.
         /// </summary>
-        private uint fitsPtr = 0;
+        private IntPtr fitsPtr = IntPtr.Zero;
         private int fitsStat = 0;
         private Exception lastExcep = null;
         private fitsBitpix bPix;
         /// <summary>
-        /// Conversion buffer for short images. It is allocated on the first SHORT_IMG write with
-        /// room for that call's nelem values, and later writes reuse it as it is.
+        /// Conversion buffer for short images, grown when a SHORT_IMG write needs more room than
+        /// intConvSize values.
         /// </summary>
         private IntPtr intConvData = IntPtr.Zero;
+        private int intConvSize = 0;
 
         #region Dll internal calls
 
+        // fitsfile* is pointer sized, naxes arrays are C long (8 bytes on this 64-bit platform),
+        // element positions and counts are LONGLONG, and names go as NUL-terminated strings.
         [DllImport(fitsdll)]
-        unsafe static extern int             ffopen(uint *fptr,  char[] filename, int  iomode, int *status);
+        unsafe static extern int             ffopen(IntPtr *fptr,  string filename, int  iomode, int *status);
 
         [DllImport(fitsdll)]
-        unsafe static extern int             ffinit(uint *fptr, char[] filename, int *status);
+        unsafe static extern int             ffinit(IntPtr *fptr, string filename, int *status);
 
         [DllImport(fitsdll)]
-        unsafe static extern int             ffcrim(uint fptr, int bitpix, int naxis, int *naxes, int *status);
+        unsafe static extern int             ffcrim(IntPtr fptr, int bitpix, int naxis, long *naxes, int *status);
 
         [DllImport(fitsdll)]
-        unsafe extern static int             ffuky(uint fptr, int datatype, char[] keyname, void *kvalue, char[] comm, int *status);
+        unsafe extern static int             ffuky(IntPtr fptr, int datatype, string keyname, void *kvalue, string comm, int *status);
 
         [DllImport(fitsdll)]
-        unsafe extern static int ffuky(uint fptr, int datatype, char[] keyname, char[] kvalue, char[] comm, int* status);
+        unsafe extern static int ffuky(IntPtr fptr, int datatype, string keyname, string kvalue, string comm, int* status);
 
         [DllImport(fitsdll)]
-        unsafe static extern int ffppr(uint fptr, int datatype, int firstelem, int nelem, void *array, int* status);
+        unsafe static extern int ffppr(IntPtr fptr, int datatype, long firstelem, long nelem, void *array, int* status);
 
         [DllImport(fitsdll)]
-        unsafe static extern int ffgpv(uint fptr, int datatype, int firstelem, int nelem, float nulval, void* array, int* anynul, int* status);
-        [DllImport(fitsdll)]
-        unsafe static extern int ffclos(uint fptr, int* status);
+        unsafe static extern int ffpscl(IntPtr fptr, double scale, double zero, int* status);
 
         [DllImport(fitsdll)]
-        unsafe static extern int ffgipr(uint fptr, int maxdim, int* bitpix, int* naxis, int* naxes, int* status);
+        unsafe static extern int ffgpv(IntPtr fptr, int datatype, long firstelem, long nelem, void* nulval, void* array, int* anynul, int* status);
+        [DllImport(fitsdll)]
+        unsafe static extern int ffclos(IntPtr fptr, int* status);
+
+        [DllImport(fitsdll)]
+        unsafe static extern int ffgipr(IntPtr fptr, int maxdim, int* bitpix, int* naxis, long* naxes, int* status);
+
+        [DllImport(fitsdll)]
+        unsafe static extern int ffghsp(IntPtr fptr, int* nexist, int* nmore, int* status);
+
+        [DllImport(fitsdll)]
+        unsafe static extern int ffgrec(IntPtr fptr, int nrec, StringBuilder card, int* status);
         #endregion Dll internal calls
 
         #region External Calls
 
-        public uint FitsPtr
+        public IntPtr FitsPtr
         {
             get { return fitsPtr; }
         }
@@ -122,15 +135,13 @@ namespace Valvinex.Imaging
             // A nonzero carried status makes ffinit return without creating the file.
             int fits_status = fitsStat;
 
-            uint Lfptr = 0;
+            IntPtr Lfptr = IntPtr.Zero;
 
             filename = "!" + filename;  // just prepend the ! so an existing file is overwritten.
 
-            char [] charFileName = filename.ToCharArray();
-
             try
             {
-                ffinit(&Lfptr, charFileName, &fits_status);   				// Create FITS properties/header file
+                ffinit(&Lfptr, filename, &fits_status);   				// Create FITS properties/header file
                 // The handle is stored whatever status comes back, so check the return value
                 // before using it.
                 fitsPtr = Lfptr;
@@ -154,9 +165,9 @@ namespace Valvinex.Imaging
             bPix = bitpix;
 
             int fits_status = fitsStat;
-            IntPtr naxes = Marshal.AllocHGlobal(3 * sizeof(int)); //This only allocates space for the naxes Array.
+            IntPtr naxes = Marshal.AllocHGlobal(3 * sizeof(long)); //This only allocates space for the naxes Array.
 
-            int* naxis = (int* )naxes.ToPointer();
+            long* naxis = (long* )naxes.ToPointer();
             *naxis = width;
             *(naxis + 1) = height;
             *(naxis + 2) = 3;
@@ -189,14 +200,11 @@ namespace Valvinex.Imaging
         {
             int fits_status = fitsStat;
 
-            char[] charKey = KeyName.ToCharArray();             /* name of keyword */
-            char[] charComm = Comment.ToCharArray();			/* keyword comment */
-
             Int64 lKeyVal = KeyValue;
 
             try
             {
-                ffuky(fitsPtr, (int)fitsDataType.TLONG, charKey, (void*)(&lKeyVal), charComm, &fits_status);			// Update keyword in the fits file
+                ffuky(fitsPtr, (int)fitsDataType.TLONG, KeyName, (void*)(&lKeyVal), Comment, &fits_status);			// Update keyword in the fits file
                 fitsStat = fits_status;
             }
             catch (Exception ex)
@@ -212,14 +220,11 @@ namespace Valvinex.Imaging
         {
             int fits_status = fitsStat;
 
-            char[] charKey = KeyName.ToCharArray();             /* name of keyword */
-            char[] charComm = Comment.ToCharArray();			/* keyword comment */
-
             double dKeyVal = KeyValue;
 
             try
             {
-                ffuky(fitsPtr, (int)fitsDataType.TDOUBLE, charKey, (void*)(&dKeyVal), charComm, &fits_status);			// Update keyword in the fits file
+                ffuky(fitsPtr, (int)fitsDataType.TDOUBLE, KeyName, (void*)(&dKeyVal), Comment, &fits_status);			// Update keyword in the fits file
                 fitsStat = fits_status;
             }
             catch (Exception ex)
@@ -235,13 +240,9 @@ namespace Valvinex.Imaging
         {
             int fits_status = fitsStat;
 
-            char[] charKey = KeyName.ToCharArray();             /* name of keyword */
-            char[] charComm = Comment.ToCharArray();			/* keyword comment */
-            char[] kvalue = KeyValue.ToCharArray();
-
             try
             {
-                ffuky(fitsPtr, (int)fitsDataType.TSTRING, charKey, kvalue, charComm, &fits_status);			// Update Tstring keyword in the fits file
+                ffuky(fitsPtr, (int)fitsDataType.TSTRING, KeyName, KeyValue, Comment, &fits_status);			// Update Tstring keyword in the fits file
                 fitsStat = fits_status;
             }
             catch (Exception ex)
@@ -255,7 +256,8 @@ namespace Valvinex.Imaging
 
         /// <summary>
         /// For SHORT_IMG images the array must hold doubles, whatever type says, and each value is
-        /// converted to Int16. For any other bitpix the array and type go to CFITSIO unchanged.
+        /// converted to an unsigned 16-bit value, 0 to 65535, stored with BZERO 32768 (the header
+        /// must say so). For any other bitpix the array and type go to CFITSIO unchanged.
         /// </summary>
         public unsafe int CallFitsWriteImg(fitsDataType type, int firstelem, int nelem, void* array)
         {
@@ -266,16 +268,19 @@ namespace Valvinex.Imaging
             {
                 if (bPix == fitsBitpix.SHORT_IMG)
                 {
-                    if (intConvData == IntPtr.Zero)
+                    if (intConvSize < nelem)
                     {
-                        intConvData = Marshal.AllocHGlobal(nelem * sizeof(Int16)); 
+                        Marshal.FreeHGlobal(intConvData);
+                        intConvData = Marshal.AllocHGlobal(nelem * sizeof(UInt16));
+                        intConvSize = nelem;
                     }
 
-                    Int16* iarray = (Int16*)intConvData.ToPointer();
+                    UInt16* iarray = (UInt16*)intConvData.ToPointer();
                     double *data = (double *)array;
                     for (int i = 0; i < nelem; i++)
-                        iarray[i] = (Int16) data[i];
-                    ffppr(fitsPtr, (int)fitsDataType.TSHORT, firstelem, nelem, iarray, &fits_status);			// Write the array of integers to the image
+                        iarray[i] = (UInt16) Math.Max(0, Math.Min(65535, data[i]));
+                    ffpscl(fitsPtr, 1.0, 32768.0, &fits_status);
+                    ffppr(fitsPtr, (int)fitsDataType.TUSHORT, firstelem, nelem, iarray, &fits_status);			// Write the array of integers to the image
                 }
                 else
                 {
@@ -304,7 +309,7 @@ namespace Valvinex.Imaging
 
             try
             {
-                ffgpv(fitsPtr, (int)type, firstelem, nelem, 0, array, &anyNul, &fits_status);					// Read the image
+                ffgpv(fitsPtr, (int)type, firstelem, nelem, null, array, &anyNul, &fits_status);					// Read the image
                 fitsStat = fits_status;
 
             }
@@ -340,13 +345,11 @@ namespace Valvinex.Imaging
         public unsafe int CallFitsOpenFile(string fileName, ioMode iomode)
         {
             int fits_status = fitsStat;
-            uint lfitsPtr = 0;
-
-            char[] charName = fileName.ToCharArray();
+            IntPtr lfitsPtr = IntPtr.Zero;
 
             try
             {
-                ffopen(&lfitsPtr, charName, (int)iomode, &fits_status);
+                ffopen(&lfitsPtr, fileName, (int)iomode, &fits_status);
                 fitsPtr = lfitsPtr;
 
                 fitsStat = fits_status;
@@ -369,8 +372,8 @@ namespace Valvinex.Imaging
             int fits_status = fitsStat;
             int MAXDIM = 3;
 
-            IntPtr naxes = Marshal.AllocHGlobal(MAXDIM * sizeof(int));
-            int* naxis = (int*)naxes.ToPointer();
+            IntPtr naxes = Marshal.AllocHGlobal(MAXDIM * sizeof(long));
+            long* naxis = (long*)naxes.ToPointer();
 
             bitpix = 0;
             dim = 0;
@@ -383,9 +386,9 @@ namespace Valvinex.Imaging
                 int lbitpix;
                 int ldim;
                 ffgipr(fitsPtr, MAXDIM, &lbitpix, &ldim, naxis, &fits_status);
-                width = *naxis;
-                height = *(naxis + 1);
-                planes = *(naxis + 2);
+                width = (int)*naxis;
+                height = (int)*(naxis + 1);
+                planes = (int)*(naxis + 2);
                 dim = ldim;
                 bitpix = lbitpix;
             }
@@ -395,6 +398,50 @@ namespace Valvinex.Imaging
                 fitsStat = -1;
             }
             Marshal.FreeHGlobal(naxes); //Free the space for naxes Array
+            return fitsStat;
+        }
+
+        /// <summary>
+        /// Number of header records (cards) in the current header.
+        /// </summary>
+        public unsafe int CallFitsGetHdrSpace(out int numKeys)
+        {
+            int fits_status = fitsStat;
+            int nexist = 0, nmore = 0;
+
+            try
+            {
+                ffghsp(fitsPtr, &nexist, &nmore, &fits_status);
+                fitsStat = fits_status;
+            }
+            catch (Exception ex)
+            {
+                lastExcep = ex;
+                fitsStat = -1;
+            }
+            numKeys = nexist;
+            return fitsStat;
+        }
+
+        /// <summary>
+        /// The 80-character card of header record nrec, counted from 1.
+        /// </summary>
+        public unsafe int CallFitsReadRecord(int nrec, out string card)
+        {
+            int fits_status = fitsStat;
+            StringBuilder buffer = new StringBuilder(81);
+
+            try
+            {
+                ffgrec(fitsPtr, nrec, buffer, &fits_status);
+                fitsStat = fits_status;
+            }
+            catch (Exception ex)
+            {
+                lastExcep = ex;
+                fitsStat = -1;
+            }
+            card = buffer.ToString();
             return fitsStat;
         }
 

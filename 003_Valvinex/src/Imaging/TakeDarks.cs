@@ -309,19 +309,19 @@ namespace Valvinex.Imaging
         {
             if (Imager.CCDTemp == -99)
             {
-                return string.Format("{0}\\{1}Dark{2}{3}", userSettings.DarkDir, ImagerName, 
-                    currExp.ToString("0000.0_"),  ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P));
+                return Path.Combine(userSettings.DarkDir, string.Format("{0}Dark{1}{2}", ImagerName, 
+                    currExp.ToString("0000.0_"),  ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P)));
             }
 
             if (Imager.Binning.X == 1 && Imager.Binning.Y == 1)
             {
-                return string.Format("{0}\\{1}Dark{2}{3}{4}", userSettings.DarkDir, ImagerName,
+                return Path.Combine(userSettings.DarkDir, string.Format("{0}Dark{1}{2}{3}", ImagerName,
                     currExp.ToString("0000.0_"), Imager.CCDTemp.ToString("000.0_"),
-                    ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P));
+                    ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P)));
             }
-            return string.Format("{0}\\{1}Dark{2}{3}BX{4}BY{5}{6}", userSettings.DarkDir, ImagerName,  currExp.ToString("0000.0_"),
+            return Path.Combine(userSettings.DarkDir, string.Format("{0}Dark{1}{2}BX{3}BY{4}{5}", ImagerName,  currExp.ToString("0000.0_"),
                  Imager.CCDTemp.ToString("000.0_"), Imager.Binning.X.ToString(), Imager.Binning.Y.ToString(),
-                 ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P));
+                 ValvinexImage.FileTypeExt(ValvinexImage.FileType.Fits3P)));
         }
 
         private void sendStatus(string stat)

@@ -1189,7 +1189,7 @@ namespace Valvinex.Imaging
                 bitmapData = aBitmap.LockBits(new Rectangle(0, 0, width, height),
                     ImageLockMode.WriteOnly, PixelFormat.Format24bppRgb);
                 IntPtr ptr = bitmapData.Scan0;
-                byte* pixels = (byte*)ptr.ToPointer();
+                byte* scan0 = (byte*)ptr.ToPointer();
 
                 UInt32 Green;
                 UInt32 tmpVal;
@@ -1199,7 +1199,8 @@ namespace Valvinex.Imaging
                 for (int row = 0; row < height; row++)
                 {
                     int column = row * pitch;
-                    int column2 = row * theBitmap.Width;
+                    // Bitmap rows start every Stride bytes, which may be more than width*3.
+                    byte* pixels = scan0 + row * bitmapData.Stride;
                     for (int x = 0; x < width; x++)
                     {
                         if (isColor)
@@ -1221,16 +1222,16 @@ namespace Valvinex.Imaging
                             // A pixel with any channel at full scale is drawn pure white.
                             if ((Blue >= 255) || (Green >= 255) || (Red >= 255))
                             {
-                                pixels[(x + column2) * 3] = 255;
-                                pixels[(x + column2) * 3 + 1] = 255;
-                                pixels[(x + column2) * 3 + 2] = 255;
+                                pixels[x * 3] = 255;
+                                pixels[x * 3 + 1] = 255;
+                                pixels[x * 3 + 2] = 255;
                             }
                             else
                             {
                                 // Format24bppRgb stores its bytes as blue, green, red.
-                                pixels[(x + column2) * 3] = (byte)Blue;
-                                pixels[(x + column2) * 3 + 1] = (byte)Green;
-                                pixels[(x + column2) * 3 + 2] = (byte)Red;
+                                pixels[x * 3] = (byte)Blue;
+                                pixels[x * 3 + 1] = (byte)Green;
+                                pixels[x * 3 + 2] = (byte)Red;
                             }
                         }
                         else
@@ -1240,7 +1241,7 @@ namespace Valvinex.Imaging
                             val = val > (int)maxIntensity ? (int)maxIntensity : val;
                             tmpVal = ((uint)convTable[val]);
                             // Mono pixels write the same grey level into all three bytes.
-                            pixels[(x + column2) * 3] = (byte)(pixels[(x + column2) * 3 + 1] = (byte)(pixels[(x + column2) * 3 + 2] = (byte)tmpVal));
+                            pixels[x * 3] = (byte)(pixels[x * 3 + 1] = (byte)(pixels[x * 3 + 2] = (byte)tmpVal));
                         }
                     }
                 }
@@ -1501,7 +1502,7 @@ namespace Valvinex.Imaging
                 i = a.Length - 1;
             }
             string p = a.Substring(i + 1);
-            a = b + "\\" + a.Substring(0, i + 1);
+            a = Path.Combine(b, a.Substring(0, i + 1));
 
             // A colour frame without lum produces four files: R, G, B, then L from the luminance
             // plane. Any non-zero status stops the remaining files. With lum set only the L file
@@ -1632,7 +1633,8 @@ namespace Valvinex.Imaging
             int backGround = (int)Math.Round(loStretch);
             int range = (int)Math.Round(hiStretch - loStretch);
             fits.CallFitsUpdateKey("BSCALE", 1.0, " ");
-            fits.CallFitsUpdateKey("BZERO", 0.0, " ");
+            // 16-bit files hold unsigned values, 0 to 65535, as FITS does: offset by 32768.
+            fits.CallFitsUpdateKey("BZERO", bitPix == Csfitsio.fitsBitpix.SHORT_IMG ? 32768.0 : 0.0, " ");
             fits.CallFitsUpdateKey("BACKGRND", backGround, " ");
             fits.CallFitsUpdateKey("RANGE", range, " ");
 
@@ -1747,6 +1749,10 @@ namespace Valvinex.Imaging
                 bGreen = (double*)ImageDataGreen.ToPointer();
                 bBlue = (double*)ImageDataBlue.ToPointer();
             }
+            else
+            {
+                isColor = false;
+            }
             int frameSize = width * height;
             if (isColor)
             {
@@ -1757,7 +1763,7 @@ namespace Valvinex.Imaging
                 // as the mean of red, green and blue.
                 if (c > 3)
                 {
-                    fits.CallFitsReadImg(Csfitsio.fitsDataType.TDOUBLE, frameSize*3, frameSize, imageDataP);
+                    fits.CallFitsReadImg(Csfitsio.fitsDataType.TDOUBLE, 1 + frameSize*3, frameSize, imageDataP);
                 }
                 else
                 {
@@ -1768,6 +1774,7 @@ namespace Valvinex.Imaging
             {
                 fits.CallFitsReadImg(Csfitsio.fitsDataType.TDOUBLE, 1, frameSize, imageDataP);
             }
+            getFITSParameters(fits);
             fits.CallFitsCloseFile();
             // The display stretch starts at the data's own minimum and maximum, so a freshly
             // loaded frame spans its full range.
@@ -3272,12 +3279,14 @@ namespace Valvinex.Imaging
 
         public void getFITSParameters(Csfitsio fits)
         {
-            long numKeys = 0;
+            int numKeys = 0;
 
+            fits.CallFitsGetHdrSpace(out numKeys);
             mHeaderCards = new string[numKeys];
 
             for (int i = 0; i < numKeys; i++)
             {
+                fits.CallFitsReadRecord(i + 1, out mHeaderCards[i]);
             }
 
         }

@@ -1,0 +1,90 @@
+using System;
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using Valvinex.Imager;
+using Valvinex.Imaging;
+using Xunit;
+
+public class DarkTests
+{
+    static readonly UserSettingsFixture Env = new UserSettingsFixture();
+
+    [Fact]
+    public void DarksTakenOnTheCameraAreFoundAndSubtracted()
+    {
+        TestEnv.Settings.DarkDir = TestEnv.Dir("camera-darks");
+        DSI dsi = DsiImagerTests.Camera("ICX404AK");
+        dsi.Name = "Darks";
+        dsi.ExposureTime = 0.3;
+        var darks = new TakeDarks(dsi, 0.5, 0.7, 2) { ImagerName = dsi.Name };
+        var done = new ManualResetEvent(false);
+        darks.OnProcessComplete += (s, e) => done.Set();
+        Assert.Equal(0, darks.InitProcess());
+        dsi.TheRawImageProcessorList = new ArrayList { darks };
+        dsi.BeginImaging(true);
+        Assert.True(done.WaitOne(30000));
+        dsi.AbortImaging();
+        dsi.TheRawImageProcessorList = null;
+        // One dark per exposure, 0.5 s and 0.7 s, and the exposure put back.
+        Assert.Equal(new[] { "DarksDark0000.5_.fts", "DarksDark0000.7_.fts" },
+            Directory.GetFiles(TestEnv.Settings.DarkDir).Select(Path.GetFileName).OrderBy(n => n).ToArray());
+        Assert.Equal(0.3, dsi.ExposureTime);
+
+        dsi.ExposureTime = 0.5;
+        dsi.DarkSubEnabled = true;
+        Assert.True(dsi.DarkSubEnabled);
+        var frames = new ImageCatcher(dsi);
+        dsi.BeginImaging(false);
+        Assert.True(frames.WaitFor(1));
+        ImageCatcher.WaitIdle(dsi);
+        // Bias and sky, 2000 and 1000, are gone with the dark; only noise is left.
+        Assert.InRange(frames.Images[0].calc(ValvinexImage.calcType.avg, ValvinexImage.plainType.luminance), 0, 60);
+
+        // No dark for this exposure: subtraction switches itself off (bias 2000, sky 400).
+        dsi.ExposureTime = 0.2;
+        dsi.BeginImaging(false);
+        Assert.True(frames.WaitFor(2));
+        ImageCatcher.WaitIdle(dsi);
+        Assert.False(dsi.DarkSubEnabled);
+        Assert.InRange(frames.Images[1].calc(ValvinexImage.calcType.avg, ValvinexImage.plainType.luminance), 2300, 2500);
+        dsi.ExposureTime = 0.001;
+        dsi.Dispose();
+    }
+
+    [Fact]
+    public void DarkOfTheNearestTemperatureAndTheSameBinningIsUsed()
+    {
+        string dir = TestEnv.Settings.DarkDir = TestEnv.Dir("named-darks");
+        foreach (var dark in new[] { ("CamDark0001.0_010.0_.fts", 100.0), ("CamDark0001.0_020.0_.fts", 200.0),
+            ("CamDark0001.0_020.0_BX2BY2.fts", 300.0), ("CamDark0002.0_020.0_.fts", 400.0), ("OtherDark0001.0_020.0_.fts", 500.0) })
+        {
+            var image = new ValvinexImage(8, 4, 8);
+            image.math(ValvinexImage.mathType.Copy, dark.Item2);
+            Assert.Equal(0, image.SaveToFile(Path.Combine(dir, dark.Item1), ValvinexImage.FileType.FitsRaw, false));
+        }
+        var imager = new FileImager();
+        var sub = new DarkSub { ImagerName = "Cam", ImagerTemp = 18, MaxTempDiff = 5, Imager = imager };
+        Func<double> subtracted = () =>
+        {
+            // A sloping frame, so that a pixel copied from its neighbour would show.
+            var frame = new ValvinexImage(8, 4, 8);
+            System.Runtime.InteropServices.Marshal.Copy(Enumerable.Range(1000, 32).Select(v => (double)v).ToArray(), 0, frame.ImageData, 32);
+            frame.theStats.Exposure = 1;
+            sub.ProcessImage(ref frame, null);
+            return 1015.5 - frame.calc(ValvinexImage.calcType.avg, ValvinexImage.plainType.luminance);
+        };
+        Assert.Equal(200, subtracted());
+        Assert.True(sub.DarkFound);
+        sub.ImagerTemp = 12;
+        Assert.Equal(100, subtracted());
+        imager.Binning = new AImager.BinningType(2, 2);
+        sub.ImagerTemp = 18;
+        Assert.Equal(300, subtracted());
+        // Too far from every dark's temperature.
+        sub.ImagerTemp = 30;
+        Assert.Equal(0, subtracted());
+        Assert.False(sub.DarkFound);
+    }
+}
