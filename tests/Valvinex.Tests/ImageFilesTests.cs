@@ -14,31 +14,18 @@ public class ImageFilesTests
 {
     static readonly UserSettingsFixture Env = new UserSettingsFixture();
 
-    static double[] Plane(IntPtr data, ValvinexImage image)
-    {
-        var values = new double[image.Width * image.Height];
-        Marshal.Copy(data, values, 0, values.Length);
-        return values;
-    }
-
-    static void Fill(IntPtr data, ValvinexImage image, Func<int, int, double> value)
-    {
-        double[] values = Enumerable.Range(0, image.Width * image.Height).Select(i => value(i % image.Width, i / image.Width)).ToArray();
-        Marshal.Copy(values, 0, data, values.Length);
-    }
-
     /// <summary>A 12x6 image with a different level at every pixel, mono or colour.</summary>
     static ValvinexImage TestImage(bool colour)
     {
         var image = new ValvinexImage(12, 6, 12);
         image.MaxIntensity = 255;
-        Fill(image.ImageData, image, (x, y) => 10 + 3 * x + 30 * y);
+        Pixels.Fill(image.ImageData, image, (x, y) => 10 + 3 * x + 30 * y);
         if (colour)
         {
             image.IsColor = true;
-            Fill(image.ImageDataRed, image, (x, y) => 200 - 10 * y);
-            Fill(image.ImageDataGreen, image, (x, y) => 20 + 15 * x);
-            Fill(image.ImageDataBlue, image, (x, y) => 100 + 5 * x + 5 * y);
+            Pixels.Fill(image.ImageDataRed, image, (x, y) => 200 - 10 * y);
+            Pixels.Fill(image.ImageDataGreen, image, (x, y) => 20 + 15 * x);
+            Pixels.Fill(image.ImageDataBlue, image, (x, y) => 100 + 5 * x + 5 * y);
             image.math(ValvinexImage.mathType.Comb, 0);
         }
         image.LoStretch = 0;
@@ -60,8 +47,8 @@ public class ImageFilesTests
     {
         string dir = TestEnv.Dir(colour ? "colour-files" : "mono-files");
         ValvinexImage image = TestImage(colour);
-        double[] lum = Plane(image.ImageData, image);
-        double[][] rgb = colour ? new[] { Plane(image.ImageDataRed, image), Plane(image.ImageDataGreen, image), Plane(image.ImageDataBlue, image) } : null;
+        double[] lum = Pixels.Plane(image.ImageData, image);
+        double[][] rgb = colour ? new[] { Pixels.Plane(image.ImageDataRed, image), Pixels.Plane(image.ImageDataGreen, image), Pixels.Plane(image.ImageDataBlue, image) } : null;
 
         foreach (ValvinexImage.FileType type in Enum.GetValues(typeof(ValvinexImage.FileType)))
         {
@@ -81,17 +68,17 @@ public class ImageFilesTests
             {
                 if (colour)
                 {
-                    AssertPlane(rgb[0], Plane(loaded.ImageDataRed, loaded), tolerance, type + " red");
-                    AssertPlane(rgb[1], Plane(loaded.ImageDataGreen, loaded), tolerance, type + " green");
-                    AssertPlane(rgb[2], Plane(loaded.ImageDataBlue, loaded), tolerance, type + " blue");
+                    AssertPlane(rgb[0], Pixels.Plane(loaded.ImageDataRed, loaded), tolerance, type + " red");
+                    AssertPlane(rgb[1], Pixels.Plane(loaded.ImageDataGreen, loaded), tolerance, type + " green");
+                    AssertPlane(rgb[2], Pixels.Plane(loaded.ImageDataBlue, loaded), tolerance, type + " blue");
                 }
                 else
-                    AssertPlane(lum, Plane(loaded.ImageDataRed, loaded), tolerance, type + " grey");
+                    AssertPlane(lum, Pixels.Plane(loaded.ImageDataRed, loaded), tolerance, type + " grey");
             }
-            AssertPlane(lum, Plane(loaded.ImageData, loaded), tolerance + 1, type + " luminance");
+            AssertPlane(lum, Pixels.Plane(loaded.ImageData, loaded), tolerance + 1, type + " luminance");
             if (split)
                 foreach (string channel in new[] { "R", "G", "B" })
-                    AssertPlane(rgb["RGB".IndexOf(channel)], Plane(new ValvinexImage(Path.Combine(dir, "shot" + channel + ".fts")).ImageData, loaded), 0, type + " " + channel);
+                    AssertPlane(rgb["RGB".IndexOf(channel)], Pixels.Plane(new ValvinexImage(Path.Combine(dir, "shot" + channel + ".fts")).ImageData, loaded), 0, type + " " + channel);
         }
     }
 
@@ -99,11 +86,11 @@ public class ImageFilesTests
     public void SixteenBitFilesKeepTheWholeUnsignedRange()
     {
         var image = new ValvinexImage(8, 2, 8);
-        Fill(image.ImageData, image, (x, y) => x * 9000 + y * 535);
+        Pixels.Fill(image.ImageData, image, (x, y) => x * 9000 + y * 535);
         string file = Path.Combine(TestEnv.Dir("int"), "wide.fts");
         Assert.Equal(0, image.SaveToFile(file, ValvinexImage.FileType.FitsInt));
         var loaded = new ValvinexImage(file);
-        AssertPlane(Plane(image.ImageData, image), Plane(loaded.ImageData, loaded), 0, "16-bit");
+        AssertPlane(Pixels.Plane(image.ImageData, image), Pixels.Plane(loaded.ImageData, loaded), 0, "16-bit");
         Assert.Equal(63535, loaded.HiStretch);
     }
 
@@ -145,7 +132,7 @@ public class ImageFilesTests
         Assert.True(image.IsColor);
         Assert.True(image.Open(mono));
         Assert.False(image.IsColor);
-        AssertPlane(Plane(grey.ImageData, grey), Plane(image.ImageData, image), 0, "mono");
+        AssertPlane(Pixels.Plane(grey.ImageData, grey), Pixels.Plane(image.ImageData, image), 0, "mono");
     }
 
     [Fact]
@@ -168,8 +155,8 @@ public class ImageFilesTests
         File.WriteAllBytes(file, bytes);
         var image = new ValvinexImage(file);
         Assert.True(image.IsColor);
-        Assert.Equal(new double[] { 10, 11, 12, 13 }, Plane(image.ImageDataRed, image));
-        Assert.Equal(new double[] { 40, 41, 42, 43 }, Plane(image.ImageData, image));
+        Assert.Equal(new double[] { 10, 11, 12, 13 }, Pixels.Plane(image.ImageDataRed, image));
+        Assert.Equal(new double[] { 40, 41, 42, 43 }, Pixels.Plane(image.ImageData, image));
     }
 
     [Fact]

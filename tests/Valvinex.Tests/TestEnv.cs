@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
 using System.Threading;
 using Microsoft.Win32;
 using Valvinex;
@@ -87,5 +89,31 @@ class ImageCatcher
         while (imager.ImagerStatus != AImager.ImagerStatusType.Idle && DateTime.Now < end)
             Thread.Sleep(20);
         Xunit.Assert.Equal(AImager.ImagerStatusType.Idle, imager.ImagerStatus);
+    }
+}
+
+/// <summary>Reads and writes an image's planes, and draws test images.</summary>
+static class Pixels
+{
+    public static double[] Plane(IntPtr data, ValvinexImage image)
+    {
+        var values = new double[image.Width * image.Height];
+        Marshal.Copy(data, values, 0, values.Length);
+        return values;
+    }
+
+    public static void Fill(IntPtr data, ValvinexImage image, Func<int, int, double> value)
+    {
+        double[] values = Enumerable.Range(0, image.Width * image.Height).Select(i => value(i % image.Width, i / image.Width)).ToArray();
+        Marshal.Copy(values, 0, data, values.Length);
+    }
+
+    /// <summary>A mono frame with a round star of the given width (sigma) on a flat background.</summary>
+    public static ValvinexImage Star(double x, double y, double sigma, int width = 64, int height = 48, double peak = 20000, double background = 1000)
+    {
+        var image = new ValvinexImage(width, height, width);
+        image.MaxIntensity = 65535;
+        Fill(image.ImageData, image, (i, j) => background + peak * Math.Exp(-((i - x) * (i - x) + (j - y) * (j - y)) / (2 * sigma * sigma)));
+        return image;
     }
 }

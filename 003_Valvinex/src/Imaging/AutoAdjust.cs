@@ -113,7 +113,7 @@ namespace Valvinex.Imaging
 				if(messageEvent != null)
 						messageEvent("init");
 
-				return 1;
+				return 0;
 				}
 
 

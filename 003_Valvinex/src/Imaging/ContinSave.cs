@@ -94,14 +94,14 @@ namespace Valvinex.Imaging
             {
                 // A name containing a backslash puts its leading part in a subfolder under the
                 // image folder, created if missing.
-                strDir = userSettings.ImageDir + "\\" + rootName.Substring(0, rootName.LastIndexOf('\\'));
+                strDir = Path.Combine(userSettings.ImageDir, rootName.Substring(0, rootName.LastIndexOf('\\')).Replace('\\', Path.DirectorySeparatorChar));
                 modName = rootName.Substring(rootName.LastIndexOf('\\') + 1);
             }
             if (!Directory.Exists(strDir))
             {
                 Directory.CreateDirectory(strDir);
             }
-            strDir = strDir + "\\";
+            strDir = strDir + Path.DirectorySeparatorChar;
             modNoNum = modName;
             modNum = "";
             if (!noNumber)

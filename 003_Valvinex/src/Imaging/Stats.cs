@@ -115,14 +115,14 @@ namespace Valvinex.Imaging
 				}
 
 		/// <summary>
-		/// Finds min, max, mean and sample standard deviation of 16-bit pixels over roi, or over
-		/// the whole frame when roi is null. A null image leaves every earlier result unchanged.
+		/// Finds min, max, mean and sample standard deviation of the pixels over roi, or over the
+		/// whole frame when roi is null. A null image leaves every earlier result unchanged.
 		/// </summary>
 		unsafe public void ProcessImage(ref ValvinexImage image, ROI roi)
 				{
 				if(image != null)
 						{
-						ushort *ptr = (ushort*)image.ImageData.ToPointer();
+						double *ptr = (double*)image.ImageData.ToPointer();
 
 						double sum=0.0;
 
@@ -142,12 +142,11 @@ namespace Valvinex.Imaging
 						// replaces it.
 						minValue = 65535;
 
-						UInt32 val;
+						double val;
 
 						for(int j = iterROI.YMin; j<iterROI.YMax; j++)
 								{
-								// Pitch counts ushort elements, not bytes, because it indexes a
-								// ushort pointer.
+								// Pitch counts pixels, not bytes.
 								int p = j * image.Pitch;
 								for(int i = iterROI.XMin; i<iterROI.XMax; i++)
 										{
@@ -177,7 +176,7 @@ namespace Valvinex.Imaging
 
 						double error=0.0;
 
-						int v;
+						double v;
 						for(int j = iterROI.YMin; j<iterROI.YMax; j++)
 								{
 								int p = j * image.Pitch;
@@ -188,7 +187,7 @@ namespace Valvinex.Imaging
 												// In this pass a swapped image has its two bytes
 												// exchanged, e.g. 0x1234 is read as 0x3412.
 												if(image.ByteSwap)
-														v = ((ptr[i+p] & 0xff) << 8) | ((ptr[i+p] & 0xff00)>>8);
+														v = (((int)ptr[i+p] & 0xff) << 8) | (((int)ptr[i+p] & 0xff00)>>8);
 												else
 														v = ptr[i+p];
 
