@@ -583,8 +583,8 @@ namespace Valvinex.Imaging
 		}
 		
 		/// <summary>
-		/// Returns the direction of (difX, difY) in radians, measured counterclockwise from +X. For
-		/// nonzero difX it falls in [0, 2π). Atan of the absolute ratio gives the first-quadrant
+		/// Returns the direction of (difX, difY) in radians, measured counterclockwise from +X. For a
+		/// nonzero vector it falls in [0, 2π). Atan of the absolute ratio gives the first-quadrant
 		/// angle, and the branches below mirror it into the right quadrant.
 		/// </summary>
 		private double DifXYtoAngle(double difX, double difY)
@@ -593,11 +593,11 @@ namespace Valvinex.Imaging
 			
 			if(difX==0)
 			{
-				ret =  Math.PI/2;
+				ret = difY < 0 ? Math.PI*3/2 : Math.PI/2;
 			}
 			else if(difY==0)
 			{
-				ret = 0;
+				ret = difX < 0 ? Math.PI : 0;
 			}
 			else
 			{
@@ -643,8 +643,9 @@ namespace Valvinex.Imaging
 					return false;
 				}
 			}
-			//check for correct ROM version Either LX or Autostar
-			if(theScope.ProdStr == "LX2001")
+			//check for correct ROM version Either LX or Autostar; Autostar.Connect renames the
+			//LX2001 product to LX200 GPS.
+			if(theScope.ProdStr == "LX200 GPS")
 			{
 				try
 				{

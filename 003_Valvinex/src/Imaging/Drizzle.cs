@@ -478,7 +478,7 @@ namespace Valvinex.Imaging
 				}
 				if (this.roi != null )
 				{
-					centroid.ProcessImage(ref image, roi);
+					centroid.ProcessImage(ref image, this.roi);
 					refX = centroid.XCentroid;
 					refY = centroid.YCentroid;
 					if (centroid2 != null)

@@ -23,7 +23,7 @@ namespace Valvinex.Imaging
     // 5. Slope of this line is K(ADU/Electrons).  CCDNoise is the Noise
     //    in ADU.
     //    CCDNoise(electrons) = CCDNoise(ADU) * K.  (Convert to electrons)
-    // 6. All results to fle "Photo Xfer.txt" in "C:\\Valvinex Images"
+    // 6. All results to fle "Photo Xfer.txt" in UserSettings.ImageDir
     //    This file is a CSV File for spreadsheet analysis.
 
     public class PhotonXfer : IImageProcessable
@@ -88,6 +88,8 @@ namespace Valvinex.Imaging
         private double oFact;
 
         Histogram histo;
+
+        private UserSettings userSettings = new UserSettings();
 
         //Parameter 
         //LastExp  : Ending Exposure time in seconds.  will do N steps between
@@ -271,8 +273,8 @@ namespace Valvinex.Imaging
                     flatImage[flatNum].MaxIntensity = image.MaxIntensity;
                     // The exposure is in the file name, so pairs at different exposures do not
                     // overwrite each other.
-                    flatImage[flatNum].SaveToFile("C:\\Valvinex Images\\PT_" + currExp.ToString("00.00") +
-                        "Flat" + (flatNum + 1) + ".fts",
+                    flatImage[flatNum].SaveToFile(Path.Combine(userSettings.ImageDir, "PT_" + currExp.ToString("00.00") +
+                        "Flat" + (flatNum + 1) + ".fts"),
                         ValvinexImage.FileType.FitsRaw, false);
                     flatNum++;
                     if (flatNum == 2)
@@ -306,12 +308,12 @@ namespace Valvinex.Imaging
                     // leaving shot and read noise in the difference.
                     flatImage[0].math(ValvinexImage.mathType.Sub, flatImage[1], 0, 0);
                     if (pt == ValvinexImage.plainType.raw)
-                        flatImage[0].SaveToFile("C:\\Valvinex Images\\PT_" + currExp.ToString("00.00")
-                            + "Flat1-2.fts",
+                        flatImage[0].SaveToFile(Path.Combine(userSettings.ImageDir, "PT_" + currExp.ToString("00.00")
+                            + "Flat1-2.fts"),
                             ValvinexImage.FileType.FitsRaw, false);
                     else
-                        flatImage[0].SaveToFile("C:\\Valvinex Images\\PT_" + currExp.ToString("00.00")
-                            + "Flat1-2.fts",
+                        flatImage[0].SaveToFile(Path.Combine(userSettings.ImageDir, "PT_" + currExp.ToString("00.00")
+                            + "Flat1-2.fts"),
                             ValvinexImage.FileType.Fits, false);
                     // Taken after the subtraction, so this is the deviation of the difference
                     // image, not of either flat.
@@ -414,7 +416,7 @@ namespace Valvinex.Imaging
                     lin += "\r\n";
                     // Each run appends one CSV line so results from repeated tests and
                     // temperatures build up in one file.
-                    FileStream s = File.Open("C:\\Valvinex Images\\Photo Xfer.txt",
+                    FileStream s = File.Open(Path.Combine(userSettings.ImageDir, "Photo Xfer.txt"),
                         System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.Read);
                     try
                     {

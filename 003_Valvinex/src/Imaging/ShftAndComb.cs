@@ -237,7 +237,10 @@ namespace Valvinex.Imaging
                 combineImage.theStats.numStacked = imageCount;
                 if (comb)
                 {
-                    combineImage.math(ValvinexImage.mathType.Comb, image, dX, dY);
+                    // Comb mode adds the frame and rebuilds the stack's luminance from its
+                    // colour planes.
+                    combineImage.math(ValvinexImage.mathType.Add, image, dX, dY);
+                    combineImage.math(ValvinexImage.mathType.Comb, 0);
                 }
                 else
                     combineImage.math(ValvinexImage.mathType.Add, image, dX, dY);
