@@ -73,7 +73,7 @@ public class DsiImagerTests
         Assert.Same(frame, histogram.LastImage);
         // The stand-in's bias at offset 0.5 is 2000.
         Assert.InRange(histogram.Avg, 1900, 2100);
-        Assert.Equal(1, frames.Images.Count);
+        Assert.Single(frames.Images);
 
         dsi.BeginImaging(true);
         Assert.True(frames.WaitFor(4));
