@@ -349,10 +349,9 @@ Public Class Camera
             ' negative index throws inside the Try and also returns False.
             If nCameraIndex < m_nImagerCount Then
                 Dim device As Dsi.DsiDevice = DirectCast(m_DsiDevs(nCameraIndex), Valvinex.Imager.DSI).dsi
-                ' Width is filled from ImgHeight and height from ImgWidth, the reverse of Connect.
                 ' The model found below is also stored in m_Model.
-                nWidth = device.ImgHeight
-                nHeight = device.ImgWidth
+                nWidth = device.ImgWidth
+                nHeight = device.ImgHeight
 
                 sCCDType = m_DsiDevs(nCameraIndex).CCDNumber
                 sValvinexName = m_DsiDevs(nCameraIndex).Name
@@ -591,10 +590,10 @@ Public Class Camera
 
                 ' Only starteven rows are copied and converted, so entries past evenpixels *
                 ' starteven stay 0.
-                Marshal.Copy(CType(evenPtr.ToInt32, IntPtr), bEvenBuf, 0, 2 * evenpixels * starteven)
+                Marshal.Copy(evenPtr, bEvenBuf, 0, 2 * evenpixels * starteven)
                 SwapWords(bEvenBuf, iEvenBuf, evenpixels * starteven)
 
-                Marshal.Copy(CType(oddPtr.ToInt32, IntPtr), bOddBuf, 0, 2 * evenpixels * startodd)
+                Marshal.Copy(oddPtr, bOddBuf, 0, 2 * evenpixels * startodd)
                 SwapWords(bOddBuf, iOddBuf, evenpixels * startodd)
 
                 If Not m_bIsColor Then
@@ -644,7 +643,7 @@ Public Class Camera
 
                 ReDim m_imgBuffer(ccdHeight * (ccdWidth + 1))
 
-                Marshal.Copy(CType(oddPtr.ToInt32, IntPtr), oddByteBuf, 0, 2 * evenpixels * startodd)
+                Marshal.Copy(oddPtr, oddByteBuf, 0, 2 * evenpixels * startodd)
                 SwapWords(oddByteBuf, oddIntBuf, evenpixels * startodd)
 
                 If Not m_bIsColor Then
@@ -665,6 +664,12 @@ Public Class Camera
             End Try
 
         End If
+        ' The DSI imager then takes the frame that its OnNewImage hands to DsiNewImageEvent for
+        ' GetBitmap, and is waited for.
+        m_DsiDevs(m_nCameraIndex).BeginImaging(False)
+        Do While m_DsiDevs(m_nCameraIndex).ImagerStatus <> AImager.ImagerStatusType.Idle
+            Threading.Thread.Sleep(10)
+        Loop
         ' This is set on every path, including failures, so ImageReady reports that the attempt
         ' finished, not that the frame is valid.
         m_bImageReady = -1

@@ -261,7 +261,7 @@ Public Class classFitsIO
     ' Integer data array
     Default Public ReadOnly Property IntegerDataArray(ByVal nPlane As Integer) As Integer()
         Get
-            Select Case m_nCurrentPlane
+            Select Case nPlane
                 Case 0
                     Return m_nDataArray1
                 Case 1
@@ -277,7 +277,7 @@ Public Class classFitsIO
     ' Floating data array
     Public ReadOnly Property FloatingDataArray(ByVal nPlane As Integer) As Single()
         Get
-            Select Case m_nCurrentPlane
+            Select Case nPlane
                 Case 0
                     Return m_dDataArray1
                 Case 1
@@ -380,13 +380,13 @@ Public Class classFitsIO
     Public Function DeleteFitsHeaderRecord(ByVal nIndex As Integer, Optional ByVal nCount As Integer = 1) As Boolean
         ' Each pass shifts every entry after nIndex one place toward the front, dropping the entry
         ' at nIndex, so nCount passes remove nCount consecutive entries.
-        Do While (nCount >= 1) And (nIndex < (m_sHeaderData.Length - 1))
+        Do While (nCount >= 1) And (nIndex < m_nHeaderRecords)
             For index As Integer = nIndex To m_sHeaderData.Length - 2
                 m_sHeaderData(index) = m_sHeaderData(index + 1)
             Next
             nCount -= 1
+            m_nHeaderRecords -= 1
         Loop
-        m_nHeaderRecords = m_sHeaderData.Length
         Return True
     End Function
 
@@ -444,6 +444,7 @@ Public Class classFitsIO
         m_nHistoryRecords += 1
         ReDim Preserve m_sHistoryRecords(m_nHistoryRecords)
         m_sHistoryRecords(m_nHistoryRecords - 1) = sTag.PadRight(8) & "= " & sValue.PadRight(70)
+        Return True
     End Function
 
     ' Clear Fits history records
@@ -466,6 +467,7 @@ Public Class classFitsIO
         m_nCommentRecords += 1
         ReDim Preserve m_sCommentRecords(m_nCommentRecords)
         m_sCommentRecords(m_nCommentRecords - 1) = sTag.PadRight(8) & "= " & svalue.PadRight(70)
+        Return True
     End Function
 
     ' Clear Comment Fits header records
@@ -485,6 +487,7 @@ Public Class classFitsIO
         m_nBlankRecords += 1
         ReDim Preserve m_sBlankRecords(m_nBlankRecords)
         m_sBlankRecords(m_nBlankRecords - 1) = sTag.PadRight(8) & "= " & svalue.PadRight(70)
+        Return True
     End Function
 
     Public Sub ClearBlankRecords()
@@ -607,6 +610,7 @@ Public Class classFitsIO
         fStream = New IO.FileStream(sFilename, IO.FileMode.OpenOrCreate)
         WriteFitsHeader(fStream)
         fStream.Close()
+        Return True
     End Function
 
     Private Function WriteFitsHeader(ByVal sw As IO.FileStream) As Boolean

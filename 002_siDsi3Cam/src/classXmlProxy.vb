@@ -423,7 +423,9 @@ Public Class classXmlProxy
 
                         If (reader.NodeType = XmlNodeType.EndElement) Then
 
-                            bCatsRead = False
+                            ' The root's end tag: every category has been read.
+                            reader.Close()
+                            Return True
 
                         Else
 
@@ -560,7 +562,7 @@ Public Class classXmlProxy
         writer.WriteEndElement()
         writer.WriteEndDocument()
         writer.Close()
-
+        Return True
 
     End Function
 

@@ -1,0 +1,123 @@
+Imports siDsi3Cam
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class CameraTests
+    Private Shared ReadOnly Files As String = TestEnv.Root
+
+    Private Shared Function Connected() As Camera
+        Dim cam As New Camera()
+        Assert.True(cam.Connect(0))
+        Return cam
+    End Function
+
+    Private Shared Sub Take(ByVal cam As Camera, ByVal seconds As Double)
+        Assert.True(cam.TakeRawImage(seconds))
+        Dim waited As Integer = 0
+        Do While Not cam.ImageReady() AndAlso waited < 1000
+            Threading.Thread.Sleep(20)
+            waited += 1
+        Loop
+        Assert.True(cam.ImageReady())
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheCameraAndItsChip()
+        Dim cam As New Camera()
+        Assert.Equal(1, cam.NumCameras)
+        Dim names As String() = Nothing
+        Assert.True(cam.GetDeviceList(names))
+        Assert.Equal({"DSI1"}, names)
+        Dim width, height As Integer
+        Dim ccd As String = "", model As String = "", name As String = ""
+        Assert.True(cam.GetCCDInfo(0, width, height, ccd, model, name))
+        Assert.Equal(508, width)
+        Assert.Equal(488, height)
+        Assert.Equal("ICX404AK", ccd)
+        Assert.Equal("Color DSI 1", model)
+        Assert.False(cam.GetCCDInfo(1, width, height, ccd, model, name))
+        Assert.True(cam.Connect(0))
+        Assert.Equal(508, cam.CameraXSize)
+        Assert.Equal(488, cam.CameraYSize)
+        Assert.Equal("USB2", cam.DsiBusSpeed)
+        cam.Disconnect()
+        Assert.Equal("Error", cam.DsiBusSpeed)
+        Assert.False(cam.Connect(2))
+    End Sub
+
+    <Fact>
+    Public Sub TakesAnImageReadsItsPixelsAndShowsIt()
+        Dim cam As Camera = Connected()
+        Assert.Null(cam.GetBitmap())
+        Take(cam, 0.01)
+        ' Bias 2000 at offset 0, and 20 more for 0.01 s of sky.
+        For Each xy As Integer() In {New Integer() {5, 5}, New Integer() {250, 240}, New Integer() {500, 480}}
+            Assert.InRange(cam.Pixel(xy(0), xy(1)), 1950, 2080)
+        Next
+        Dim shown As Drawing.Bitmap = cam.GetBitmap()
+        Assert.NotNull(shown)
+        Assert.Equal(648, shown.Width)
+        Assert.Equal(488, shown.Height)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndSetsTheCameraSettings()
+        Dim cam As Camera = Connected()
+        Assert.Equal("LowNoise = 0", cam.GetReadoutModes(0))
+        Assert.Equal({"Slow = 0", "Fast = 1"}, cam.GetReadoutSpeeds)
+        Assert.Equal("CcdVddOn = 1", cam.GetVddModes(1))
+        Assert.Equal("RepeatedFlushVNotInverted = 2", cam.GetFlushModes(2))
+        Assert.Equal({"Not Used = 0", "MechanicalShutter = 1", "StrobingReadoutMode = 2"}, cam.GetExposureModes)
+        ' With the defaults overridden, the image is taken in the exposure mode set here.
+        cam.OverrideDefaultSettings = True
+        cam.DsiExposureMode = 2
+        Take(cam, 0.001)
+        cam.DsiExposureMode = 0
+        Dim text As String = ""
+        Assert.True(cam.ReadDsiSettings(text))
+        Assert.Contains("ExposureMode=2", text)
+        Assert.Equal(2, cam.DsiExposureMode)
+        cam.OverrideDefaultSettings = False
+        Take(cam, 0.001)
+        Assert.True(cam.ReadDsiSettings(text))
+        Assert.Equal(1, cam.DsiExposureMode)
+        Assert.True(cam.ResetDsi())
+    End Sub
+
+    <Fact>
+    Public Sub WithoutAConnectedCameraNothingIsTaken()
+        Dim cam As New Camera()
+        Assert.False(cam.TakeRawImage(0.01))
+        Dim text As String = ""
+        Assert.False(cam.ReadDsiSettings(text))
+        Assert.NotEqual("Error", text)
+        Assert.False(cam.ResetDsi())
+        Assert.Null(cam.GetBitmap())
+    End Sub
+
+    <Fact>
+    Public Sub SavesTheRegionAsAFitsFile()
+        Dim cam As Camera = Connected()
+        Take(cam, 0.01)
+        cam.StartX = 10
+        cam.StartY = 20
+        cam.NumX = 30
+        cam.NumY = 15
+        Dim file As String = TestEnv.File("region.fits")
+        Assert.True(cam.SaveImage(file, 0.01))
+        Dim fits As New classFitsIO()
+        Assert.True(fits.ReadFits(file))
+        Assert.Equal(30, fits.Width)
+        Assert.Equal(15, fits.Height)
+        Assert.Equal(0.01, fits.ExposureTime)
+        Assert.Equal(cam.Pixel(10, 20), fits.PixelInt(0, 0))
+        Assert.Equal(cam.Pixel(39, 34), fits.PixelInt(29, 14))
+        ' A region past the chip's edge keeps only what lies on the chip.
+        cam.StartX = cam.CameraXSize - 5
+        Assert.True(cam.SaveImage(file, 0.01))
+        Assert.True(fits.ReadFits(file))
+        Assert.Equal(cam.Pixel(cam.CameraXSize - 1, 20), fits.PixelInt(4, 0))
+        Assert.Equal(0, fits.PixelInt(5, 0))
+    End Sub
+End Class

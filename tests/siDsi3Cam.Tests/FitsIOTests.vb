@@ -1,0 +1,69 @@
+Imports siDsi3Cam
+Imports Xunit
+
+Public Class FitsIOTests
+    Private Shared Function Image() As classFitsIO
+        Dim fits As New classFitsIO()
+        fits.Width = 40
+        fits.Height = 3
+        fits.Axes = 2
+        fits.Zero = 0
+        fits.ExposureTime = 2.5
+        fits.InitArray()
+        fits.InitSimpleHeader()
+        For x As Integer = 0 To 39
+            For y As Integer = 0 To 2
+                fits.PixelInt(x, y) = 1000 * x + y
+            Next
+        Next
+        Return fits
+    End Function
+
+    <Fact>
+    Public Sub WritesAndReadsBackASixteenBitImage()
+        Dim fits As classFitsIO = Image()
+        Dim file As String = TestEnv.File("made.fits")
+        Assert.True(fits.WriteFits(file))
+        Dim back As New classFitsIO()
+        Assert.True(back.ReadFits(file))
+        Assert.Equal(40, back.Width)
+        Assert.Equal(3, back.Height)
+        Assert.Equal(2.5, back.ExposureTime)
+        Assert.Equal(39002, back.PixelInt(39, 2))
+        Assert.Equal(back.PixelInt(7, 1), back.IntegerDataArray(0)(1 * 40 + 7))
+        Assert.Throws(Of Exception)(Function() back.IntegerDataArray(3))
+        Assert.Equal(0, back.LowPixel)
+        Assert.Equal(39002, back.HighPixel)
+        Dim shown As Drawing.Bitmap = back.CreateBitmap()
+        Assert.Equal(40, shown.Width)
+        Assert.Equal(0, shown.GetPixel(0, 0).R)
+        Assert.Equal(255, shown.GetPixel(39, 2).R)
+        Assert.Equal(131, shown.GetPixel(20, 0).R)
+    End Sub
+
+    <Fact>
+    Public Sub SetsReadsAndDeletesHeaderRecords()
+        Dim fits As classFitsIO = Image()
+        Assert.True(fits.SetFitsHeaderRecord("OBSERVER", "'Me'"))
+        Assert.True(fits.SetFitsHeaderRecord("HISTORY", "made by a test"))
+        Assert.True(fits.SetFitsHeaderRecord("COMMENT", "flat field"))
+        Assert.Equal(1, fits.HistoryRecordCount)
+        Dim value As String = ""
+        Dim index As Integer = fits.GetFitsHeaderRecord("observer", value)
+        Assert.Equal("'Me'", value)
+        Dim count As Integer = fits.TotalHeaderRecordCount
+        Assert.True(fits.DeleteFitsHeaderRecord(index))
+        Assert.Equal(count - 1, fits.TotalHeaderRecordCount)
+        Assert.Equal("", fits.GetFitsHeaderRecord("OBSERVER"))
+        Assert.True(fits.SetFitsHeaderRecord("TELESCOP", "'LX200'"))
+        Assert.True(fits.SetFitsHeaderRecord("telescop", "'LX90'"))
+        Dim file As String = TestEnv.File("header.fits")
+        Assert.True(fits.WriteFits(file))
+        Dim back As New classFitsIO()
+        Assert.True(back.ReadFits(file))
+        Assert.Equal("'LX90'", back.GetFitsHeaderRecord("TELESCOP"))
+        Assert.Equal(1, back.HistoryRecordCount)
+        Assert.Equal(1, back.CommentRecordCount)
+        Assert.True(back.WriteFitsHeader(file))
+    End Sub
+End Class
