@@ -32,13 +32,13 @@ Public Class FitsIOTests
         Assert.Equal(39002, back.PixelInt(39, 2))
         Assert.Equal(back.PixelInt(7, 1), back.IntegerDataArray(0)(1 * 40 + 7))
         Assert.Throws(Of Exception)(Function() back.IntegerDataArray(3))
-        Assert.Equal(0, back.LowPixel)
-        Assert.Equal(39002, back.HighPixel)
+        Assert.Equal(0.0, back.LowPixel)
+        Assert.Equal(39002.0, back.HighPixel)
         Dim shown As Drawing.Bitmap = back.CreateBitmap()
         Assert.Equal(40, shown.Width)
-        Assert.Equal(0, shown.GetPixel(0, 0).R)
-        Assert.Equal(255, shown.GetPixel(39, 2).R)
-        Assert.Equal(131, shown.GetPixel(20, 0).R)
+        Assert.Equal(0, CInt(shown.GetPixel(0, 0).R))
+        Assert.Equal(255, CInt(shown.GetPixel(39, 2).R))
+        Assert.Equal(131, CInt(shown.GetPixel(20, 0).R))
     End Sub
 
     <Fact>
