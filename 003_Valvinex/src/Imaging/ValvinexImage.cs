@@ -607,9 +607,9 @@ namespace Valvinex.Imaging
         {
 
             // Width is rounded up to a multiple of four (641 becomes 644). A 24bpp row of width*3
-            // bytes then meets the 4-byte row alignment of GDI+ bitmaps with no padding, and
-            // rendering steps rows by width*3 bytes. pitch is replaced by the new width only when
-            // rounding happens; otherwise the given pitch is kept as it is.
+            // bytes then meets the 4-byte row alignment of GDI+ bitmaps with no padding. pitch is
+            // replaced by the new width only when rounding happens; otherwise the given pitch is
+            // kept as it is.
             if ((width % 4) != 0)
             {
                 width += 4 - (width % 4);
