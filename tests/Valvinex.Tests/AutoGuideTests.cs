@@ -6,10 +6,8 @@ using Valvinex.Imaging;
 using Valvinex.ScopeConnect;
 using Xunit;
 
-public class AutoGuideTests
+public class AutoGuideTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     static AutoGuide Guider()
     {
         TestEnv.Settings.Com = 9;

@@ -6,10 +6,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class CmosTests
+public class CmosTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     // The driver stand-in itself, to see what CMos left in it.
     [DllImport("libcmosImagerMFC.so")]
     static extern bool GetImagerControl(uint control, out int val, out sbyte auto);

@@ -7,10 +7,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class DarkTests
+public class DarkTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     [Fact]
     public void DarksTakenOnTheCameraAreFoundAndSubtracted()
     {

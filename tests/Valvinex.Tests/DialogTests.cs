@@ -39,10 +39,8 @@ sealed class DialogCloser : IDisposable
     }
 }
 
-public class DialogTests
+public class DialogTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     static Label Message(Form dialog, string start) =>
         dialog.Controls.OfType<Label>().Single(l => l.Text.Contains(start));
 

@@ -6,10 +6,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class DsiImagerTests
+public class DsiImagerTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     /// <summary>The DSI imager on the camera stand-in, with the given chip written to its EEPROM.</summary>
     public static DSI Camera(string ccd)
     {
@@ -204,10 +202,3 @@ public class DsiImagerTests
     }
 }
 
-class UserSettingsFixture
-{
-    public UserSettingsFixture()
-    {
-        System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(TestEnv).TypeHandle);
-    }
-}

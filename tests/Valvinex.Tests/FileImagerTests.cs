@@ -5,10 +5,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class FileImagerTests
+public class FileImagerTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     [Fact]
     public void ReplaysFilesThroughBothProcessorListsAndMarksTheEnd()
     {

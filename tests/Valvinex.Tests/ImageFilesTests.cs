@@ -10,10 +10,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class ImageFilesTests
+public class ImageFilesTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     /// <summary>A 12x6 image with a different level at every pixel, mono or colour.</summary>
     static ValvinexImage TestImage(bool colour)
     {

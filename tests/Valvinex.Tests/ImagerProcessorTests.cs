@@ -8,10 +8,8 @@ using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
 
-public class ImagerProcessorTests
+public class ImagerProcessorTests : SettingsTest
 {
-    static readonly UserSettingsFixture Env = new UserSettingsFixture();
-
     static string[] Frames(int count)
     {
         string dir = TestEnv.Dir("frames");

@@ -40,6 +40,15 @@ static class TestEnv
     }
 }
 
+/// <summary>Tests that use the settings: TestEnv is set up before the first of them runs.</summary>
+public abstract class SettingsTest
+{
+    protected SettingsTest()
+    {
+        System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(TestEnv).TypeHandle);
+    }
+}
+
 /// <summary>Collects the images an imager raises and waits for them.</summary>
 class ImageCatcher
 {

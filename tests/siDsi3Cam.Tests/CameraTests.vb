@@ -4,7 +4,10 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class CameraTests
-    Private Shared ReadOnly Files As String = TestEnv.Root
+    Public Sub New()
+        ' The settings come first: remote mode on before any camera is made.
+        TestEnv.Prepare()
+    End Sub
 
     Private Shared Function Connected() As Camera
         Dim cam As New Camera()

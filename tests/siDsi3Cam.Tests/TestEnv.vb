@@ -15,6 +15,10 @@ Public NotInheritable Class TestEnv
         Directory.CreateDirectory(Root)
     End Sub
 
+    ''' <summary>Runs the set-up above, once.</summary>
+    Public Shared Sub Prepare()
+    End Sub
+
     Public Shared Function File(ByVal name As String) As String
         Return Path.Combine(Root, name)
     End Function
