@@ -93,8 +93,8 @@ public class DialogTests : SettingsTest
         string[] fields = line.Split(',');
         double gain = double.Parse(fields[Array.IndexOf(fields, "Gain:") + 1]);
         Assert.InRange(gain, 1.5, 8);
-        Assert.Equal(gain, double.Parse(dsi.readPTCGain()), 1);
-        Assert.Equal(double.Parse(fields[Array.IndexOf(fields, "SigE:") + 1]), double.Parse(dsi.readPTCNoise()), 1);
+        Assert.Equal(gain, double.Parse(dsi.readPTCGain()), 0.01);
+        Assert.Equal(double.Parse(fields[Array.IndexOf(fields, "SigE:") + 1]), double.Parse(dsi.readPTCNoise()), 0.01);
         Assert.Contains("Chip,ICX254AL", line);
         Assert.Equal(10, Directory.GetFiles(images, "PT_*Flat?.fts").Length);
         dsi.ExposureTime = 0.001;
