@@ -139,20 +139,18 @@ public class DsiImagerTests : SettingsTest
         Assert.True(dsi.binCapable);
         Assert.False(dsi.IsColor);
         var frames = new ImageCatcher(dsi);
-        dsi.ExpMode = Dsi.DsiExposureMode.Binned;
-        Assert.Equal(2u, dsi.Binning.X);
-        dsi.BeginImaging(false);
-        Assert.True(frames.WaitFor(1));
-        ImageCatcher.WaitIdle(dsi);
-        Assert.Equal(320, frames.Images[0].Width);
-        Assert.Equal(246, frames.Images[0].Height);
-        dsi.ExpMode = Dsi.DsiExposureMode.Normal;
-        Assert.Equal(1u, dsi.Binning.X);
-        dsi.BeginImaging(false);
-        Assert.True(frames.WaitFor(2));
-        ImageCatcher.WaitIdle(dsi);
-        Assert.Equal(640, frames.Images[1].Width);
-        Assert.Equal(492, frames.Images[1].Height);
+        void TakeFrame(Dsi.DsiExposureMode mode, uint binning, int width, int height)
+        {
+            dsi.ExpMode = mode;
+            Assert.Equal(binning, dsi.Binning.X);
+            dsi.BeginImaging(false);
+            Assert.True(frames.WaitFor(frames.Images.Count + 1));
+            ImageCatcher.WaitIdle(dsi);
+            Assert.Equal(width, frames.Images.Last().Width);
+            Assert.Equal(height, frames.Images.Last().Height);
+        }
+        TakeFrame(Dsi.DsiExposureMode.Binned, 2, 320, 246);
+        TakeFrame(Dsi.DsiExposureMode.Normal, 1, 640, 492);
         dsi.Dispose();
 
         dsi = Camera("ICX404AK");
