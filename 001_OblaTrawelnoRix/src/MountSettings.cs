@@ -427,7 +427,7 @@ namespace OblaTra.welnoRix
                     // lowercase are found.
                     dbCmd.Parameters.AddWithValue("@section", section.ToLower());
                     dbCmd.Parameters.AddWithValue("@property", property.ToLower());
-                    SQLiteDataReader reader = dbCmd.ExecuteReader();
+                    using (SQLiteDataReader reader = dbCmd.ExecuteReader())
                     if (reader.Read())
                     {
                         // SELECT * returns the columns in table order: ApccIndex, Section,

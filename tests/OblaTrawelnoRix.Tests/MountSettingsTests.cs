@@ -83,6 +83,23 @@ public class MountSettingsTests
     }
 
     [Fact]
+    public void ReadingAValueLeavesTheFileFreeForTheNextWriter()
+    {
+        string file = NewFile();
+        var first = new MountSettings(file);
+        Assert.True(first.DbCreate());
+        Assert.True(first.DbOpen());
+        Assert.Equal(1, first.UpdateApccValue("mount", "port", "COM3"));
+        Assert.True(first.GetApccValue("mount", "port", out string port));
+        first.Dispose();
+        var next = new MountSettings(file);
+        Assert.True(next.DbOpen());
+        Assert.Equal(1, next.UpdateApccValue("mount", "port", "COM4"));
+        next.Dispose();
+        next.DbDelete();
+    }
+
+    [Fact]
     public void CallsOnAClosedDatabaseReportIt()
     {
         var ms = new MountSettings(NewFile());
