@@ -1,6 +1,8 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using NorreRex.IO;
 using Valvinex.ScopeConnect;
 using Xunit;
@@ -41,6 +43,12 @@ public class AutostarTests
             Assert.False(scope.Connected);
             Assert.False(scope.Slew(Autostar.Direction.West, 5, 0));
             Assert.False(scope.Guide(Autostar.Direction.North, 500, Autostar.Direction.East, 300));
+            // The closed stream leaves the next connection's replies alone.
+            Assert.True(scope.Connect("com7", ClientType.Guider, 0));
+            Assert.Equal("Autostar", scope.ProdStr);
+            Assert.Equal("30Ab", scope.VerStr);
+            Assert.True(scope.DoesGuide);
+            scope.DisConnect();
         }
     }
 
@@ -62,13 +70,15 @@ public class AutostarTests
         }
     }
 
-    [Fact]
-    public void NetworkScopeThatAnswersOnlyTheMountQueryIsClassic()
+    [Theory]
+    [InlineData("com9")]
+    [InlineData("127.0.0.1")]
+    public void ScopeThatAnswersOnlyTheMountQueryIsClassic(string address)
     {
-        using (var t = TelescopeStandIn.Net(15412, "", "", "A"))
+        using (var t = address == "com9" ? TelescopeStandIn.Serial("COM9", "", "", "A") : TelescopeStandIn.Net(15412, "", "", "A"))
         {
             var scope = NewScope();
-            Assert.True(scope.Connect("127.0.0.1", ClientType.Guider, 15410));
+            Assert.True(scope.Connect(address, ClientType.Guider, 15410));
             Assert.True(scope.Classic);
             Assert.Equal("LX200", scope.ProdStr);
             Assert.Equal("Classic", scope.VerStr);
@@ -97,11 +107,33 @@ public class AutostarTests
     static int Unused = 1;
 
     [Fact]
-    public void SerialClientReportsAPortThatWillNotOpen()
+    public void NetworkCommandsSentWhileATimedSlewHaltsArriveOnce()
+    {
+        using (var t = TelescopeStandIn.Net(15442, "Autostar", "30Ab"))
+        {
+            var scope = NewScope();
+            Assert.True(scope.Connect("127.0.0.1", ClientType.Guider, 15440));
+            Assert.True(scope.Slew(Autostar.Direction.East, 3, 300));
+            System.Threading.Thread.Sleep(300);
+            Assert.True(scope.Slew(Autostar.Direction.North, 3, 300));
+            System.Threading.Thread.Sleep(300);
+            Assert.True(scope.FocusHalt());
+            t.Received(":FQ#");
+            System.Threading.Thread.Sleep(500);
+            var sent = t.Commands.Where(l => l.StartsWith(":") && !l.Contains(":LK")).GroupBy(l => l).ToDictionary(g => g.Key, g => g.Count());
+            Assert.Equal(new Dictionary<string, int> { [":GVP#"] = 1, [":GVN#"] = 1, [":Me#"] = 2, [":Mn#"] = 2, [":RG#"] = 4, [":R3#"] = 4, [":Qe#"] = 1, [":Qn#"] = 1, [":FQ#"] = 1 }, sent);
+            scope.DisConnect();
+        }
+    }
+
+    [Fact]
+    public void SerialPortThatWillNotOpenOrNeverAnswersIsNotAScope()
     {
         var client = new SerialScopeClient { RemoteOn = true };
         Assert.Equal(Result.NotConnected, client.Connect("com98", ClientType.Guider, 0));
         Assert.False(client.Connected);
+        using (TelescopeStandIn.Silent("COM10"))
+            Assert.False(NewScope().Connect("com10", ClientType.Guider, 0));
     }
 
     [Fact]
@@ -123,7 +155,7 @@ public class AutostarTests
             port.Write(":FQ#");
             watch.Restart();
             Assert.Equal(0, port.Read(out string none, 3));
-            Assert.Equal("", none);
+            Assert.Equal("Error", none);
             Assert.InRange(watch.ElapsedMilliseconds, 700, 2000);
             port.Close();
             Assert.True(port.Closed);

@@ -27,10 +27,18 @@ public sealed class TelescopeStandIn : IDisposable
 
     public static TelescopeStandIn Serial(string port, string product, string version, string mount = "P")
     {
+        // socat takes '"…"' as one word, so an empty product stays an argument.
+        return Pty(port, $"\"EXEC:mono {Exe} serial '\\\"{product}\\\"' '\\\"{version}\\\"' {mount}\"");
+    }
+
+    /// <summary>A port that nothing answers: its pseudo-terminal is linked to another that nobody reads.</summary>
+    public static TelescopeStandIn Silent(string port) => Pty(port, "pty,raw,echo=0");
+
+    static TelescopeStandIn Pty(string port, string peer)
+    {
         string link = Path.Combine(Environment.CurrentDirectory, port);
         File.Delete(link);
-        return new TelescopeStandIn("socat", $"pty,link={link},raw,echo=0 \"EXEC:mono {Exe} serial {product} {version} {mount}\"",
-            s => File.Exists(link)) { link = link };
+        return new TelescopeStandIn("socat", $"pty,link={link},raw,echo=0 {peer}", s => File.Exists(link)) { link = link };
     }
 
     public static TelescopeStandIn Net(int port, string product, string version, string mount = "P", bool refuse = false)

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
@@ -11,8 +12,9 @@ namespace NorreRex.IO
 	/// <summary>
 	/// A serial port opened as a device file. The port name is used as the path, so "COM1" is
 	/// reached through a link of that name in the working directory. A reader thread collects
-	/// what arrives, so Read can keep to the read timeouts; the line settings are applied with
-	/// stty. A port that fails to open stays Closed, with a message unless RemoteOn.
+	/// what arrives, so Read can keep to the read timeouts; it waits for data with poll in short
+	/// steps, so that Close can stop it before the port is opened again. The line settings are
+	/// applied with stty. A port that fails to open stays Closed, with a message unless RemoteOn.
 	/// </summary>
 	public class SerialStream
 	{
@@ -26,6 +28,13 @@ namespace NorreRex.IO
 		private FileStream output;
 		private SerialTimeouts timeouts;
 		private readonly Queue<byte> received = new Queue<byte>();
+		private Thread reader;
+
+		[StructLayout(LayoutKind.Sequential)]
+		private struct PollFd { public int Fd; public short Events; public short Revents; }
+
+		[DllImport("libc", SetLastError = true)]
+		private static extern int poll(ref PollFd fd, uint count, int timeout);
 
 		public bool RemoteOn { get; set; }
 
@@ -62,7 +71,7 @@ namespace NorreRex.IO
 			if (input != null)
 			{
 				FileStream stream = input;
-				Thread reader = new Thread(() => ReadLoop(stream));
+				reader = new Thread(() => ReadLoop(stream));
 				reader.IsBackground = true;
 				reader.Start();
 			}
@@ -70,15 +79,24 @@ namespace NorreRex.IO
 
 		public void Close()
 		{
+			FileStream oldInput, oldOutput;
 			lock (received)
 			{
-				if (input != null)
-					input.Dispose();
-				if (output != null)
-					output.Dispose();
+				oldInput = input;
+				oldOutput = output;
 				input = output = null;
 				received.Clear();
+				Monitor.PulseAll(received);
 			}
+			// The reader sees within one poll step that its stream is closed and stops, so nothing
+			// of this stream reads from the port after Close.
+			if (reader != null && reader != Thread.CurrentThread)
+				reader.Join();
+			reader = null;
+			if (oldInput != null)
+				oldInput.Dispose();
+			if (oldOutput != null)
+				oldOutput.Dispose();
 		}
 
 		/// <summary>
@@ -130,7 +148,8 @@ namespace NorreRex.IO
 		}
 
 		/// <summary>
-		/// Returns the number of characters read, at most count, within the read timeouts.
+		/// Returns the number of characters read, at most count, within the read timeouts. When
+		/// nothing has come, data is "Error", as the network client gives it.
 		/// </summary>
 		public int Read(out string data, int count)
 		{
@@ -157,8 +176,8 @@ namespace NorreRex.IO
 					Monitor.Wait(received, until == DateTime.MaxValue ? Timeout.Infinite : (int)Math.Ceiling((until - DateTime.Now).TotalMilliseconds));
 				}
 			}
-			data = sb.ToString();
-			return data.Length;
+			data = sb.Length > 0 ? sb.ToString() : "Error";
+			return sb.Length;
 		}
 
 		private void ReadLoop(FileStream stream)
@@ -166,9 +185,13 @@ namespace NorreRex.IO
 			byte[] buffer = new byte[256];
 			try
 			{
-				int n;
-				while ((n = stream.Read(buffer, 0, buffer.Length)) > 0)
+				int n = 1;
+				PollFd fd = new PollFd { Fd = (int)stream.SafeFileHandle.DangerousGetHandle(), Events = 1 };
+				while (n > 0 && stream == input)
 				{
+					if (poll(ref fd, 1, 100) <= 0)
+						continue;
+					n = stream.Read(buffer, 0, buffer.Length);
 					lock (received)
 					{
 						// Bytes that a closed stream still delivers are dropped.

@@ -2,6 +2,7 @@ using System;
 using System.Text;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 
 namespace Valvinex.ScopeConnect
@@ -98,6 +99,9 @@ namespace Valvinex.ScopeConnect
 
         }
 
+        // A timed slew's halt thread sends on the same socket as the caller: one command and its
+        // lock reply finish before the next begins.
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public Result SendString(string cmd, out string resp, ref int recCnt, int timeout)
         {
             resp = "";
