@@ -25,8 +25,8 @@ public class DarkTests : SettingsTest
         Assert.True(done.WaitOne(30000));
         dsi.AbortImaging();
         dsi.TheRawImageProcessorList = null;
-        // One dark per exposure, 0.5 s and 0.7 s, and the exposure put back.
-        Assert.Equal(new[] { "DarksDark0000.5_.fts", "DarksDark0000.7_.fts" },
+        // One dark per exposure, 0.5 s and 0.7 s, at the stand-in's 20 C, and the exposure put back.
+        Assert.Equal(new[] { "DarksDark0000.5_020.0_.fts", "DarksDark0000.7_020.0_.fts" },
             Directory.GetFiles(TestEnv.Settings.DarkDir).Select(Path.GetFileName).OrderBy(n => n).ToArray());
         Assert.Equal(0.3, dsi.ExposureTime);
 
@@ -56,23 +56,12 @@ public class DarkTests : SettingsTest
     {
         string dir = TestEnv.Settings.DarkDir = TestEnv.Dir("named-darks");
         foreach (var dark in new[] { ("CamDark0001.0_010.0_.fts", 100.0), ("CamDark0001.0_020.0_.fts", 200.0),
-            ("CamDark0001.0_020.0_BX2BY2.fts", 300.0), ("CamDark0002.0_020.0_.fts", 400.0), ("OtherDark0001.0_020.0_.fts", 500.0) })
-        {
-            var image = new ValvinexImage(8, 4, 8);
-            image.math(ValvinexImage.mathType.Copy, dark.Item2);
-            Assert.Equal(0, image.SaveToFile(Path.Combine(dir, dark.Item1), ValvinexImage.FileType.FitsRaw, false));
-        }
+            ("CamDark0001.0_020.0_BX2BY2.fts", 300.0), ("CamDark0002.0_020.0_.fts", 400.0), ("OtherDark0001.0_020.0_.fts", 500.0),
+            ("CamDark0003.0_.fts", 600.0) })
+            SaveDark(Path.Combine(dir, dark.Item1), dark.Item2);
         var imager = new FileImager();
         var sub = new DarkSub { ImagerName = "Cam", ImagerTemp = 18, MaxTempDiff = 5, Imager = imager };
-        Func<double> subtracted = () =>
-        {
-            // A sloping frame, so that a pixel copied from its neighbour would show.
-            var frame = new ValvinexImage(8, 4, 8);
-            System.Runtime.InteropServices.Marshal.Copy(Enumerable.Range(1000, 32).Select(v => (double)v).ToArray(), 0, frame.ImageData, 32);
-            frame.theStats.Exposure = 1;
-            sub.ProcessImage(ref frame, null);
-            return 1015.5 - frame.calc(ValvinexImage.calcType.avg, ValvinexImage.plainType.luminance);
-        };
+        Func<double> subtracted = () => Subtracted(sub, 1);
         Assert.Equal(200, subtracted());
         Assert.True(sub.DarkFound);
         sub.ImagerTemp = 12;
@@ -84,5 +73,27 @@ public class DarkTests : SettingsTest
         sub.ImagerTemp = 30;
         Assert.Equal(0, subtracted());
         Assert.False(sub.DarkFound);
+        // With no temperature known, the dark's name gives no binning, and a retaken dark is used.
+        sub.ImagerTemp = -99;
+        Assert.Equal(600, Subtracted(sub, 3));
+        SaveDark(Path.Combine(dir, "CamDark0003.0_.fts"), 700);
+        Assert.Equal(700, Subtracted(sub, 3));
+    }
+
+    static void SaveDark(string file, double level)
+    {
+        var image = new ValvinexImage(8, 4, 8);
+        image.math(ValvinexImage.mathType.Copy, level);
+        Assert.Equal(0, image.SaveToFile(file, ValvinexImage.FileType.FitsRaw, false));
+    }
+
+    /// <summary>What the dark took from a sloping frame, so that a pixel copied from its neighbour would show.</summary>
+    static double Subtracted(DarkSub sub, double exposure)
+    {
+        var frame = new ValvinexImage(8, 4, 8);
+        System.Runtime.InteropServices.Marshal.Copy(Enumerable.Range(1000, 32).Select(v => (double)v).ToArray(), 0, frame.ImageData, 32);
+        frame.theStats.Exposure = exposure;
+        sub.ProcessImage(ref frame, null);
+        return 1015.5 - frame.calc(ValvinexImage.calcType.avg, ValvinexImage.plainType.luminance);
     }
 }

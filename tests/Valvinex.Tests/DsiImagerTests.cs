@@ -71,6 +71,8 @@ public class DsiImagerTests : SettingsTest
         Assert.Same(frame, histogram.LastImage);
         // The stand-in's bias at offset 0.5 is 2000.
         Assert.InRange(histogram.Avg, 1900, 2100);
+        // Its CCD reads 20 C, recorded with no handler on OnCCDTempChange.
+        Assert.Equal(20, frame.theStats.temperature);
         Assert.Single(frames.Images);
 
         dsi.BeginImaging(true);
@@ -177,11 +179,12 @@ public class DsiImagerTests : SettingsTest
         Assert.Equal(0.75, dsi.Gain);
         ((CheckBox)Field(dialog, "Binning 2x2")).Checked = true;
         Assert.Equal(2u, dsi.Binning.X);
-        dialog.Hide();
+        // Closed by the user, the dialog is only hidden, and opens again.
+        dialog.Close();
+        Assert.False(dialog.Visible);
         dsi.ControlDialog(owner);
         Assert.True(dialog.Visible);
         Assert.Single(owner.OwnedForms);
-        dialog.Close();
         owner.Dispose();
         dsi.ExpMode = Dsi.DsiExposureMode.Normal;
         dsi.Dispose();

@@ -12,12 +12,13 @@ public class FileImagerTests : SettingsTest
     {
         string dir = TestEnv.Dir("replay");
         var files = new List<string>();
-        foreach (int level in new[] { 40, 120, 200 })
+        // Files of two sizes and two formats, read into one image in turn.
+        foreach (var (level, width, type) in new[] { (40, 48, ValvinexImage.FileType.Png), (120, 64, ValvinexImage.FileType.Jpeg), (200, 48, ValvinexImage.FileType.Png) })
         {
-            var image = new ValvinexImage(16, 12, 16);
+            var image = new ValvinexImage(width, width * 2 / 3, width);
             image.math(ValvinexImage.mathType.Copy, level);
-            string file = Path.Combine(dir, "frame" + level + ".png");
-            Assert.Equal(0, image.SaveToFile(file, ValvinexImage.FileType.Png));
+            string file = Path.Combine(dir, "frame" + level + ValvinexImage.FileTypeExt(type));
+            Assert.Equal(0, image.SaveToFile(file, type));
             files.Add(file);
         }
         var imager = new FileImager();
@@ -30,12 +31,14 @@ public class FileImagerTests : SettingsTest
         imager.FileList = files.ToArray();
         var levels = new List<double>();
         var names = new List<string>();
+        var sizes = new List<string>();
         imager.OnNewImage += (s, e) =>
         {
             if (e == null)
                 return;
             levels.Add(raw.Avg);
             names.Add(imager.CurrentImageName);
+            sizes.Add(e.theImage.Width + "x" + e.theImage.Height);
             // The main list's filter hands on its own image.
             Assert.Same(filter.LastImage, e.theImage);
         };
@@ -46,5 +49,8 @@ public class FileImagerTests : SettingsTest
         Assert.Equal(AImager.ImagerStatusType.Idle, imager.ImagerStatus);
         Assert.Equal(new double[] { 40, 120, 200 }, levels);
         Assert.Equal(files, names);
+        Assert.Equal(new[] { "48x32", "64x42", "48x32" }, sizes);
+        System.Threading.Thread.Sleep(300);
+        Assert.Equal(1, frames.Ends);
     }
 }

@@ -86,6 +86,8 @@ public class ImageFilesTests : SettingsTest
         var image = new ValvinexImage(8, 2, 8);
         Pixels.Fill(image.ImageData, image, (x, y) => x * 9000 + y * 535);
         string file = Path.Combine(TestEnv.Dir("int"), "wide.fts");
+        // A save into a missing folder fails, and leaves the next save free to succeed.
+        Assert.Equal(115, image.SaveToFile(Path.Combine(file, "missing", "wide.fts"), ValvinexImage.FileType.FitsInt));
         Assert.Equal(0, image.SaveToFile(file, ValvinexImage.FileType.FitsInt));
         var loaded = new ValvinexImage(file);
         AssertPlane(Pixels.Plane(image.ImageData, image), Pixels.Plane(loaded.ImageData, loaded), 0, "16-bit");

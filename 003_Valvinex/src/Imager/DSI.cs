@@ -925,10 +925,11 @@ namespace Valvinex.Imager
 					theImage.ConvFromDSI(rawData, rawDataOdd, rawBpp, rawWidth,
 						imgOffsetX, imgOffsetY, isColor);
 					double tC = dsi.Temp;
-					if (tC != CCDtemp && OnCCDTempChange != null)
+					if (tC != CCDtemp)
 					{
 						CCDtemp = tC;
-						OnCCDTempChange(this, tC);
+						if (OnCCDTempChange != null)
+							OnCCDTempChange(this, tC);
 					}
 					theImage.theStats.Exposure = exposureTime;
 					theImage.theStats.numStacked = 1;

@@ -76,6 +76,19 @@ namespace Valvinex.Imager
 			}
 		}
 
+		/// <summary>
+		/// A user's close hides the dialog, so that DSI.ControlDialog can show it again.
+		/// </summary>
+		protected override void OnFormClosing(FormClosingEventArgs e)
+		{
+			base.OnFormClosing(e);
+			if (e.CloseReason == CloseReason.UserClosing)
+			{
+				e.Cancel = true;
+				Hide();
+			}
+		}
+
 		protected override void OnLoad(EventArgs e)
 		{
 			base.OnLoad(e);

@@ -794,6 +794,7 @@ namespace Valvinex.Imaging
                 if (imageData != IntPtr.Zero)
                 {
                     System.Runtime.InteropServices.Marshal.FreeHGlobal(imageData);
+                    imageData = IntPtr.Zero;
                 }
                 
                 if (imageDataRed != IntPtr.Zero)
@@ -1571,7 +1572,8 @@ namespace Valvinex.Imaging
 
             // plain selects the data. With color, 0 writes a three-plane cube, and 1..3 write one
             // colour plane each. 4 writes the raw plane when present. Without color, luminance is
-            // written.
+            // written. Each save starts with a clean status, whatever an earlier one left.
+            fits.ResetStat();
             fits.CallFitsCreateFile(fileName);
             if (color && plain == 0)
             {
