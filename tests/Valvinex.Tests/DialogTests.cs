@@ -71,10 +71,9 @@ public class DialogTests : SettingsTest
     {
         string images = TestEnv.Settings.ImageDir = TestEnv.Dir("ptc");
         DSI dsi = DsiImagerTests.Camera("ICX254AL");
-        // The stand-in gives 2 electrons per ADU and 6 ADU of read noise at full gain; the
-        // deviation of a flat pair's difference counts only its non-negative half, which
-        // raises the measured gain and lowers the noise.
-        var ptc = new PhotonXfer(dsi, 0.5, 5, 1.5, 8, 30, -10, 10, false);
+        // The stand-in gives 2 electrons per ADU and 6 ADU, 12 electrons, of read noise at full
+        // gain: limits around those pass.
+        var ptc = new PhotonXfer(dsi, 0.5, 5, 1.9, 2.1, 13, -10, 10, false);
         var done = new ManualResetEvent(false);
         ptc.OnProcessComplete += (s, e) => done.Set();
         using (var closer = new DialogCloser())
@@ -92,9 +91,11 @@ public class DialogTests : SettingsTest
         string line = File.ReadAllText(Path.Combine(images, "Photo Xfer.txt"));
         string[] fields = line.Split(',');
         double gain = double.Parse(fields[Array.IndexOf(fields, "Gain:") + 1]);
-        Assert.InRange(gain, 1.5, 8);
+        double noise = double.Parse(fields[Array.IndexOf(fields, "SigE:") + 1]);
+        Assert.Equal(2.0, gain, 0.1);
+        Assert.Equal(12, noise, 0.6);
         Assert.Equal(gain, double.Parse(dsi.readPTCGain()), 0.01);
-        Assert.Equal(double.Parse(fields[Array.IndexOf(fields, "SigE:") + 1]), double.Parse(dsi.readPTCNoise()), 0.01);
+        Assert.Equal(noise, double.Parse(dsi.readPTCNoise()), 0.01);
         Assert.Contains("Chip,ICX254AL", line);
         Assert.Equal(10, Directory.GetFiles(images, "PT_*Flat?.fts").Length);
         dsi.ExposureTime = 0.001;

@@ -83,6 +83,11 @@ public class ProcessorTests
         // Near the edge the region keeps its size inside the frame.
         roi.MoveTo(3, 46);
         Assert.Equal(new[] { 0, 20, 28, 48 }, new[] { roi.XMin, roi.XMax, roi.YMin, roi.YMax });
+        // A region from a larger frame gives way to the whole frame, where every pixel counts.
+        image = Pixels.Star(33.2, 12.6, 2);
+        centroid.ProcessImage(ref image, new ROI(40, 30, 90, 60, 128, 96));
+        Assert.Equal(33.2, centroid.XCentroid, 1);
+        Assert.Equal(12.6, centroid.YCentroid, 1);
     }
 
     [Fact]

@@ -91,8 +91,6 @@ public class StackingTests
             ValvinexImage frame = Pixels.Star(44 + i, 30, 1.5);
             Pixels.Fill(frame.ImageData, frame, (x, y) => 1000 + 10 * i + 20000 * Math.Exp(-((x - 44 - i) * (x - 44 - i) + (y - 30) * (y - 30)) / 4.5) + 3000 * Math.Exp(-((x - 10) * (x - 10) + (y - 10) * (y - 10)) / 72));
             frame.theStats.camera = "DSI-Cam";
-            if (i > 0)
-                centroid.ProcessImage(ref frame, roi);
             drizzle.ProcessImage(ref frame, null);
             Assert.Same(drizzle.LastImage, frame);
         }
@@ -103,9 +101,11 @@ public class StackingTests
         // The first centroid is the region's star, the reference that all frames are aligned on:
         // every frame's star lands on the same mosaic pixel, at twice its place in the frame,
         // which holds the mean of the six peaks (a quarter of the level, for a quarter pixel).
+        // The frame covers the whole mosaic.
         double[] plane = Pixels.Plane(mosaic.ImageData, mosaic);
-        Assert.Equal(61 * 128 + 89, Array.IndexOf(plane, plane.Max()));
-        Assert.Equal(Enumerable.Range(0, 6).Average(i => 21000 + 10 * i) / 4, plane[61 * 128 + 89], 3);
+        Assert.Equal(60 * 128 + 88, Array.IndexOf(plane, plane.Max()));
+        Assert.Equal(Enumerable.Range(0, 6).Average(i => 21000 + 10 * i) / 4, plane[60 * 128 + 88], 3);
+        Assert.DoesNotContain(0.0, plane);
         // Four corners, one a frame, then completion.
         Assert.Equal(4, tracker.Targets.Count);
         Assert.Equal(tracker.Targets[0].Item1, tracker.Targets[1].Item1);

@@ -150,7 +150,7 @@ namespace Valvinex.Imaging
                     {
                         // Shape filtering applies only to a caller's ROI. With the whole-frame
                         // fallback every pixel in the rectangle counts.
-                        if (roi != null)
+                        if (myRoi == roi)
                             if (roi.IsWithin(j, i) == false)
                                 continue;
                     
@@ -173,7 +173,7 @@ namespace Valvinex.Imaging
 
                     for (l = myRoi.XMin; l < myRoi.XMax; l++)	// idx zeros based, the== ok
                     {
-                        if (roi != null)
+                        if (myRoi == roi)
                             if (roi.IsWithin(l, k) == false)
                                 continue;
                         // Pixels below the threshold are clamped to zero weight. In inverse mode,

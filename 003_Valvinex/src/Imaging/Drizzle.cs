@@ -759,6 +759,13 @@ namespace Valvinex.Imaging
 			// to the second tracked star.
 			if (roi != null || centroid != null)
 			{
+				// Each frame's own stars are found, as ShftAndComb does.
+				if (roi != null)
+				{
+					centroid.ProcessImage(ref image, roi);
+					if (centroid2 != null)
+						centroid2.ProcessImage(ref image, roi2);
+				}
 				x = refX-centroid.XCentroid;
 				y = refY-centroid.YCentroid;
 				if (centroid2 != null)
@@ -887,9 +894,11 @@ namespace Valvinex.Imaging
 			double SINPIX = PIXIR*SINA;
 			double COSPJR = PIXJR*COSA;
 			double SINPJR = PIXJR*SINA;
-			// The reference star is placed so that the frame centre lands on the mosaic centre.
-			double XCORN = combineImage.Width/2 + (refX - imageIn.Width/2) * PIXIR + 0.5;
-			double YCORN = combineImage.Height/2 + (refY - imageIn.Height/2) * PIXJR + 0.5;
+			// The reference star is placed so that the frame centre lands on the mosaic centre. The
+			// drop corners count input pixel IS from IS to IS+1, BOXER output pixel J from J-0.5 to
+			// J+0.5, hence the half pixel taken off.
+			double XCORN = combineImage.Width/2.0 + (refX - imageIn.Width/2.0) * PIXIR - 0.5;
+			double YCORN = combineImage.Height/2.0 + (refY - imageIn.Height/2.0) * PIXJR - 0.5;
 			double XROT = XSHR + XCORN;
 			double YROT = YSHR + YCORN;
 			// Half the side of the shrunken drop; pixFrac 1 keeps the whole pixel.

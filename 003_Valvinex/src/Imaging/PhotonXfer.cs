@@ -316,7 +316,9 @@ namespace Valvinex.Imaging
                             + "Flat1-2.fts"),
                             ValvinexImage.FileType.Fits, false);
                     // Taken after the subtraction, so this is the deviation of the difference
-                    // image, not of either flat.
+                    // image, not of either flat. calc counts only non-negative samples, so the
+                    // difference is first raised above zero, which leaves its deviation as it is.
+                    flatImage[0].math(ValvinexImage.mathType.Add, 65536);
                     sdF1_F2[expNum] = flatImage[0].calc(ValvinexImage.calcType.sd, pt);
                     flatNum = 0;
                     expNum++;
