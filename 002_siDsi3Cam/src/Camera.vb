@@ -568,6 +568,11 @@ Public Class Camera
         ' short-exposure branch runs with zero sizes, and the ready flag is still set at the end.
         Try
             device.GetImage(evenPtr, oddPtr, evenpixels, starteven, startodd, endHoriz, endVert, ccdHeight, ccdWidth, startHoriz, startVertical)
+            ' GetBitmap shows this frame, converted from the same field buffers as the DSI imager
+            ' does, on the DSI imager's 0..65535 stretch.
+            m_CurrentImage = New ValvinexImage(m_nPixelsWidth, m_nPixelsHeight, m_nPixelsWidth)
+            m_CurrentImage.ConvFromDSI(evenPtr, oddPtr, evenpixels, starteven, startHoriz, startVertical, m_bIsColor)
+            m_CurrentImage.HiStretch = 65535
 
         Catch ex As Exception
             Console.WriteLine("DSI GetImage Failed: " & ex.Message & "" & ControlChars.NewLine & "" & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ""))
@@ -664,12 +669,6 @@ Public Class Camera
             End Try
 
         End If
-        ' The DSI imager then takes the frame that its OnNewImage hands to DsiNewImageEvent for
-        ' GetBitmap, and is waited for.
-        m_DsiDevs(m_nCameraIndex).BeginImaging(False)
-        Do While m_DsiDevs(m_nCameraIndex).ImagerStatus <> AImager.ImagerStatusType.Idle
-            Threading.Thread.Sleep(10)
-        Loop
         ' This is set on every path, including failures, so ImageReady reports that the attempt
         ' finished, not that the frame is valid.
         m_bImageReady = -1
@@ -748,10 +747,10 @@ Public Class Camera
         ' Start and end are clamped to the chip. With CameraXSize 100, StartX 90 and NumX 20, only
         ' columns 90..99 are copied, into FITS columns 0..9.
         Dim tx1 As Integer = Math.Max(0, nXstart)
-        tx1 = Math.Min(CameraXSize - 1, nXstart)
+        tx1 = Math.Min(CameraXSize - 1, tx1)
         nXend = Math.Min(CameraXSize - 1, tx1 + NumX - 1)
         Dim ty1 As Integer = Math.Max(0, nYstart)
-        ty1 = Math.Min(CameraYSize - 1, nYstart)
+        ty1 = Math.Min(CameraYSize - 1, ty1)
         nYend = Math.Min(CameraYSize - 1, ty1 + NumY - 1)
 
         For fi = tx1 To nXend

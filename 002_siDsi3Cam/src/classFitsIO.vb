@@ -320,10 +320,22 @@ Public Class classFitsIO
         m_nDataArray1 = New Integer((m_nAxis1 * m_nAxis2)) {}
     End Sub
 
+    ''' <summary>
+    ''' Sets each plane's floating array from its integer array.
+    ''' </summary>
     Public Sub ConvertDataToFloating()
+        m_dDataArray1 = Array.ConvertAll(m_nDataArray1, Function(n) CSng(n))
+        m_dDataArray2 = Array.ConvertAll(m_nDataArray2, Function(n) CSng(n))
+        m_dDataArray3 = Array.ConvertAll(m_nDataArray3, Function(n) CSng(n))
     End Sub
 
+    ''' <summary>
+    ''' Sets each plane's integer array from its floating array, rounded to the nearest integer.
+    ''' </summary>
     Public Sub ConvertDataToInteger()
+        m_nDataArray1 = Array.ConvertAll(m_dDataArray1, Function(d) CInt(d))
+        m_nDataArray2 = Array.ConvertAll(m_dDataArray2, Function(d) CInt(d))
+        m_nDataArray3 = Array.ConvertAll(m_dDataArray3, Function(d) CInt(d))
     End Sub
 
     Public Function GetFitsHeaderRecord(ByVal nIndex As Integer, ByRef sTag As String, ByRef sValue As String) As Boolean

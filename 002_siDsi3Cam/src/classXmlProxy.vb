@@ -555,7 +555,8 @@ Public Class classXmlProxy
                     writer.WriteElementString(setting.sVarName, setting.sValue)
                 End If
             Next
-            writer.WriteEndElement()
+            ' A category always gets its end tag, even with no settings, as Load expects.
+            writer.WriteFullEndElement()
 
         Next
 

@@ -15,8 +15,9 @@ Public Class CameraTests
         Return cam
     End Function
 
-    Private Shared Sub Take(ByVal cam As Camera, ByVal seconds As Double)
+    Private Shared Sub Take(ByVal cam As Camera, ByVal seconds As Double, Optional ByVal disconnect As Boolean = False)
         Assert.True(cam.TakeRawImage(seconds))
+        If disconnect Then cam.Disconnect()
         Dim waited As Integer = 0
         Do While Not cam.ImageReady() AndAlso waited < 1000
             Threading.Thread.Sleep(20)
@@ -53,15 +54,23 @@ Public Class CameraTests
     Public Sub TakesAnImageReadsItsPixelsAndShowsIt()
         Dim cam As Camera = Connected()
         Assert.Null(cam.GetBitmap())
-        Take(cam, 0.01)
-        ' Bias 2000 at offset 0, and 20 more for 0.01 s of sky.
-        For Each xy As Integer() In {New Integer() {5, 5}, New Integer() {250, 240}, New Integer() {500, 480}}
-            Assert.InRange(cam.Pixel(xy(0), xy(1)), 1950, 2080)
+        For Each seconds As Double In {0.04, 0.25}
+            Take(cam, seconds)
+            ' At gain 1, half an ADU an electron: bias 2000 at offset 0, sky of 4000 electrons a
+            ' second, and the brightest star, 400000 a second, 0.4 pixel off (152, 146) each way.
+            Assert.Equal(2000 + 2000 * seconds, cam.Pixel(5, 5), 30.0)
+            Assert.Equal(2000 + (400000 * Math.Exp(-0.32 / 4.5) + 4000) * seconds * 0.5, cam.Pixel(152, 146), 800.0)
+            ' The bitmap shows the same frame on a 0..65535 stretch.
+            Dim shown As Drawing.Bitmap = cam.GetBitmap()
+            Assert.Equal(508, shown.Width)
+            Assert.Equal(488, shown.Height)
+            For Each xy As Integer() In {New Integer() {5, 5}, New Integer() {152, 146}, New Integer() {500, 480}}
+                Assert.Equal(Fix(cam.Pixel(xy(0), xy(1)) * (255.0 / 65535.0)), CDbl(shown.GetPixel(xy(0), xy(1)).R))
+            Next
         Next
-        Dim shown As Drawing.Bitmap = cam.GetBitmap()
-        Assert.NotNull(shown)
-        Assert.Equal(648, shown.Width)
-        Assert.Equal(488, shown.Height)
+        ' Disconnected during an exposure, the image still ends, and no other is started.
+        Take(cam, 0.3, disconnect:=True)
+        Assert.False(cam.TakeRawImage(0.01))
     End Sub
 
     <Fact>
@@ -82,8 +91,12 @@ Public Class CameraTests
         Assert.Contains("ExposureMode=2", text)
         Assert.Equal(2, cam.DsiExposureMode)
         cam.OverrideDefaultSettings = False
-        Take(cam, 0.001)
+        cam.DsiGain = 0.5
+        cam.DsiOffset = 0.2
+        Take(cam, 0.05)
         Assert.True(cam.ReadDsiSettings(text))
+        Assert.Contains("ExposureTime=500" & vbLf & "Gain=32" & vbLf & "Offset=51", text)
+        Assert.Equal(32 / 63.0, cam.DsiGain)
         Assert.Equal(1, cam.DsiExposureMode)
         Assert.True(cam.ResetDsi())
     End Sub
@@ -122,5 +135,12 @@ Public Class CameraTests
         Assert.True(fits.ReadFits(file))
         Assert.Equal(cam.Pixel(cam.CameraXSize - 1, 20), fits.PixelInt(4, 0))
         Assert.Equal(0, fits.PixelInt(5, 0))
+        ' One that starts left of and above the chip starts at its corner.
+        cam.StartX = -4
+        cam.StartY = -2
+        Assert.True(cam.SaveImage(file, 0.01))
+        Assert.True(fits.ReadFits(file))
+        Assert.Equal(cam.Pixel(0, 0), fits.PixelInt(0, 0))
+        Assert.Equal(cam.Pixel(29, 14), fits.PixelInt(29, 14))
     End Sub
 End Class

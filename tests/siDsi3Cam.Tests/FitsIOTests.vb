@@ -32,6 +32,13 @@ Public Class FitsIOTests
         Assert.Equal(39002, back.PixelInt(39, 2))
         Assert.Equal(back.PixelInt(7, 1), back.IntegerDataArray(0)(1 * 40 + 7))
         Assert.Throws(Of Exception)(Function() back.IntegerDataArray(3))
+        back.ConvertDataToFloating()
+        Assert.Equal(39002.0F, back.PixelFloat(39, 2))
+        Assert.Equal(7001.0F, back.FloatingDataArray(0)(1 * 40 + 7))
+        back.PixelFloat(0, 0) = 12.6F
+        back.ConvertDataToInteger()
+        Assert.Equal(13, back.PixelInt(0, 0))
+        Assert.Equal(39002, back.PixelInt(39, 2))
         Assert.Equal(0.0, back.LowPixel)
         Assert.Equal(39002.0, back.HighPixel)
         Dim shown As Drawing.Bitmap = back.CreateBitmap()

@@ -28,10 +28,18 @@ Public Class XmlProxyTests
     End Sub
 
     <Fact>
-    Public Sub AMissingFileGivesTheDefaults()
+    Public Sub AMissingFileGivesTheDefaultsThatAWriteKeeps()
         Dim xml As New classXmlProxy(TestEnv.File("none.xml"))
         Assert.False(xml.Read())
         Assert.Equal("1.0", xml.ReadSetting("Camera", "Gain", "1.0"))
         Assert.False(File.Exists(TestEnv.File("none.xml")))
+        ' The defaults written out read back, a category left with no value among them.
+        Assert.Equal("", xml.ReadSetting("Site", "Name"))
+        Assert.Equal("COM1", xml.ReadSetting("Mount", "Port", "COM1"))
+        Assert.True(xml.Write())
+        Dim back As New classXmlProxy(TestEnv.File("none.xml"))
+        Assert.True(back.Read())
+        Assert.Equal("1.0", back.ReadSetting("Camera", "Gain"))
+        Assert.Equal("COM1", back.ReadSetting("Mount", "Port"))
     End Sub
 End Class
