@@ -1,4 +1,3 @@
-using System;
 using System.Collections;
 using System.IO;
 using System.Linq;
@@ -61,17 +60,16 @@ public class DarkTests : SettingsTest
             SaveDark(Path.Combine(dir, dark.Item1), dark.Item2);
         var imager = new FileImager();
         var sub = new DarkSub { ImagerName = "Cam", ImagerTemp = 18, MaxTempDiff = 5, Imager = imager };
-        Func<double> subtracted = () => Subtracted(sub, 1);
-        Assert.Equal(200, subtracted());
+        Assert.Equal(200, Subtracted(sub, 1));
         Assert.True(sub.DarkFound);
         sub.ImagerTemp = 12;
-        Assert.Equal(100, subtracted());
+        Assert.Equal(100, Subtracted(sub, 1));
         imager.Binning = new AImager.BinningType(2, 2);
         sub.ImagerTemp = 18;
-        Assert.Equal(300, subtracted());
+        Assert.Equal(300, Subtracted(sub, 1));
         // Too far from every dark's temperature.
         sub.ImagerTemp = 30;
-        Assert.Equal(0, subtracted());
+        Assert.Equal(0, Subtracted(sub, 1));
         Assert.False(sub.DarkFound);
         // With no temperature known, the dark's name gives no binning, and a retaken dark is used.
         sub.ImagerTemp = -99;
