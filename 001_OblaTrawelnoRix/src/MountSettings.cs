@@ -141,14 +141,14 @@ namespace OblaTra.welnoRix
         /// never altered, so a change to a definition here reaches only new files.
         /// </summary>
         CreateTableDef[] _Tables = {
-            new CreateTableDef("APCC", "CREATE TABLE `APCC` (`ApccIndex` INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL UNIQUE,`Property`	TEXT NOT NULL,`Value`	TEXT)"),
-            new CreateTableDef("APPM", "CREATE TABLE `APPM` (`AppmIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL UNIQUE,`Property`	TEXT NOT NULL,`Value`	TEXT)"),
+            new CreateTableDef("APCC", "CREATE TABLE `APCC` (`ApccIndex` INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`Value`	TEXT,UNIQUE(`Section`,`Property`))"),
+            new CreateTableDef("APPM", "CREATE TABLE `APPM` (`AppmIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`Value`	TEXT,UNIQUE(`Section`,`Property`))"),
             new CreateTableDef("CommonSettings", "CREATE TABLE `CommonSettings` (`CommonSettingsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Property`	TEXT NOT NULL UNIQUE,`Value`	TEXT NOT NULL)"),
             new CreateTableDef("Driver", "CREATE TABLE `Driver` (`DriverIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Property`	TEXT NOT NULL UNIQUE,`Value`	TEXT)"),
             new CreateTableDef("GotoAltAz", "CREATE TABLE `GotoAltAz` (`GotoAltAzIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT NOT NULL,`Description`	TEXT,`Altitude`	TEXT NOT NULL,`Azimuth`	TEXT NOT NULL)"),
             new CreateTableDef("GotoRaDec", "CREATE TABLE `GotoRaDec` (`GotoRaDecIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT NOT NULL,`Description`	TEXT,`HourAngle`	TEXT,`RightAscension`	TEXT,`Declination`	TEXT NOT NULL)"),
             new CreateTableDef("HorizonLimits", "CREATE TABLE `HorizonLimits` (`HorizonLimitsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT,`Descripton`	TEXT,`SitesIndex`	INTEGER,`Azimuth`	TEXT,`Altitude`	TEXT,`HorizonImage`	BLOB)"),
-            new CreateTableDef("Horizons", "CREATE TABLE `Horizons` (`HorizonsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL UNIQUE,`Property`	TEXT NOT NULL,`Value`	TEXT)"),
+            new CreateTableDef("Horizons", "CREATE TABLE `Horizons` (`HorizonsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Section`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`Value`	TEXT,UNIQUE(`Section`,`Property`))"),
             new CreateTableDef("ParkPositions", "CREATE TABLE `ParkPositions` (`ParkPositionsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT NOT NULL,`Description`	TEXT,`IsAltAz`	INTEGER NOT NULL,`ParkCounterweightUp`	INTEGER NOT NULL,`Altitude`	TEXT,`Azimuth`	TEXT,`HourAngle`	TEXT,`Declination`	TEXT)"),
             new CreateTableDef("MeridianLimits", "CREATE TABLE `MeridianLimits` (`MeridianLimitsIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`Name`	TEXT,`Description`	TEXT,`SitesIndex`	INTEGER,`TelescopeIndex`	INTEGER,`IsEast`	INTEGER,`MeridianInclination`	REAL,`HourAngleLimit`	REAL)"),
             new CreateTableDef("PropertyChangedEvent", "CREATE TABLE `PropertyChangedEvent` (`PropertyChangedEventIndex`	INTEGER PRIMARY KEY AUTOINCREMENT,`DateTime`	TEXT NOT NULL,`ChangedBy`	TEXT,`Table`	TEXT NOT NULL,`Property`	TEXT NOT NULL,`OldValue`	TEXT,`NewValue`	TEXT)"),
@@ -278,7 +278,7 @@ namespace OblaTra.welnoRix
                     }
                     catch (Exception)
                     {
-
+                        throw;
                     }
                     //Create default tables if missing
                     foreach (CreateTableDef tdef in this._Tables)
@@ -310,6 +310,8 @@ namespace OblaTra.welnoRix
             }
             catch (Exception e)
             {
+                this._DbConnection?.Dispose();
+                this._DbConnection = null;
                 this._LastError = e.Message;
             }
             return false;
@@ -323,15 +325,15 @@ namespace OblaTra.welnoRix
             {
                 try
                 {
-                    // Only one connection per instance. A second open call takes the exception
-                    // path.
+                    // Only one connection per instance. A second open call fails and keeps the
+                    // open connection.
                     if (this._DbConnection == null)
                     {
                         this._DbConnection = new SQLiteConnection();
                         this._DbConnection.ConnectionString = "Data Source=" + this._DatabaseFilename + ";";
                         this._DbConnection.Open();
                     }
-                    else { throw (new Exception("Database already opened")); }
+                    else { this._LastError = "Database already opened"; return false; }
                     return true;
                 }
                 catch (Exception e)
@@ -421,10 +423,10 @@ namespace OblaTra.welnoRix
             {
                 if (this._DbConnection != null)
                 {
-                    SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
+                    using SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "SELECT * FROM APCC Where Section=@section and Property=@property";
-                    // Section and property are lowercased before matching, so only rows stored in
-                    // lowercase are found.
+                    // Section and property are lowercased before matching, as UpdateApccValue
+                    // stores them, so any case finds the row.
                     dbCmd.Parameters.AddWithValue("@section", section.ToLower());
                     dbCmd.Parameters.AddWithValue("@property", property.ToLower());
                     using (SQLiteDataReader reader = dbCmd.ExecuteReader())
@@ -482,9 +484,9 @@ namespace OblaTra.welnoRix
             {
                 if (this._DbConnection != null)
                 {
-                    SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
+                    using SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "SELECT * FROM APCC";
-                    SQLiteDataReader reader = dbCmd.ExecuteReader();
+                    using SQLiteDataReader reader = dbCmd.ExecuteReader();
                     while (reader.Read())
                     {
                         APCC apcc = new APCC(Int32.Parse(Convert.ToString(reader[0])), Convert.ToString(reader[1]), Convert.ToString(reader[2]), Convert.ToString(reader[3]));
@@ -526,11 +528,9 @@ namespace OblaTra.welnoRix
                     }
                     else
                     {
-                        // Section is UNIQUE in APCC. Inserting a second property under a section
-                        // that is already stored fails and yields -1.
                         dbCmd.CommandText = "INSERT INTO APCC(Section, Property, Value) VALUES (@section, @property, @value); SELECT last_insert_rowid();";
-                        dbCmd.Parameters.AddWithValue("@section", section);
-                        dbCmd.Parameters.AddWithValue("@property", property);
+                        dbCmd.Parameters.AddWithValue("@section", section.ToLower());
+                        dbCmd.Parameters.AddWithValue("@property", property.ToLower());
                         dbCmd.Parameters.AddWithValue("@value", value);
 
                         newIndex = Convert.ToInt32(dbCmd.ExecuteScalar());

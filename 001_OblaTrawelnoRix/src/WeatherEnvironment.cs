@@ -90,7 +90,7 @@ namespace OblaTra.welnoRix
 
                 _DbConnection.Open();
 
-                SQLiteCommand sqlite_cmd = _DbConnection.CreateCommand();
+                using SQLiteCommand sqlite_cmd = _DbConnection.CreateCommand();
 
                 sqlite_cmd.CommandText = "CREATE TABLE Devices(DeviceIndex INTEGER PRIMARY KEY AUTOINCREMENT, DeviceName TEXT, ExtraDescription TEXT, " +
                     "HasTemperatureReadout INTEGER, HasPressureReadout INTEGER, HasHumidityReadout INTEGER);";
@@ -105,8 +105,6 @@ namespace OblaTra.welnoRix
                 sqlite_cmd.ExecuteNonQuery();
 
                 sqlite_cmd.Dispose();
-                // After an exception the connection is left open and assigned, so a later DbOpen
-                // will report "Database already opened".
                 _DbConnection.Dispose();
                 _DbConnection = null;
                 return true;
@@ -114,6 +112,9 @@ namespace OblaTra.welnoRix
             }
             catch (Exception e)
             {
+                // A failed create leaves no open connection behind, so DbOpen can open the file.
+                _DbConnection?.Dispose();
+                _DbConnection = null;
                 _LastError = e.Message;
             }
 
@@ -136,7 +137,11 @@ namespace OblaTra.welnoRix
                         _DbConnection.Open();
                     }
                     else
-                        throw new Exception("Database already opened");
+                    {
+                        // The open connection stays in use.
+                        _LastError = "Database already opened";
+                        return false;
+                    }
 
                     return true;
                 }
@@ -409,9 +414,7 @@ namespace OblaTra.welnoRix
                     
                    // Loads every readout just to count them; an empty extra clause keeps the query
                    // unfiltered.
-                   GetReadouts(-1, out readouts, "");
-
-                   if (readouts.Count == 0)
+                   if (GetReadouts(-1, out readouts, "") && readouts.Count == 0)
                    {
                        System.Data.Common.DbCommand cmd = _DbConnection.CreateCommand();
 
@@ -450,10 +453,10 @@ namespace OblaTra.welnoRix
             {
                 if (_DbConnection != null)
                 {
-                    SQLiteCommand cmd= _DbConnection.CreateCommand();
+                    using SQLiteCommand cmd= _DbConnection.CreateCommand();
 
                     cmd.CommandText = "SELECT * FROM Devices";
-                    SQLiteDataReader rd = cmd.ExecuteReader();
+                    using SQLiteDataReader rd = cmd.ExecuteReader();
 
                     while (rd.Read())
                     {
@@ -495,7 +498,7 @@ namespace OblaTra.welnoRix
                     int ht = HMS(t);
 
 
-                    SQLiteCommand cmd = _DbConnection.CreateCommand();
+                    using SQLiteCommand cmd = _DbConnection.CreateCommand();
 
                     // A timestamp is at or after t when its day is later, or it is the same day
                     // and its time is not earlier. Both columns are needed because HourMinSec
@@ -519,7 +522,7 @@ namespace OblaTra.welnoRix
 
                     cmd.Parameters.AddWithValue("@YMD", dt);
                     cmd.Parameters.AddWithValue("@HMS", ht);
-                    SQLiteDataReader rd = cmd.ExecuteReader();
+                    using SQLiteDataReader rd = cmd.ExecuteReader();
 
                     while (rd.Read())
                     {
@@ -603,7 +606,7 @@ namespace OblaTra.welnoRix
             {
                 if (_DbConnection != null)
                 {
-                    SQLiteCommand cmd = _DbConnection.CreateCommand();
+                    using SQLiteCommand cmd = _DbConnection.CreateCommand();
 
                     string extra = "SELECT * FROM Readouts ";
                     if (nDevice >= 0)
@@ -628,7 +631,7 @@ namespace OblaTra.welnoRix
                         cmd.Parameters.AddWithValue("@Device", nDevice);
                     }
 
-                    SQLiteDataReader rd = cmd.ExecuteReader();
+                    using SQLiteDataReader rd = cmd.ExecuteReader();
 
                     while (rd.Read())
                     {

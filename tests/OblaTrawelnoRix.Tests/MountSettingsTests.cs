@@ -48,22 +48,26 @@ public class MountSettingsTests
         Assert.True(ms.DbOpen());
         try
         {
+            // A second open is refused and the first connection stays in use.
+            Assert.False(ms.DbOpen());
             Assert.Equal(0, ms.BeginTransaction());
             Assert.Equal(1, ms.UpdateApccValue("mount", "port", "COM3"));
             Assert.Equal(2, ms.UpdateApccValue("site", "name", "Home"));
             Assert.Equal(0, ms.EndTransaction());
             // An existing section and property is updated in place.
             Assert.Equal(1, ms.UpdateApccValue("mount", "port", "COM4"));
-            // Section is unique, so a second property under it is refused.
-            Assert.Equal(-1, ms.UpdateApccValue("mount", "baud", "9600"));
-            Assert.Contains("UNIQUE", ms.LastError);
+            // A second property under a section gets a row of its own, found again in any case.
+            Assert.Equal(3, ms.UpdateApccValue("Mount", "Baud", "9600"));
+            Assert.Equal(1, ms.UpdateApccValue("mount", "BAUD", "4800"));
+            Assert.True(ms.GetApccValue("MOUNT", "baud", out string baud));
+            Assert.Equal("4800", baud);
             Assert.True(ms.GetApccValue("MOUNT", "Port", out MountSettings.APCC apcc));
             Assert.Equal("COM4", apcc.Value);
             Assert.Equal(1, apcc.GetProperty("ID"));
             Assert.False(ms.GetApccValue("none", "port", out string missing));
             Assert.Equal("", missing);
             Assert.True(ms.GetAllApccValues(out List<MountSettings.APCC> values));
-            Assert.Equal(2, values.Count);
+            Assert.Equal(3, values.Count);
 
             var site = new MountSettings.Site { Name = "Backyard", Description = "lawn", Longitude = "-71.1", Latitude = "42.3", ElevationMeters = 45, TimeZone = -5, TemperatureC = 10, PressureMb = 1013, HumidityPercent = 60 };
             Assert.True(ms.SetSite(site, true));

@@ -91,6 +91,7 @@ public class WeatherEnvironmentTests
         Assert.True(other.DbOpen());
         Assert.False(db.DbOpen());
         Assert.Equal("Database already opened", db.LastError);
+        Assert.True(db.GetDevices(out _), db.LastError);
         other.Dispose();
         db.Dispose();
         Assert.True(db.DbDelete());
