@@ -432,6 +432,7 @@ Public Class Camera
         End If
     End Function
     Public Sub Disconnect()
+        If m_nCameraIndex >= 0 Then RemoveHandler m_DsiDevs(m_nCameraIndex).OnNewImage, AddressOf DsiNewImageEvent
         m_nCameraIndex = -1
 
     End Sub
@@ -564,8 +565,9 @@ Public Class Camera
             device.ExposureMode = Dsi.DsiExposureMode.MechanicalShutter ' = 1
         End If
 
-        ' A failure here is only logged. The out values then stay 0, so starteven is 0, the
-        ' short-exposure branch runs with zero sizes, and the ready flag is still set at the end.
+        ' A failure here is logged and leaves no frame: GetBitmap gives Nothing, the out values
+        ' stay 0, so the short-exposure branch empties the pixel buffer, and the ready flag is
+        ' still set at the end.
         Try
             device.GetImage(evenPtr, oddPtr, evenpixels, starteven, startodd, endHoriz, endVert, ccdHeight, ccdWidth, startHoriz, startVertical)
             ' GetBitmap shows this frame, converted from the same field buffers as the DSI imager
@@ -575,6 +577,7 @@ Public Class Camera
             m_CurrentImage.HiStretch = 65535
 
         Catch ex As Exception
+            m_CurrentImage = Nothing
             Console.WriteLine("DSI GetImage Failed: " & ex.Message & "" & ControlChars.NewLine & "" & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ""))
         End Try
 

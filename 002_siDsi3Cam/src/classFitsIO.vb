@@ -49,7 +49,7 @@ Public Class classFitsIO
     Private m_nAxis1 As Integer = 1
     Private m_nAxis2 As Integer = 1
     Private m_dScale As Double = 1.0
-    Private m_dZero As Double = 1.0
+    Private m_dZero As Double = 0.0
     Private m_dBias As Double = 0.0
     Private m_nTotalPixels As Integer = 0 ' NAxis1 * NAxis2 
     Private m_nPlanes As Integer = 1
@@ -609,9 +609,11 @@ Public Class classFitsIO
         Dim fStream As IO.FileStream
 
         fStream = New IO.FileStream(sFilename, IO.FileMode.Open)
-        ReadFitsHeader(fStream)
-        fStream.Close()
-        Return True
+        Try
+            Return ReadFitsHeader(fStream)
+        Finally
+            fStream.Close()
+        End Try
     End Function
 
     Public Function WriteFitsHeader(Optional ByVal sFilename As String = "") As Boolean
@@ -711,9 +713,11 @@ Public Class classFitsIO
 
             Dim sName As String = stringToConvert.Substring(0, 9)
             Dim sValueComment As String = stringToConvert.Substring(9).Trim
-            ' Splitting on "/" cuts a value that contains a slash, and only the text between the
-            ' first and second slash is kept as the comment.
-            Dim sValue As String() = sValueComment.Split("/"c)
+            ' The comment starts at the first "/" after a quoted string value, so a slash inside
+            ' the quotes stays in the value and the comment keeps any slashes of its own.
+            Dim nQuoteEnd As Integer = If(sValueComment.StartsWith("'"), sValueComment.IndexOf("'"c, 1) + 1, 0)
+            Dim sValue As String() = sValueComment.Substring(nQuoteEnd).Split(New Char() {"/"c}, 2)
+            sValue(0) = sValueComment.Substring(0, nQuoteEnd) & sValue(0)
             stringToConvert = sName & " " & sValue(0).Trim.PadLeft(20)
             If sValue.Length > 1 Then
                 stringToConvert = stringToConvert & " / " & sValue(1).Trim
@@ -843,7 +847,7 @@ Public Class classFitsIO
             Next
         End While
         m_nTotalPixels = m_nAxis1 * m_nAxis2
-        Return Nothing
+        Return True
     End Function
 
     ' Read a FITS file and place in the default data array provided
@@ -855,60 +859,61 @@ Public Class classFitsIO
         ' Stays False until the read completes, so CreateBitmap returns Nothing after a failed
         ' read.
         m_bImageArrayValid = False
-        Dim sr As New IO.FileStream(sFile, IO.FileMode.Open)
+        Using sr As New IO.FileStream(sFile, IO.FileMode.Open)
 
-        ReadFitsHeader(sr)
-        nBytesReadTotal = 0
+            ReadFitsHeader(sr)
+            nBytesReadTotal = 0
 
-        ' BITPIX 16 gives 2 bytes per pixel. A zero result or negative axes end the read before
-        ' any allocation.
-        Dim nBytesPerPixel As Integer = CInt(m_nBitPix / 8)
-        If nBytesPerPixel = 0 OrElse m_nAxis1 < 0 OrElse m_nAxis2 < 0 OrElse
-            CLng(m_nAxis1) * CLng(m_nAxis2) > sr.Length - sr.Position Then
+            ' BITPIX 16 gives 2 bytes per pixel, the only depth read here. Another depth, negative
+            ' axes or fewer data bytes than the pixels need end the read before any allocation.
+            Dim nBytesPerPixel As Integer = CInt(m_nBitPix / 8)
+            If m_nBitPix <> 16 OrElse m_nAxis1 < 0 OrElse m_nAxis2 < 0 OrElse
+                CLng(m_nAxis1) * CLng(m_nAxis2) * nBytesPerPixel > sr.Length - sr.Position Then
+                sr.Close()
+                Return False
+            End If
+
+            Console.WriteLine("Pix = " & CStr(m_nTotalPixels))
+            Console.WriteLine("Bytes to read = " & CStr(m_nTotalPixels * m_nBitPix / 8))
+            ReDim m_nDataArray1(m_nAxis1 * m_nAxis2)
+            nPixelsRead = 0
+            Do
+                nBytesRead = sr.Read(m_FitsRecord, 0, FITS_RECORD_LEN)
+                If nBytesRead <= 0 Then Exit Do
+
+                Dim nByte As Integer
+                Dim nPixelValue As Integer
+
+                For nByte = 0 To nBytesRead - 1 Step nBytesPerPixel
+                    ' Calc pixel value (most significant byte first)
+                    ' Pixel values are twos complement
+                    nPixelValue = (m_FitsRecord(nByte) * 256 + m_FitsRecord(nByte + 1))
+                    ' Bytes are combined as unsigned 0..65535 before scaling, and negative results
+                    ' wrap by 65536. With BSCALE 1 and BZERO 32768, bytes 00 00 give -32768, wrapped
+                    ' to 32768, the same as signed 0 plus 32768.
+                    nPixelValue = CInt((nPixelValue * m_dScale) - m_dZero)
+                    If nPixelValue < 0 Then nPixelValue += 65536
+                    ' The first pixel seeds both limits. LowPixel and HighPixel become the default
+                    ' levels for CreateBitmap().
+                    If nPixelsRead = 0 Then
+                        m_dLow = nPixelValue
+                        m_dHigh = m_dLow
+                    ElseIf nPixelValue > m_dHigh Then
+                        m_dHigh = nPixelValue
+                    ElseIf nPixelValue < m_dLow Then
+                        m_dLow = nPixelValue
+                    End If
+                    m_nDataArray1(nPixelsRead) = nPixelValue
+                    nPixelsRead += 1
+                    ' Stops at the pixel count so the zero padding in the last block is not read as
+                    ' pixels.
+                    If nPixelsRead >= m_nTotalPixels Then Exit Do
+                Next
+                nBytesReadTotal += nBytesRead
+            Loop
+            Console.WriteLine("Total Data Bytes read = " & CStr(nBytesReadTotal) & ", Pix=" & nPixelsRead)
             sr.Close()
-            Return False
-        End If
-
-        Console.WriteLine("Pix = " & CStr(m_nTotalPixels))
-        Console.WriteLine("Bytes to read = " & CStr(m_nTotalPixels * m_nBitPix / 8))
-        ReDim m_nDataArray1(m_nAxis1 * m_nAxis2)
-        nPixelsRead = 0
-        Do
-            nBytesRead = sr.Read(m_FitsRecord, 0, FITS_RECORD_LEN)
-            If nBytesRead <= 0 Then Exit Do
-
-            Dim nByte As Integer
-            Dim nPixelValue As Integer
-
-            For nByte = 0 To nBytesRead - 1 Step nBytesPerPixel
-                ' Calc pixel value (most significant byte first)
-                ' Pixel values are twos complement
-                nPixelValue = (m_FitsRecord(nByte) * 256 + m_FitsRecord(nByte + 1))
-                ' Bytes are combined as unsigned 0..65535 before scaling, and negative results
-                ' wrap by 65536. With BSCALE 1 and BZERO 32768, bytes 00 00 give -32768, wrapped
-                ' to 32768, the same as signed 0 plus 32768.
-                nPixelValue = CInt((nPixelValue * m_dScale) - m_dZero)
-                If nPixelValue < 0 Then nPixelValue += 65536
-                ' The first pixel seeds both limits. LowPixel and HighPixel become the default
-                ' levels for CreateBitmap().
-                If nPixelsRead = 0 Then
-                    m_dLow = nPixelValue
-                    m_dHigh = m_dLow
-                ElseIf nPixelValue > m_dHigh Then
-                    m_dHigh = nPixelValue
-                ElseIf nPixelValue < m_dLow Then
-                    m_dLow = nPixelValue
-                End If
-                m_nDataArray1(nPixelsRead) = nPixelValue
-                nPixelsRead += 1
-                ' Stops at the pixel count so the zero padding in the last block is not read as
-                ' pixels.
-                If nPixelsRead >= m_nTotalPixels Then Exit Do
-            Next
-            nBytesReadTotal += nBytesRead
-        Loop
-        Console.WriteLine("Total Data Bytes read = " & CStr(nBytesReadTotal) & ", Pix=" & nPixelsRead)
-        sr.Close()
+        End Using
 
         m_bImageArrayValid = True
         Return True

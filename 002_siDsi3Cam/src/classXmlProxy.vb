@@ -391,9 +391,11 @@ Public Class classXmlProxy
 
     Private Function Load(ByVal sFilename As String) As Boolean
 
+        ' The reader opens the file at its first Read, inside the Try, so the Catch can close it.
+        Dim reader As XmlTextReader = New XmlTextReader(sFilename)
+
         Try
 
-            Dim reader As XmlTextReader = New XmlTextReader(sFilename)
             reader.WhitespaceHandling = WhitespaceHandling.None
             ' With no resolver, no external DTDs or entities are fetched while reading.
             reader.XmlResolver = Nothing
@@ -437,7 +439,8 @@ Public Class classXmlProxy
                                 cat.Settings = New SettingsCollection
                                 m_Categories.Add(CType(cat, classXmlProxy.Category))
 
-                                Dim bVarsRead As Boolean = True
+                                ' A category with no settings may be one empty element.
+                                Dim bVarsRead As Boolean = Not reader.IsEmptyElement
 
                                 While bVarsRead
 
@@ -463,19 +466,22 @@ Public Class classXmlProxy
                                             setting.sVarName = reader.LocalName
 
                                             ' Skips ahead to the element's text node, which holds
-                                            ' the setting's value.
-                                            Do
+                                            ' the setting's value. An empty element, or one that
+                                            ' ends with no text, gives "".
+                                            If Not reader.IsEmptyElement Then
+                                                Do
 
-                                                If reader.Read() = False Then
+                                                    If reader.Read() = False Then
 
-                                                    reader.Close()
-                                                    Return False
+                                                        reader.Close()
+                                                        Return False
 
-                                                End If
+                                                    End If
 
-                                            Loop While (reader.NodeType <> XmlNodeType.Text)
+                                                Loop While (reader.NodeType <> XmlNodeType.Text And reader.NodeType <> XmlNodeType.EndElement)
+                                            End If
 
-                                            setting.sValue = reader.Value
+                                            setting.sValue = If(reader.NodeType = XmlNodeType.Text, reader.Value, "")
                                             cat.Settings.Add(CType(setting, classXmlProxy.Setting))
 
                                         End If
@@ -523,6 +529,7 @@ Public Class classXmlProxy
 
         Catch Exception As System.Exception
 
+            reader.Close()
             MsgBox("Exception reading XML data for file: " + sFilename + vbCrLf + Exception.Message)
 
         End Try
@@ -534,35 +541,38 @@ Public Class classXmlProxy
         ' Passing Nothing as the encoding writes UTF-8 with no byte order mark.
         Dim writer As XmlTextWriter = New XmlTextWriter(sFileName, Nothing)
 
-        writer.WriteStartDocument()
-        writer.WriteComment("This file is named " + sFileName)
-        If Not (m_sComment = "") Then
-            writer.WriteComment(m_sComment)
-        End If
-        writer.WriteStartElement(m_sRootTitle)
+        Try
+            writer.WriteStartDocument()
+            writer.WriteComment("This file is named " + sFileName)
+            If Not (m_sComment = "") Then
+                writer.WriteComment(m_sComment)
+            End If
+            writer.WriteStartElement(m_sRootTitle)
 
-        Dim cat As Category
-        Dim setting As Setting
+            Dim cat As Category
+            Dim setting As Setting
 
-        For Each cat In m_Categories
+            For Each cat In m_Categories
 
-            writer.WriteStartElement(cat.sCategoryName)
-            For Each setting In cat.Settings
-                ' Settings with an empty value are not written, so "" defaults added by
-                ' ReadSetting are not saved. Categories are written even when they have no
-                ' settings.
-                If Not (setting.sValue = "") Then
-                    writer.WriteElementString(setting.sVarName, setting.sValue)
-                End If
+                writer.WriteStartElement(cat.sCategoryName)
+                For Each setting In cat.Settings
+                    ' Settings with an empty value are not written, so "" defaults added by
+                    ' ReadSetting are not saved. Categories are written even when they have no
+                    ' settings.
+                    If Not (setting.sValue = "") Then
+                        writer.WriteElementString(setting.sVarName, setting.sValue)
+                    End If
+                Next
+                ' A category always gets its end tag, even with no settings, as Load expects.
+                writer.WriteFullEndElement()
+
             Next
-            ' A category always gets its end tag, even with no settings, as Load expects.
-            writer.WriteFullEndElement()
 
-        Next
-
-        writer.WriteEndElement()
-        writer.WriteEndDocument()
-        writer.Close()
+            writer.WriteEndElement()
+            writer.WriteEndDocument()
+        Finally
+            writer.Close()
+        End Try
         Return True
 
     End Function

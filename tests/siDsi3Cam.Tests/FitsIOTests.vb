@@ -7,7 +7,6 @@ Public Class FitsIOTests
         fits.Width = 40
         fits.Height = 3
         fits.Axes = 2
-        fits.Zero = 0
         fits.ExposureTime = 2.5
         fits.InitArray()
         fits.InitSimpleHeader()
@@ -64,13 +63,19 @@ Public Class FitsIOTests
         Assert.Equal("", fits.GetFitsHeaderRecord("OBSERVER"))
         Assert.True(fits.SetFitsHeaderRecord("TELESCOP", "'LX200'"))
         Assert.True(fits.SetFitsHeaderRecord("telescop", "'LX90'"))
+        Assert.True(fits.SetFitsHeaderRecord("DATE-OBS", "'2026/12/15' / local / UTC-5"))
         Dim file As String = TestEnv.File("header.fits")
         Assert.True(fits.WriteFits(file))
         Dim back As New classFitsIO()
         Assert.True(back.ReadFits(file))
         Assert.Equal("'LX90'", back.GetFitsHeaderRecord("TELESCOP"))
+        Assert.Equal("'2026/12/15' / local / UTC-5", back.GetFitsHeaderRecord("DATE-OBS"))
         Assert.Equal(1, back.HistoryRecordCount)
         Assert.Equal(1, back.CommentRecordCount)
         Assert.True(back.WriteFitsHeader(file))
+        ' Only 16-bit data is read: a file that says 8 bits a pixel is refused.
+        Assert.True(back.SetFitsHeaderRecord("BITPIX", "8"))
+        Assert.True(back.WriteFitsHeader(file))
+        Assert.False(back.ReadFits(file))
     End Sub
 End Class

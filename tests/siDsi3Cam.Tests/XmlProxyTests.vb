@@ -7,7 +7,7 @@ Public Class XmlProxyTests
     Public Sub ReadsChangesAndWritesSettings()
         Dim file As String = TestEnv.File("settings.xml")
         IO.File.WriteAllText(file, "<?xml version=""1.0""?>" & vbLf & "<!-- camera settings -->" & vbLf &
-            "<Settings><Camera><Gain>0.5</Gain><Offset>0.25</Offset></Camera><Site><Name>Home</Name></Site></Settings>")
+            "<Settings><Empty/><Camera><Gain>0.5</Gain><Offset>0.25</Offset></Camera><Site><Name>Home</Name></Site></Settings>")
         Dim xml As New classXmlProxy(file)
         Assert.True(xml.Read())
         Assert.Equal("camera settings", xml.Comment.Trim())
