@@ -3,6 +3,11 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
 using NorreRex.IO;
 using Valvinex.ScopeConnect;
 using Xunit;
@@ -124,6 +129,44 @@ public class AutostarTests
             Assert.Equal(new Dictionary<string, int> { [":GVP#"] = 1, [":GVN#"] = 1, [":Me#"] = 2, [":Mn#"] = 2, [":RG#"] = 4, [":R3#"] = 4, [":Qe#"] = 1, [":Qn#"] = 1, [":FQ#"] = 1 }, sent);
             scope.DisConnect();
         }
+    }
+
+    [Fact]
+    public void NetworkClientJoinsASplitAcknowledgementAndGivesUpWhenNoneComes()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 15452);
+        listener.Start();
+        var received = new StringBuilder();
+        new Thread(() =>
+        {
+            using (var peer = listener.AcceptTcpClient())
+            {
+                var s = peer.GetStream();
+                Action<string> send = text => s.Write(Encoding.ASCII.GetBytes(text), 0, text.Length);
+                send("OK");
+                while (!received.ToString().EndsWith(":GVP#"))
+                    received.Append((char)s.ReadByte());
+                // "Yes#" in two parts, the reply right behind the second; later commands get no answer.
+                send("Ye");
+                Thread.Sleep(250);
+                send("s#LX2001#");
+                while (!received.ToString().EndsWith(":LK0#"))
+                    received.Append((char)s.ReadByte());
+                Thread.Sleep(6000);
+            }
+        }) { IsBackground = true }.Start();
+        var client = new NetScopeClient { RemoteOn = true };
+        Assert.Equal(Result.OK, client.Connect("127.0.0.1", ClientType.Guider, 15450));
+        string product = null;
+        var ask = Task.Run(() => { int len = 9; client.SendString(":GVP#", out product, ref len, 1000); });
+        Assert.True(ask.Wait(5000));
+        Assert.Equal("LX2001#", product);
+        var halt = Task.Run(() => { int len = 0; return client.SendString(":Q#", out string none, ref len, 100); });
+        Assert.True(halt.Wait(6000));
+        Assert.Equal(Result.Timeout, halt.Result);
+        Assert.Equal(":LK1#:GVP#:LK0#", received.ToString());
+        client.DisConnect();
+        listener.Stop();
     }
 
     [Fact]

@@ -112,7 +112,7 @@ namespace Valvinex.ScopeConnect
 			else
 			{
 				if(!RemoteOn){
-					MessageBox.Show(String.Format("Connect Error: {0}", result, "Connect Error"));
+					MessageBox.Show(String.Format("Connect Error: {0}", result), "Connect Error");
 				}
 				return false;
 			}

@@ -115,9 +115,20 @@ namespace Valvinex.ScopeConnect
 
                 Byte[] byteCmd = Encoding.ASCII.GetBytes(fullCmd);
                 // Resends the whole packet until the server answers "Yes#" within lockTimeout. A
-                // timeout returns "Error", which also triggers a resend.
+                // timeout returns "Error", which also triggers a resend. The rest of an answer that
+                // began is awaited for up to connectTimeout, and bytes after "Yes#" are the start of
+                // the reply. Without an answer for connectTimeout, resp is "Error" and Timeout is
+                // returned.
+                string ack;
+                int waited = 0;
                 do
                 {
+                    if (waited >= connectTimeout)
+                    {
+                        resp = "Error";
+                        return Result.Timeout;
+                    }
+                    waited += lockTimeout;
                     try
                     {
                         sndr.Send(byteCmd);
@@ -129,11 +140,14 @@ namespace Valvinex.ScopeConnect
                             MessageBox.Show(String.Format("\nSocketException : {0}", se.Message));
                         return Result.ServerNotFound;
                     }
-                }while (Rec(4, lockTimeout) != "Yes#");
+                    ack = Rec(4, lockTimeout);
+                    while (ack.Length < 4 && "Yes#".StartsWith(ack))
+                        ack += Rec(4 - ack.Length, connectTimeout);
+                }while (!ack.StartsWith("Yes#"));
  
                 if(recCnt != 0)
                 {
-                    resp = Rec(recCnt, timeout);
+                    resp = ack.Length > 4 ? ack.Substring(4) : Rec(recCnt, timeout);
                     sndr.Send(Encoding.ASCII.GetBytes(unLockCmd));
                 }
                 return Result.OK;
@@ -179,7 +193,8 @@ namespace Valvinex.ScopeConnect
                 sndr.Close();
                 return Result.OK;
             }
-
+            // A socket whose connection failed or dropped is closed as well.
+            sndr?.Close();
             return Result.NotConnected;
         }
         public bool Connected
