@@ -881,11 +881,9 @@ namespace Valvinex
 				{
 					regConnect.Close();
 					regConnect = Registry.CurrentUser.OpenSubKey(strRegKey, true);
-					regConnect.SetValue(strScopeServer, "None");
-
-					// On a first read, the value returned differs from the value stored. Later
-					// reads return "None".
+					// The placeholder returned is also the value stored, so later reads agree.
 					server = "Enter name or IP #";
+					regConnect.SetValue(strScopeServer, server);
 				}
 				
 				regConnect.Close();

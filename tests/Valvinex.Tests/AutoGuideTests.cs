@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -16,6 +17,7 @@ public class AutoGuideTests : SettingsTest
 
     [Theory]
     [InlineData("LX2001", "2.1b", true)]
+    [InlineData("LX2001", "1.6e", false)]
     [InlineData("Autostar", "26Ea", false)]
     [InlineData("ETX", "1.0", false)]
     public void CheckTelescopeConnectsOnTheSettingsPortAndChecksTheFirmware(string product, string version, bool supported)
@@ -23,7 +25,17 @@ public class AutoGuideTests : SettingsTest
         using (TelescopeStandIn.Serial("COM9", product, version))
         {
             AutoGuide guide = Guider();
-            Assert.Equal(supported, guide.CheckTelescope());
+            // The version is read the same where a comma separates decimals.
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                Assert.Equal(supported, guide.CheckTelescope());
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
             Assert.True(guide.TheScope.Connected);
             guide.TheScope.DisConnect();
         }
@@ -77,30 +89,35 @@ public class AutoGuideTests : SettingsTest
             guide.Cent = new Centroid();
             Assert.Equal(1, guide.InitProcess());
             Assert.True(guide.CheckTelescope());
-            Assert.Equal(0, guide.InitProcess());
             var sky = new Sky();
-            double worst = 0;
-            for (int frame = 0; frame < 90; frame++)
+            // Calibrated again after guiding has cut the longest correction below a second.
+            for (int run = 0; run < 2; run++)
             {
-                bool guiding = guide.CurState == AutoGuide.state.guide;
-                if (guiding)
+                guide.Calibrated = false;
+                Assert.Equal(0, guide.InitProcess());
+                double worst = 0;
+                for (int frame = 0; frame < 90; frame++)
                 {
-                    // The sky drifts, and the guider must bring the star back.
-                    sky.X += 0.3;
-                    sky.Y += 0.2;
+                    bool guiding = guide.CurState == AutoGuide.state.guide;
+                    if (guiding)
+                    {
+                        // The sky drifts, and the guider must bring the star back.
+                        sky.X += 0.3;
+                        sky.Y += 0.2;
+                    }
+                    ValvinexImage image = sky.Frame();
+                    guide.ProcessImage(ref image, null);
+                    Thread.Sleep(60);
+                    sky.Move(scope);
+                    if (frame >= 60)
+                        worst = Math.Max(worst, Math.Sqrt(Math.Pow(sky.X - guide.RefX, 2) + Math.Pow(sky.Y - guide.RefY, 2)));
                 }
-                ValvinexImage image = sky.Frame();
-                guide.ProcessImage(ref image, null);
-                Thread.Sleep(60);
-                sky.Move(scope);
-                if (frame >= 60)
-                    worst = Math.Max(worst, Math.Sqrt(Math.Pow(sky.X - guide.RefX, 2) + Math.Pow(sky.Y - guide.RefY, 2)));
+                Assert.True(guide.Calibrated);
+                Assert.Equal(AutoGuide.state.guide, guide.CurState);
+                // West moves the star left, the mirror of the frame's x, and north down it.
+                Assert.True(guide.RevUD);
+                Assert.InRange(worst, 0, 2);
             }
-            Assert.True(guide.Calibrated);
-            Assert.Equal(AutoGuide.state.guide, guide.CurState);
-            // West moves the star left, the mirror of the frame's x, and north down it.
-            Assert.True(guide.RevUD);
-            Assert.InRange(worst, 0, 2);
             guide.TheScope.DisConnect();
         }
     }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.Linq;
 using System.Runtime.InteropServices;
 using Valvinex.Imager;
 using Valvinex.Imaging;
@@ -14,6 +15,9 @@ public class CmosTests : SettingsTest
 
     [DllImport("libcmosImagerMFC.so")]
     static extern uint GetImage(out ulong buffer, out uint width, out uint height, out uint bpp);
+
+    [DllImport("libcmosImagerMFC.so")]
+    static extern void ShutdownImager();
 
     static int Driver(uint control)
     {
@@ -111,6 +115,25 @@ public class CmosTests : SettingsTest
         cmos.BeginImaging(true);
         Assert.True(frames.WaitFor(frames.Images.Count + 1));
         Assert.Equal(AImager.ErrorCode.NoError, cmos.AbortImaging());
+        cmos.ExposureTime = 0.1;
+    }
+
+    [Fact]
+    public void AFrameIsKeptWhenTheDriverFailsWhileItSettles()
+    {
+        CMos cmos = Camera();
+        var frames = new ImageCatcher(cmos);
+        // Above a second, the next frames are fetched again while the sensor settles; the
+        // driver goes away meanwhile.
+        cmos.ExposureTime = 1.1;
+        cmos.BeginImaging(false);
+        System.Threading.Thread.Sleep(300);
+        ShutdownImager();
+        Assert.True(frames.WaitFor(1));
+        ImageCatcher.WaitIdle(cmos);
+        // The frame fetched before is kept, not a black one from the failed fetch.
+        ValvinexImage frame = frames.Images[0];
+        Assert.True(Pixels.Plane(frame.ImageData, frame).Min() > 0);
         cmos.ExposureTime = 0.1;
     }
 

@@ -88,6 +88,13 @@ public class DsiImagerTests : SettingsTest
         Assert.True(frames.WaitFor(count + 1));
         Assert.Equal(AImager.ErrorCode.NoError, dsi.AbortImaging());
         Assert.Equal(AImager.ImagerStatusType.Idle, dsi.ImagerStatus);
+        // Disconnected and initialised again, it opens the camera anew.
+        dsi.disconnect();
+        Assert.Equal(AImager.ErrorCode.NoError, dsi.InitImager("0"));
+        count = frames.Images.Count;
+        dsi.BeginImaging(false);
+        Assert.True(frames.WaitFor(count + 1, 5));
+        ImageCatcher.WaitIdle(dsi);
         dsi.Dispose();
     }
 
@@ -118,6 +125,9 @@ public class DsiImagerTests : SettingsTest
     public void ColourBalanceIsTakenFromTheNextImage()
     {
         var dsi = Camera("ICX404AK");
+        // Asked for before the first frame, the balance waits for it.
+        dsi.RedGreenScl = 3;
+        dsi.ColorBalNextImage = true;
         var frames = new ImageCatcher(dsi);
         bool balanced = false;
         dsi.OnColorBalChange += () => balanced = true;

@@ -1,6 +1,8 @@
+using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using Valvinex.Imager;
 using Valvinex.Imaging;
 using Xunit;
@@ -52,5 +54,25 @@ public class FileImagerTests : SettingsTest
         Assert.Equal(new[] { "48x32", "64x42", "48x32" }, sizes);
         System.Threading.Thread.Sleep(300);
         Assert.Equal(1, frames.Ends);
+    }
+
+    [Fact]
+    public void AFrameThatTheRawListDropsGoesNoFurther()
+    {
+        string dir = TestEnv.Dir("dropped");
+        string[] files = Enumerable.Range(0, 3).Select(i => Path.Combine(dir, i + ".png")).ToArray();
+        foreach (string file in files)
+            Pixels.Star(20, 20, 2).SaveToFile(file, ValvinexImage.FileType.Png);
+        var imager = new FileImager();
+        imager.InitImager(null);
+        // The time lapse passes two frames, then waits an hour and drops the third.
+        imager.TheRawImageProcessorList = new ArrayList { new TimeLaps(TimeSpan.Zero, TimeSpan.FromHours(1), TimeSpan.Zero, new ArrayList()) };
+        imager.TheImageProcessorList = new ArrayList { new Histogram() };
+        imager.FileList = files;
+        var frames = new ImageCatcher(imager);
+        imager.BeginImaging(false);
+        Assert.True(frames.WaitForEnd());
+        Assert.Equal(2, frames.Images.Count);
+        Assert.DoesNotContain(null, frames.Images);
     }
 }

@@ -28,4 +28,23 @@ public class ImageMathTests
             Assert.Equal(green, greens[row * 8 + 7]);
         }
     }
+
+    [Fact]
+    public void NtscColourIsTheSameFromTheFirstCall()
+    {
+        // Smoothing reads only chroma already worked out in this call, so a second call on the
+        // same frame gives the same colours; and every pixel gets one.
+        var image = new ValvinexImage(16, 12, 16);
+        image.IsColor = true;
+        double[] raw = Enumerable.Range(0, 16 * 12).Select(i => 1000 + 300 * (i % 2) + 500 * (i / 16 % 2) + 10 * (i % 16) + 7.0 * (i / 16)).ToArray();
+        Marshal.Copy(raw, 0, image.ImageDataRaw, raw.Length);
+        var first = new double[raw.Length];
+        var second = new double[raw.Length];
+        image.math(ValvinexImage.mathType.ColorNTSC, 0);
+        Marshal.Copy(image.ImageDataRed, first, 0, raw.Length);
+        image.math(ValvinexImage.mathType.ColorNTSC, 0);
+        Marshal.Copy(image.ImageDataRed, second, 0, raw.Length);
+        Assert.Equal(first, second);
+        Assert.DoesNotContain(0.0, first);
+    }
 }

@@ -42,6 +42,7 @@ public class ImagerProcessorTests : SettingsTest
         Replay(files, save);
         Assert.Equal(2, save.ImageCount);
         Assert.Equal("night0001-0002", save.FileName);
+        Assert.NotNull(save.LastImage);
         // A second run takes the next free number; a folder in the name is made under ImageDir.
         save.InitProcess();
         var sub = new ContinSave("m42\\night", ValvinexImage.FileType.Fits, false);
@@ -58,6 +59,19 @@ public class ImagerProcessorTests : SettingsTest
         one.InitProcess();
         Replay(files, one);
         Assert.Single(Directory.GetFiles(images, "last*"));
+        // Without numbers, a second run saves under the same name as the first.
+        for (int run = 0; run < 2; run++)
+            Replay(files, new ContinSave("plain", ValvinexImage.FileType.Png, false, true));
+        Assert.Single(Directory.GetFiles(images, "plain*"));
+        // A frame that cannot be saved, as a folder that is not empty holds its name, is
+        // reported as status.
+        string taken = Directory.CreateDirectory(Path.Combine(images, "busyR.fts")).FullName;
+        File.WriteAllText(Path.Combine(taken, "in"), "");
+        var busy = new ContinSave("busy", ValvinexImage.FileType.Fits, true, true);
+        string status = null;
+        busy.OnStatus += s => status = s;
+        Replay(files, busy);
+        Assert.StartsWith("File save Error", status);
     }
 
     [Fact]

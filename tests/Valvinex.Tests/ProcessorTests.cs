@@ -34,6 +34,15 @@ public class ProcessorTests
         Assert.Equal((int)region.Max(), stats.MaxValue);
         Assert.Equal(region.Average(), stats.Avg, 6);
         Assert.Same(roi, stats.LastROI);
+
+        // Byte-swapped pixels are read swapped for every figure: 0x0100 and 0x0200 are 1 and 2.
+        var swapped = new ValvinexImage(4, 1, 4) { ByteSwap = true };
+        Pixels.Fill(swapped.ImageData, swapped, (x, y) => 256 * (1 + x % 2));
+        stats.ProcessImage(ref swapped, null);
+        Assert.Equal(1, stats.MinValue);
+        Assert.Equal(2, stats.MaxValue);
+        Assert.Equal(1.5, stats.Avg, 9);
+        Assert.Equal(Math.Sqrt(1.0 / 3), stats.StdDev, 9);
     }
 
     [Fact]
@@ -80,6 +89,10 @@ public class ProcessorTests
         centroid.ProcessImage(ref image, roi);
         Assert.Equal(23.6, centroid.XCentroid, 1);
         Assert.Equal(18.2, centroid.YCentroid, 1);
+        // The same frame in a region round the other star gives that star.
+        centroid.ProcessImage(ref image, new ROI(45, 30, 64, 48, 64, 48));
+        Assert.Equal(55, centroid.XCentroid, 1);
+        Assert.Equal(40, centroid.YCentroid, 1);
         // Near the edge the region keeps its size inside the frame.
         roi.MoveTo(3, 46);
         Assert.Equal(new[] { 0, 20, 28, 48 }, new[] { roi.XMin, roi.XMax, roi.YMin, roi.YMax });
@@ -152,6 +165,9 @@ public class ProcessorTests
         Assert.Equal(60, inc.decExp(80));
         Assert.Equal(3600, inc.incExp(3000));
         Assert.Equal(0.0001, inc.decExp(0.00012));
+        // A reference value above the maximum is not stepped to.
+        inc.MaxExp = 800;
+        Assert.Equal(800, inc.incExp(700));
         inc.IncVal = 1;
         Assert.Equal(4, inc.incExp(2), 9);
         Assert.Equal(1, inc.IncVal, 9);

@@ -12,7 +12,7 @@ public class StackingTests
     public void ShiftAndAddStacksOnTheTrackedStarAndDropsBlurredFrames()
     {
         var roi = new ROI(10, 10, 40, 34, 64, 48);
-        var stack = new ShftAndComb(roi) { Cent = new Centroid(), Settle = 1, Quality = 50 };
+        var stack = new ShftAndComb(roi) { Settle = 1, Quality = 50 };
         Assert.Equal(0, stack.InitProcess());
         var passed = new List<ValvinexImage>();
         // The star drifts two pixels right and one down a frame; the fourth frame is blurred.
@@ -113,5 +113,30 @@ public class StackingTests
         Assert.Equal(tracker.Targets[2].Item1, tracker.Targets[3].Item1);
         Assert.Equal(tracker.Targets[3].Item2, tracker.Targets[0].Item2);
         Assert.True(complete);
+    }
+
+    [Fact]
+    public void DrizzleWithoutARegionOrACentroidStacksFramesUnshifted()
+    {
+        var tracker = new Tracker();
+        foreach (var drizzle in new[] { new Drizzle { Roi = new ROI(10, 5, 30, 25, 64, 48), ScopeTrack = tracker }, new Drizzle { Cent = new Centroid() } })
+        {
+            drizzle.Scale = 1;
+            drizzle.MosaicScale = 1;
+            drizzle.PixFrac = 1;
+            drizzle.Quality = 0;
+            Assert.Equal(0, drizzle.InitProcess());
+            for (int i = 0; i < 2; i++)
+            {
+                ValvinexImage frame = Pixels.Star(20, 15, 1.5);
+                frame.theStats.camera = "DSI-Cam";
+                drizzle.ProcessImage(ref frame, null);
+            }
+            Assert.Equal(2, drizzle.ImageCount);
+            double[] plane = Pixels.Plane(drizzle.LastImage.ImageData, drizzle.LastImage);
+            Assert.Equal(15 * 64 + 20, Array.IndexOf(plane, plane.Max()));
+        }
+        // Tracking, but with no star to track, it steers nowhere.
+        Assert.Empty(tracker.Targets);
     }
 }

@@ -629,8 +629,7 @@ namespace Valvinex.Imager
 		/// </summary>
 		protected void SendOnNewImage(object obj, ImageEventArgs args)
 		{
-			if (OnNewImage != null)
-				OnNewImage(obj, args);
+			OnNewImage?.Invoke(obj, args);
 		}
 
 		/// <summary>
@@ -638,8 +637,7 @@ namespace Valvinex.Imager
 		/// </summary>
 		protected void SendOnStatus(string stat)
 		{
-			if (OnStatus != null)
-				OnStatus(stat);
+			OnStatus?.Invoke(stat);
 		}
 
 

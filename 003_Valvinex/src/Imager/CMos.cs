@@ -302,10 +302,10 @@ namespace Valvinex.Imager
 
                 if (imagerStatus != ImagerStatusType.NoImager)
                 {
-                    CallGetImagerControl(ref success, (uint)Control.Gain, out val, out auto);
                     // Inverse of the setter mapping; this divides by zero if the driver reported
-                    // min == max for gain.
-                    gain = (val - gainOs) / gainFac;
+                    // min == max for gain. A refused read keeps the cached gain.
+                    if (CallGetImagerControl(ref success, (uint)Control.Gain, out val, out auto) && success)
+                        gain = (val - gainOs) / gainFac;
                 }
                 return gain;
             }
@@ -336,10 +336,10 @@ namespace Valvinex.Imager
 
                 if (imagerStatus != ImagerStatusType.NoImager)
                 {
-                    CallGetImagerControl(ref success, (uint)Control.Offset, out val, out auto);
                     // Inverse of the setter mapping; this divides by zero if the driver reported
-                    // min == max for offset.
-                    offset = (val - offsetOs) / offsetFac;
+                    // min == max for offset. A refused read keeps the cached offset.
+                    if (CallGetImagerControl(ref success, (uint)Control.Offset, out val, out auto) && success)
+                        offset = (val - offsetOs) / offsetFac;
                 }
                 return offset;
             }
@@ -462,7 +462,9 @@ namespace Valvinex.Imager
                             if (abort) break;
                             tries++;
                             System.Threading.Thread.Sleep(100);
-                            CallGetImage(out ptr, out width, out height, out bpp);
+                            // A failed refetch keeps the frame already held.
+                            if (!CallGetImage(out ptr, out width, out height, out bpp))
+                                break;
                             currentImage[cI].Format32ImageData = (IntPtr)ptr;
                             // Only a frame that differs from the previous one counts toward the
                             // skip countdown.
@@ -483,8 +485,9 @@ namespace Valvinex.Imager
                         if (TheRawImageProcessorList != null && !abort)
                             lock (this)
                             {
-                                // A processor may replace mi or set it to null; null stops the
-                                // rest of the chain.
+                                // A processor may replace mi or set it to null; null drops the
+                                // frame, so the rest of the chain, dark subtraction, the main
+                                // chain and the event are skipped.
                                 foreach (IImageProcessable ip in TheRawImageProcessorList)
                                 {
                                     ip.ProcessImage(ref mi, null);
@@ -497,7 +500,7 @@ namespace Valvinex.Imager
                         if (Mono) currentImage[cI].IsColor = false;
 
                         // image correction first
-                        if (darkSubEnabled)
+                        if (darkSubEnabled && mi != null)
                         {
                             darkSub.ImagerName = Name;
                             // When no dark frame is found, dark subtraction turns itself off so it
@@ -508,7 +511,7 @@ namespace Valvinex.Imager
                         }
 
                         // Image manipulation
-                        if (TheImageProcessorList != null && !abort)
+                        if (mi != null && TheImageProcessorList != null && !abort)
                             lock (this)
                             {
                                 foreach (IImageProcessable ip in TheImageProcessorList)
@@ -519,8 +522,8 @@ namespace Valvinex.Imager
                                 }
                             }
 
-                        // After a null from a processor, mi is still passed to the event.
-                        if (!abort)
+                        // A frame that a processor dropped is not passed to the event.
+                        if (!abort && mi != null)
                         {
                             ImageEventArgs eArgs = new ImageEventArgs(mi);
                             SendOnNewImage(this, eArgs);

@@ -226,14 +226,14 @@ namespace Valvinex.Imager
 			get { return colorBalNextImage; }
 			set 
 			{
-				// While capturing, the balance is done on the next frame. When idle, the image
-				// already held is rebalanced and sent at once.
-				if (myThread.IsAlive)
+				// While capturing, or before the first frame, the balance is done on the next
+				// frame. When idle, the image already held is rebalanced and sent at once.
+				if (strchImg == null || myThread.IsAlive)
 				{
 					colorBalNextImage = value;
 					colorBalNextImageCnt = 2;
 				}
-				else
+				else if (value)
 				{
 					strchImg.ColorBalNextImage = true;
 					strchImg.IsColor = true;
@@ -250,7 +250,7 @@ namespace Valvinex.Imager
 			set
 			{
 				redGreenScl = value;
-				if (isColor && !myThread.IsAlive)
+				if (isColor && strchImg != null && !myThread.IsAlive)
 					colorAndSendImage();
 			}
 		}
@@ -260,7 +260,7 @@ namespace Valvinex.Imager
 			set
 			{
 				blueGreenScl = value;
-				if (isColor && !myThread.IsAlive)
+				if (isColor && strchImg != null && !myThread.IsAlive)
 					colorAndSendImage();
 			}
 		}
@@ -378,7 +378,8 @@ namespace Valvinex.Imager
 			try
 			{
 
-				if(dsi == null)
+				// A device closed by disconnect is opened anew.
+				if(dsi == null || !dsi.DeviceReady)
 				{
 					string [] deviceNames = Dsi.Util.GetDeviceNames();
 					if (deviceNames.Length == 0)

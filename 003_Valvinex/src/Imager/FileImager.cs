@@ -105,7 +105,8 @@ namespace Valvinex.Imager
 				}
 				theImage = currentImage;
 				// The raw chain runs before the main chain, and each processor may replace the
-				// image through ref. Setting it to null ends that chain.
+				// image through ref. Setting it to null drops the frame: the rest of the chains and
+				// the event are skipped.
 				if(TheRawImageProcessorList != null && !abort)
 				{
 					// Locking on this imager serializes the chain with any other code that locks
@@ -120,7 +121,7 @@ namespace Valvinex.Imager
 						}
 					}
 				}
-				if(TheImageProcessorList != null && !abort)
+				if(theImage != null && TheImageProcessorList != null && !abort)
 				{
 					lock(this)
 					{
@@ -133,7 +134,7 @@ namespace Valvinex.Imager
 					}
 				}
 				// Abort is checked again here so an aborted image is not delivered.
-				if (!abort)
+				if (!abort && theImage != null)
 				{
 					ImageEventArgs args;
 					args = new ImageEventArgs(theImage);

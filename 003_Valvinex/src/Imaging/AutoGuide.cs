@@ -348,8 +348,7 @@ namespace Valvinex.Imaging
 						{
 							// When the pulse would exceed MaxCorTime, the shift is reduced to
 							// match, so mag stays consistent with the pulse actually sent.
-							// MaxCorTime / 1000 is integer division, so 5000 gives 5.
-							calShift = (MaxCorTime / 1000) / secPerPix;
+							calShift = (MaxCorTime / 1000.0) / secPerPix;
 							milSec = MaxCorTime;
 						}
 						refX/=avgCnt;
@@ -651,7 +650,7 @@ namespace Valvinex.Imaging
 				{
 					// The first three characters of the version string are parsed as a number, so
 					// 1.7 or above passes. A parse error or a short string counts as unsupported.
-					if(Double.Parse(theScope.VerStr.Substring(0,3)) < 1.7)
+					if(Double.Parse(theScope.VerStr.Substring(0,3), System.Globalization.CultureInfo.InvariantCulture) < 1.7)
 					{
 						if(!userSettings.RemoteOn)
 						{

@@ -110,9 +110,9 @@ namespace Valvinex.Imaging
             // is this a recalc of the same image?
             int myChkSum = image.CheckSum();
             
-            // If an image has the same checksum as the previous one, the earlier centroid,
-            // threshold and quality are kept without recomputing.
-            if (myChkSum == lastCheckSum)
+            // If an image has the same checksum as the previous one and the same ROI, the earlier
+            // centroid, threshold and quality are kept without recomputing.
+            if (myChkSum == lastCheckSum && roi == lastROI)
                 return;
             lastCheckSum = myChkSum;
 

@@ -76,8 +76,8 @@ namespace Valvinex.Imaging
             FileType = ft;
             OverWrite = ow;
             userSettings = new UserSettings();
-            InitProcess();
             noNumber = noNum;
+            InitProcess();
         }
 
         //Initialize Procecss
@@ -180,15 +180,17 @@ namespace Valvinex.Imaging
                 if (err != 0)
                 {
                     // With remote mode off, a save error shows a message box and lastImage is left
-                    // unchanged; it is only set on a failed save in remote mode.
+                    // unchanged; in remote mode the error goes out as status.
                     if (!userSettings.RemoteOn)
                     {
                         MessageBox.Show("File save Error Status=" + err);
                         return;
                     }
-                    lastImage = image;
+                    if (OnStatusUpdate != null)
+                        OnStatusUpdate("File save Error Status=" + err);
 
                 }
+                lastImage = image;
 
             }
         }

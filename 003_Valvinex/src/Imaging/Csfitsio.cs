@@ -386,6 +386,7 @@ namespace Valvinex.Imaging
                 int lbitpix;
                 int ldim;
                 ffgipr(fitsPtr, MAXDIM, &lbitpix, &ldim, naxis, &fits_status);
+                fitsStat = fits_status;
                 width = (int)*naxis;
                 height = (int)*(naxis + 1);
                 planes = (int)*(naxis + 2);

@@ -476,7 +476,7 @@ namespace Valvinex.Imaging
 					combineImage.LoStretch = image.LoStretch;
 					combineImage.Gamma = image.Gamma;
 				}
-				if (this.roi != null )
+				if (this.roi != null && centroid != null)
 				{
 					centroid.ProcessImage(ref image, this.roi);
 					refX = centroid.XCentroid;
@@ -541,8 +541,9 @@ namespace Valvinex.Imaging
 			}
 
 			// When the telescope is within targetLimit of its current target, the next corner is
-			// sent; after the last corner, every later frame raises the completion event.
-			if (scopeControl)
+			// sent; after the last corner, every later frame raises the completion event. Without a
+			// tracking star there are no corners to steer to.
+			if (scopeControl && targets != null)
 			{
 				if (scopeTrack.TargetDistance < targetLimit)
 				{
@@ -756,8 +757,9 @@ namespace Valvinex.Imaging
 			totalImages++;
 			// The offset is the reference position minus the current centroid, so adding it moves
 			// the frame back onto the first frame's star; the angle uses the line from the first
-			// to the second tracked star.
-			if (roi != null || centroid != null)
+			// to the second tracked star. Both a region and a centroid are needed to track; without
+			// them the frame is not shifted.
+			if (roi != null && centroid != null)
 			{
 				// Each frame's own stars are found, as ShftAndComb does.
 				if (roi != null)

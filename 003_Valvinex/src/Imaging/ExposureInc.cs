@@ -61,7 +61,8 @@ namespace Valvinex.Imaging
             if (exp > maxExp)
                 exp = maxExp;
 
-            exp = fixVal(exp);
+            // A reference value above the maximum is not snapped onto.
+            exp = Math.Min(fixVal(exp), maxExp);
 
             return exp;
         }

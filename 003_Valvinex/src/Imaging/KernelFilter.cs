@@ -130,7 +130,6 @@ namespace Valvinex.Imaging
                 {
                     // do stuff just once
                     iCopy = new ValvinexImage(image.Width, image.Height, image.Pitch);
-                    iCopy.MaxIntensity = image.MaxIntensity;
                     // Offsets are listed in the same row-by-row order as the kernel; weightedSum
                     // pairs them by index.
                     adjPix = new int[9] {
@@ -140,6 +139,7 @@ namespace Valvinex.Imaging
 				    };
                 }
                 iCopy.IsColor = image.IsColor;
+                iCopy.MaxIntensity = image.MaxIntensity;
                 iCopy.theStats = image.theStats;
                 iCopy.HiStretch = image.HiStretch;
                 iCopy.LoStretch = image.LoStretch;

@@ -71,6 +71,11 @@ namespace Valvinex.Imaging
 								{
 								components.Dispose();
 								}
+						// The picture read from file holds that file open until disposed.
+						if (lightPictureBox.Image != null)
+								{
+								lightPictureBox.Image.Dispose();
+								}
 						}
 				base.Dispose( disposing );
 				}

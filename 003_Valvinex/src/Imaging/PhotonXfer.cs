@@ -229,8 +229,8 @@ namespace Valvinex.Imaging
                 //get images, skip first as the scope get him ready for changes to exposure etc
                 case states.ExposureSettle:
                     // The first frame after a change of exposure is discarded and only moves the
-                    // state on.
-                    currState = states.FindOffset;
+                    // state on: to the offset search at the start, to the next pair afterwards.
+                    currState = expNum == 0 ? states.FindOffset : states.GetFlats;
                     //No images on settle
                     break;
                 case states.FindOffset:
@@ -333,7 +333,7 @@ namespace Valvinex.Imaging
                         // flats of a pair share one exposure.
                         currExp += expInc;
                         Imager.ExposureTime = currExp;
-                        currState = states.GetFlats;
+                        currState = states.ExposureSettle;
                         if (OnStatusUpdate != null)
                             OnStatusUpdate(String.Format("Flat{0} @{1} Sec", flatNum + 1,
                                 currExp.ToString("F3")));

@@ -193,6 +193,10 @@ namespace Valvinex.Imaging
                 if (combineImage == null
                     || combineImage.Width != image.Width || combineImage.Height != image.Height)
                 {
+                    // The running sum is this object's own; the display image may still be held
+                    // by the caller and is left to the collector.
+                    if (combineImage != null)
+                        combineImage.Dispose();
                     combineImage = new ValvinexImage(image.Width, image.Height, image.Width);
                     combineImage.HiStretch = image.HiStretch;
                     combineImage.LoStretch = image.LoStretch;
@@ -206,8 +210,9 @@ namespace Valvinex.Imaging
                 //if we are tracking find the real centroid
                 if (roi != null)
                 {
-                    // Requires Cent to have been set when a roi is given, since centroid is only
-                    // created lazily in calculateShift.
+                    // Without Cent a centroid is made here, as calculateShift does.
+                    if (centroid == null)
+                        centroid = new Centroid { Inverse = darkSpot };
                     centroid.ProcessImage(ref image, roi);
                     refX = centroid.XCentroid;
                     refY = centroid.YCentroid;
@@ -292,7 +297,7 @@ namespace Valvinex.Imaging
             if (roi != null || centroid != null)
             {
                 if (centroid == null)
-                    centroid = new Centroid();
+                    centroid = new Centroid { Inverse = darkSpot };
 
                 if (roi != null)
                     centroid.ProcessImage(ref image, roi);

@@ -152,7 +152,12 @@ namespace Valvinex.Imaging
 										{
 										if(roi == null || roi.IsWithin(i,j))
 												{
-												val = ptr[i+p];
+												// A swapped image has its two bytes exchanged in
+												// both passes.
+												if(image.ByteSwap)
+														val = (((int)ptr[i+p] & 0xff) << 8) | (((int)ptr[i+p] & 0xff00)>>8);
+												else
+														val = ptr[i+p];
 
 												if(val > maxValue)
 														{

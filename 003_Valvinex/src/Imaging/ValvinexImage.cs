@@ -284,7 +284,10 @@ namespace Valvinex.Imaging
             set {
                 // A buffer passed in here is owned by this image from then on. FreeImage releases
                 // it with FreeHGlobal, so it must come from Marshal.AllocHGlobal and hold
-                // height*pitch doubles. Display scaling is set for 16-bit data.
+                // height*pitch doubles; the buffer it replaces is released here. Display scaling
+                // is set for 16-bit data.
+                if (imageData != IntPtr.Zero && imageData != value)
+                    System.Runtime.InteropServices.Marshal.FreeHGlobal(imageData);
                 imageData = value;
                 MaxIntensity = 65535;
             }
@@ -1276,6 +1279,8 @@ namespace Valvinex.Imaging
 
             if ((theBitmap == null) || (theBitmap.Width != width) || (theBitmap.Height != height))
             {
+                if (theBitmap != null)
+                    theBitmap.Dispose();
                 theBitmap = new Bitmap(width, height, System.Drawing.Imaging.PixelFormat.Format24bppRgb);
             }
             BitmapData bitmapData;
@@ -1702,6 +1707,7 @@ namespace Valvinex.Imaging
 
             if(fits.Stat != 0)
             {
+                fits.CallFitsCloseFile();
                 isValid = false;
                 mErrorMessage = "Invalid FITS Header Parameters";
                 width = pitch = height = 0;
@@ -2840,13 +2846,13 @@ namespace Valvinex.Imaging
                             VP[pos] = V;
                             UP[pos] = U;
 
-                            // Inside the frame the output goes to the pixel one row up, whose 3x3
-                            // chroma neighbourhood is complete once this row is stored. Its U and
-                            // V are box-smoothed with softKernFilt. Row 0 and the border columns
-                            // keep their own unsmoothed chroma.
+                            // Inside the frame the output goes to the pixel one row up and one
+                            // column left, whose 3x3 chroma neighbourhood is complete once this
+                            // pixel is stored. Its U and V are box-smoothed with softKernFilt. Row
+                            // 0 and the border columns keep their own unsmoothed chroma.
                             if (j > 1 && j < (height-1) && i > 1 && i < (width-1))
                             {
-                                pos = pos - width;
+                                pos = pos - width - 1;
                                 y = imageDataP[pos];
                                 U = weightedSum(UP + pos, softKernFilt);
                                 V = weightedSum(VP + pos, softKernFilt);
@@ -2868,9 +2874,9 @@ namespace Valvinex.Imaging
                                 imageDataPGreen[pos] = (y - 0.395 * U - 0.581 * V);
                                 imageDataPBlue[pos] = ((y + 2.032 * U)) / blueGreenScl;
                            }
-                            // The condition above excludes the last row, so here the pixel one row
-                            // up and one column left is redone with smoothed chroma.
-                            if (j == height - 1)
+                            // The condition above excludes the last row and column, so there the
+                            // pixel one row up and one column left is redone with smoothed chroma.
+                            if (j == height - 1 || (i == width - 1 && j > 1))
                             {
                                 pos = i + row;
                                 pos = pos - width -1;
