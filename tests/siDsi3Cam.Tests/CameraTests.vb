@@ -58,7 +58,9 @@ Public Class CameraTests
             Take(cam, seconds)
             ' At gain 1, half an ADU an electron: bias 2000 at offset 0, sky of 4000 electrons a
             ' second, and the brightest star, 400000 a second, 0.4 pixel off (152, 146) each way.
-            Assert.Equal(2000 + 2000 * seconds, cam.Pixel(5, 5), 30.0)
+            ' The sky is taken as the mean of 10 x 10 pixels, above the noise of any one of them.
+            Dim sky As Double = Enumerable.Range(0, 100).Average(Function(i) cam.Pixel(i Mod 10, i \ 10))
+            Assert.Equal(2000 + 2000 * seconds, sky, 30.0)
             Assert.Equal(2000 + (400000 * Math.Exp(-0.32 / 4.5) + 4000) * seconds * 0.5, cam.Pixel(152, 146), 800.0)
             ' The bitmap shows the same frame on a 0..65535 stretch.
             Dim shown As Drawing.Bitmap = cam.GetBitmap()
