@@ -762,12 +762,9 @@ namespace Valvinex.Imaging
 			if (roi != null && centroid != null)
 			{
 				// Each frame's own stars are found, as ShftAndComb does.
-				if (roi != null)
-				{
-					centroid.ProcessImage(ref image, roi);
-					if (centroid2 != null)
-						centroid2.ProcessImage(ref image, roi2);
-				}
+				centroid.ProcessImage(ref image, roi);
+				if (centroid2 != null)
+					centroid2.ProcessImage(ref image, roi2);
 				x = refX-centroid.XCentroid;
 				y = refY-centroid.YCentroid;
 				if (centroid2 != null)
