@@ -146,12 +146,16 @@ public class AutostarTests
                 send("OK");
                 while (!received.ToString().EndsWith(":GVP#"))
                     received.Append((char)s.ReadByte());
-                // "Yes#" in two parts, the reply right behind the second; later commands get no answer.
+                // "Yes#" in two parts, the reply right behind the second.
                 send("Ye");
                 Thread.Sleep(250);
                 send("s#LX2001#");
                 while (!received.ToString().EndsWith(":LK0#"))
                     received.Append((char)s.ReadByte());
+                // The tail of an earlier reply comes before the next "Yes#"; later commands get no answer.
+                while (!received.ToString().EndsWith(":Mn#:LK0#"))
+                    received.Append((char)s.ReadByte());
+                send("0#Yes#");
                 Thread.Sleep(6000);
             }
         }) { IsBackground = true }.Start();
@@ -161,10 +165,13 @@ public class AutostarTests
         var ask = Task.Run(() => { int len = 9; client.SendString(":GVP#", out product, ref len, 1000); });
         Assert.True(ask.Wait(5000));
         Assert.Equal("LX2001#", product);
+        var move = Task.Run(() => { int len = 0; return client.SendString(":Mn#", out string none, ref len, 100); });
+        Assert.True(move.Wait(5000));
+        Assert.Equal(Result.OK, move.Result);
         var halt = Task.Run(() => { int len = 0; return client.SendString(":Q#", out string none, ref len, 100); });
         Assert.True(halt.Wait(6000));
         Assert.Equal(Result.Timeout, halt.Result);
-        Assert.Equal(":LK1#:GVP#:LK0#", received.ToString());
+        Assert.Equal(":LK1#:GVP#:LK0#:LK1#:Mn#:LK0#", received.ToString());
         client.DisConnect();
         listener.Stop();
     }

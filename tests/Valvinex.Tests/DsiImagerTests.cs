@@ -95,6 +95,22 @@ public class DsiImagerTests : SettingsTest
         dsi.BeginImaging(false);
         Assert.True(frames.WaitFor(count + 1, 5));
         ImageCatcher.WaitIdle(dsi);
+
+        // A time lapse in either list passes two frames, then waits an hour: the frames it drops
+        // go no further.
+        foreach (bool raw in new[] { true, false })
+        {
+            var lapse = new ArrayList { new TimeLaps(TimeSpan.Zero, TimeSpan.FromHours(1), TimeSpan.Zero, new ArrayList()) };
+            dsi.TheRawImageProcessorList = raw ? lapse : null;
+            dsi.TheImageProcessorList = raw ? null : lapse;
+            count = frames.Images.Count;
+            dsi.BeginImaging(true);
+            Assert.True(frames.WaitFor(count + 2));
+            System.Threading.Thread.Sleep(1000);
+            dsi.StopImaging();
+            ImageCatcher.WaitIdle(dsi);
+            Assert.Equal(count + 2, frames.Images.Count);
+        }
         dsi.Dispose();
     }
 

@@ -118,6 +118,12 @@ public class ImageFilesTests : SettingsTest
         Assert.Equal(1, loaded.doubleFor("SNAPSHOT"));
         Assert.Equal("", loaded.cardFor("NOSUCHKEY"));
         Assert.Contains("OBJECT  = 'M42", loaded.header());
+        // A bitmap opened into the same image has no header.
+        string png = Path.ChangeExtension(file, ".png");
+        Assert.Equal(0, image.SaveToFile(png, ValvinexImage.FileType.Png));
+        Assert.True(loaded.Open(png));
+        Assert.Equal("", loaded.objectName());
+        Assert.Equal("", loaded.centerDeclination());
     }
 
     [Fact]

@@ -89,10 +89,15 @@ public class ProcessorTests
         centroid.ProcessImage(ref image, roi);
         Assert.Equal(23.6, centroid.XCentroid, 1);
         Assert.Equal(18.2, centroid.YCentroid, 1);
-        // The same frame in a region round the other star gives that star.
-        centroid.ProcessImage(ref image, new ROI(45, 30, 64, 48, 64, 48));
+        // The same frame in the same region moved round the other star gives that star.
+        roi.MoveTo(55, 40);
+        centroid.ProcessImage(ref image, roi);
         Assert.Equal(55, centroid.XCentroid, 1);
         Assert.Equal(40, centroid.YCentroid, 1);
+        // The same frame in a new region round the first star gives that star again.
+        centroid.ProcessImage(ref image, new ROI(14, 8, 34, 28, 64, 48));
+        Assert.Equal(23.6, centroid.XCentroid, 1);
+        Assert.Equal(18.2, centroid.YCentroid, 1);
         // Near the edge the region keeps its size inside the frame.
         roi.MoveTo(3, 46);
         Assert.Equal(new[] { 0, 20, 28, 48 }, new[] { roi.XMin, roi.XMax, roi.YMin, roi.YMax });

@@ -997,6 +997,13 @@ namespace Valvinex.Imager
 							}
 						}
 					}
+					// A raw processor that set the image to null dropped the frame: the main chain
+					// and the event are skipped.
+					if (theImage == null)
+					{
+						checkBinning();
+						continue;
+					}
 					// From here on the stretched image lives in the currentImage buffer. Its
 					// mosaic is marked "NONE" because the colour processing has already been
 					// applied to it.
@@ -1034,7 +1041,7 @@ namespace Valvinex.Imager
 							}
 						}
 					}
-					if (!abort)
+					if (!abort && theImage != null)
 					{
 						ImageEventArgs e = new ImageEventArgs(theImage);
 						SendOnNewImage(this, e);

@@ -15,6 +15,7 @@ namespace Valvinex.Imaging
 
         private ValvinexImage lastImage = null;
         private ROI lastROI = null;
+        private string lastBounds = null;
 
         private int maxMonoTableValue = 0;
         private int minMonoTableValue = 0;
@@ -110,11 +111,14 @@ namespace Valvinex.Imaging
             // is this a recalc of the same image?
             int myChkSum = image.CheckSum();
             
-            // If an image has the same checksum as the previous one and the same ROI, the earlier
-            // centroid, threshold and quality are kept without recomputing.
-            if (myChkSum == lastCheckSum && roi == lastROI)
+            // If an image has the same checksum as the previous one and the same ROI at the same
+            // bounds, the earlier centroid, threshold and quality are kept without recomputing.
+            // Callers move their ROI in place, so its bounds are compared as well.
+            string bounds = roi == null ? null : roi.ToString();
+            if (myChkSum == lastCheckSum && roi == lastROI && bounds == lastBounds)
                 return;
             lastCheckSum = myChkSum;
+            lastBounds = bounds;
 
             // save  state 
             lastImage = image;

@@ -718,6 +718,7 @@ namespace Valvinex.Imaging
                     theBitmap = new Bitmap(bmp);
                     ConvFromBitmap();
                     theStats = new IStats();
+                    mHeaderCards = null;
 
                     isValid = true;
                     bmp.Dispose();
@@ -3238,7 +3239,9 @@ namespace Valvinex.Imaging
             int i;
             // Takes the first card that contains the keyword anywhere, not only in the keyword
             // field, so a card whose text merely mentions it can match first. Returns "" when no
-            // card matches.
+            // card matches, or when the image has no FITS header.
+            if (mHeaderCards == null)
+                return ret;
             for (i = 0; i < mHeaderCards.Length && mHeaderCards[i].IndexOf(keyWord) < 0; i++) ;
             if (i < mHeaderCards.Length)
             {

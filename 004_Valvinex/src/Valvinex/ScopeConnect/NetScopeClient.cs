@@ -116,9 +116,9 @@ namespace Valvinex.ScopeConnect
                 Byte[] byteCmd = Encoding.ASCII.GetBytes(fullCmd);
                 // Resends the whole packet until the server answers "Yes#" within lockTimeout. A
                 // timeout returns "Error", which also triggers a resend. The rest of an answer that
-                // began is awaited for up to connectTimeout, and bytes after "Yes#" are the start of
-                // the reply. Without an answer for connectTimeout, resp is "Error" and Timeout is
-                // returned.
+                // began is awaited for up to connectTimeout. Bytes before "Yes#" are the tail of an
+                // earlier reply and are dropped; bytes after it are the start of the reply. Without
+                // an answer for connectTimeout, resp is "Error" and Timeout is returned.
                 string ack;
                 int waited = 0;
                 do
@@ -143,6 +143,7 @@ namespace Valvinex.ScopeConnect
                     ack = Rec(4, lockTimeout);
                     while (ack.Length < 4 && "Yes#".StartsWith(ack))
                         ack += Rec(4 - ack.Length, connectTimeout);
+                    ack = ack.Substring(Math.Max(0, ack.IndexOf("Yes#")));
                 }while (!ack.StartsWith("Yes#"));
  
                 if(recCnt != 0)
