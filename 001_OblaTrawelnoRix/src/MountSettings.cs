@@ -213,7 +213,7 @@ namespace OblaTra.welnoRix
                     dbCmd.CommandText = sbQuery.ToString();
                     // A zero row count means no row had that key, so the row is written by the
                     // insert below.
-                    if (Convert.ToInt32(dbCmd.ExecuteNonQuery()) == 0)
+                    if (dbCmd.ExecuteNonQuery() == 0)
                         isNew = true;
                     else
                         return true;
@@ -243,7 +243,7 @@ namespace OblaTra.welnoRix
                     sbQuery.Append(")");
 
                     dbCmd.CommandText = sbQuery.ToString();
-                    if (Convert.ToInt32(dbCmd.ExecuteNonQuery()) > 0)
+                    if (dbCmd.ExecuteNonQuery() > 0)
                         return true;
                 }
             }
@@ -271,8 +271,7 @@ namespace OblaTra.welnoRix
                         {
                             while (reader.Read())
                             {
-                                string nm = Convert.ToString(reader[0]);
-                                existTables.Add(nm);
+                                existTables.Add(Convert.ToString(reader[0]));
                             }
                         }
                     }
@@ -374,7 +373,7 @@ namespace OblaTra.welnoRix
             {
                 if (this._DbConnection != null)
                 {
-                    SQLiteCommand dbCmd = (SQLiteCommand)this._DbConnection.CreateCommand();
+                    SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "BEGIN TRANSACTION";
                     // The provider answers -1 for BEGIN, which this method keeps for failure.
                     dbCmd.ExecuteNonQuery();
@@ -401,7 +400,7 @@ namespace OblaTra.welnoRix
             {
                 if (this._DbConnection != null)
                 {
-                    SQLiteCommand dbCmd = (SQLiteCommand)this._DbConnection.CreateCommand();
+                    SQLiteCommand dbCmd = this._DbConnection.CreateCommand();
                     dbCmd.CommandText = "COMMIT TRANSACTION";
                     dbCmd.ExecuteNonQuery();
                 }
@@ -524,7 +523,7 @@ namespace OblaTra.welnoRix
                         dbCmd.Parameters.AddWithValue("@index", apcc.ApccIndex);
                         dbCmd.Parameters.AddWithValue("@value", value);
 
-                        newIndex = Convert.ToInt32(dbCmd.ExecuteNonQuery());
+                        newIndex = dbCmd.ExecuteNonQuery();
                     }
                     else
                     {

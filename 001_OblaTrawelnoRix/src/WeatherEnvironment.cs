@@ -422,7 +422,7 @@ namespace OblaTra.welnoRix
                        // removing that row is what lets indexes restart.
                        cmd.CommandText = "delete from sqlite_sequence where name='Readouts';";
 
-                       int ret = cmd.ExecuteNonQuery();
+                       cmd.ExecuteNonQuery();
 
                        return true;
                    }                  
@@ -503,17 +503,17 @@ namespace OblaTra.welnoRix
                     // A timestamp is at or after t when its day is later, or it is the same day
                     // and its time is not earlier. Both columns are needed because HourMinSec
                     // alone restarts each day.
-                    string extra = "SELECT * FROM Readouts WHERE ((YearMonthDay > @YMD) OR (YearMonthDay = @YMD AND HourMinSec >= @HMS)) ";
+                    string sql = "SELECT * FROM Readouts WHERE ((YearMonthDay > @YMD) OR (YearMonthDay = @YMD AND HourMinSec >= @HMS)) ";
                     // A negative device number means all devices, so the device filter is left
                     // out.
                     if (nDevice >= 0)
                     {
-                        extra += " AND DeviceIndex=@Device ";
+                        sql += " AND DeviceIndex=@Device ";
                     }
 
-                    extra += " Order By ReadoutIndex;";
+                    sql += " Order By ReadoutIndex;";
 
-                    cmd.CommandText = extra;
+                    cmd.CommandText = sql;
 
                     if (nDevice >= 0)
                     {
@@ -558,19 +558,19 @@ namespace OblaTra.welnoRix
                     int hms = HMS(dt);
                     SQLiteCommand cmd = _DbConnection.CreateCommand();
 
-                    string extra = "DELETE FROM Readouts ";
+                    string sql = "DELETE FROM Readouts ";
                     if (nDevice >= 0)
                     {
                         // This is the mirror of the GetReadoutsAfterDate test with strict
                         // less-than, so a reading exactly at dt is kept here and returned there.
-                        extra += "where DeviceIndex=@ID and ((YearMonthDay < @YMD) OR (YearMonthDay = @YMD AND HourMinSec < @HMS)); ";
+                        sql += "where DeviceIndex=@ID and ((YearMonthDay < @YMD) OR (YearMonthDay = @YMD AND HourMinSec < @HMS)); ";
                     }
                     else
                     {
-                         extra += "where ((YearMonthDay < @YMD) OR (YearMonthDay = @YMD AND HourMinSec < @HMS)); ";
+                         sql += "where ((YearMonthDay < @YMD) OR (YearMonthDay = @YMD AND HourMinSec < @HMS)); ";
                     }
 
-                    cmd.CommandText = extra;
+                    cmd.CommandText = sql;
 
                     // @ID is bound even when the statement doesn't use it; SQLite ignores
                     // parameters that the text doesn't name.
@@ -608,23 +608,23 @@ namespace OblaTra.welnoRix
                 {
                     using SQLiteCommand cmd = _DbConnection.CreateCommand();
 
-                    string extra = "SELECT * FROM Readouts ";
+                    string sql = "SELECT * FROM Readouts ";
                     if (nDevice >= 0)
                     {
-                        extra += "where DeviceIndex=@Device ";
+                        sql += "where DeviceIndex=@Device ";
                         if (sSQLExtra.Trim() != "")
-                            extra += "AND " + sSQLExtra;
+                            sql += "AND " + sSQLExtra;
                     }
                     else
                     {
                         if (sSQLExtra.Trim() != "")
-                            extra += "WHERE " + sSQLExtra;
+                            sql += "WHERE " + sSQLExtra;
                     }
 
                     // Rows come back in insertion order because ReadoutIndex is autoincremented.
-                    extra += " Order By ReadoutIndex;"; 
+                    sql += " Order By ReadoutIndex;"; 
 
-                    cmd.CommandText = extra;
+                    cmd.CommandText = sql;
 
                     if (nDevice >= 0)
                     {
@@ -703,13 +703,13 @@ namespace OblaTra.welnoRix
                 {
                     SQLiteCommand cmd = _DbConnection.CreateCommand();
 
-                    string extra = "DELETE FROM Readouts where DeviceIndex=@ID" ;
+                    string sql = "DELETE FROM Readouts where DeviceIndex=@ID" ;
                     if (sSQLExtraWhere.Trim() != "")
                     {
-                        extra += " AND " + sSQLExtraWhere;
+                        sql += " AND " + sSQLExtraWhere;
                     }
                    
-                    cmd.CommandText = extra + ";";
+                    cmd.CommandText = sql + ";";
 
                     cmd.Parameters.AddWithValue("@ID", deviceIndex);
                     ret = cmd.ExecuteNonQuery();
