@@ -280,8 +280,7 @@ Public Class Camera
             Try
                 ' Layout is row-major with m_nPixelsWidth from Connect, so with width 100, pixel
                 ' (3,2) is index 203. An out-of-range read is logged and returns 0.
-                Dim nPixel As Integer = m_imgBuffer(nY * m_nPixelsWidth + nX)
-                Return nPixel
+                Return m_imgBuffer(nY * m_nPixelsWidth + nX)
             Catch ex As Exception
                 Console.WriteLine("Valvinex Error Reading Camera.Pixel({0},{1}): {2}", nX, nY, ex.Message)
             End Try
@@ -522,7 +521,6 @@ Public Class Camera
         Dim ccdWidth As Integer
         Dim nCcdWidth As Integer
         Dim nCcdHeight As Integer
-        Dim dHoriz As Integer
         Dim k As Integer
         Dim jj As Integer
         Dim jk As Integer
@@ -578,13 +576,12 @@ Public Class Camera
 
         Catch ex As Exception
             m_CurrentImage = Nothing
-            Console.WriteLine("DSI GetImage Failed: " & ex.Message & "" & ControlChars.NewLine & "" & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ""))
+            Console.WriteLine("DSI GetImage Failed: " & ex.Message & ControlChars.NewLine & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, ""))
         End Try
 
         If starteven > 0 Then
             'Exposure time was over 100 ms (1 sec so far) use these arrays
             Try
-                dHoriz = ccdHeight * ccdWidth
 
                 ' VB array sizes are upper bounds, so each buffer holds one element more than the
                 ' expression. The extra startVertical + 1 rows leave room for the row offset
@@ -641,7 +638,6 @@ Public Class Camera
             End Try
         Else ' exposure < .1
             Try
-                dHoriz = ccdHeight * ccdWidth
                 ' Doubling startVertical only enlarges the buffers below. nCnt halves it back, so
                 ' reading starts at the original startVertical row and every output line comes
                 ' from the odd buffer.
@@ -687,19 +683,17 @@ Public Class Camera
         Dim upperByte As Integer
 
         For ndx = 0 To len - 1
-            lowerByte = buf(ndx * 2)
-            upperByte = buf(ndx * 2 + 1)
-            obuf(ndx) = lowerByte * 256 + upperByte
+            upperByte = buf(ndx * 2)
+            lowerByte = buf(ndx * 2 + 1)
+            obuf(ndx) = upperByte * 256 + lowerByte
         Next
     End Sub
     Private Sub CopyWords(ByVal buf() As Short, ByRef obuf() As Integer, ByVal len As Integer)
 
         Dim ndx As Integer
-        Dim lowerByte As Integer
 
         For ndx = 0 To len - 1
-            lowerByte = buf(ndx)
-            obuf(ndx) = lowerByte
+            obuf(ndx) = buf(ndx)
         Next
     End Sub
 

@@ -547,19 +547,19 @@ Public Class classFitsIO
 
     ' Copy int pixel to FitsRecord
     Private Function CopyIntPixel(ByVal nIndex As Integer, ByRef nFitsRecordIndex As Integer) As Boolean
-        Dim nTemp As Integer
+        Dim nPixelValue As Integer
 
         Try
-            nTemp = m_nDataArray1(nIndex)
-            If nTemp > 65535 Then
-                nTemp = 65535
-            ElseIf nTemp < 0 Then
-                nTemp = 0
+            nPixelValue = m_nDataArray1(nIndex)
+            If nPixelValue > 65535 Then
+                nPixelValue = 65535
+            ElseIf nPixelValue < 0 Then
+                nPixelValue = 0
             End If
             ' Bytes are written big-endian as FITS requires, so 1000 becomes 3 and 232. Clamping
             ' to 0..65535 first keeps both bytes in range.
-            m_FitsRecord(nFitsRecordIndex) = CByte(Int(nTemp / 256))
-            m_FitsRecord(nFitsRecordIndex + 1) = CByte(nTemp Mod 256)
+            m_FitsRecord(nFitsRecordIndex) = CByte(Int(nPixelValue / 256))
+            m_FitsRecord(nFitsRecordIndex + 1) = CByte(nPixelValue Mod 256)
             nFitsRecordIndex += 2
             ' Returns False once the block holds 1440 pixels or the last pixel has been copied,
             ' which ends the fill loop in WriteFits. The pixel just copied is kept either way.
@@ -753,7 +753,7 @@ Public Class classFitsIO
 
     ' Read the FITS header from the supplied stream.
     Private Function ReadFitsHeader(ByVal sr As IO.FileStream) As Boolean
-        Dim nTempSize As Integer = 0
+        Dim nCardsRead As Integer = 0
         Dim bFitsFile As Boolean = False
         Dim bFinished As Boolean = False
 
@@ -832,7 +832,7 @@ Public Class classFitsIO
                 End Select
 
                 ' Not a FITS file without a SIMPLE record
-                If nTempSize >= 0 Then
+                If nCardsRead >= 0 Then
                     If Not bFitsFile Then Return False
                 End If
 
@@ -843,7 +843,7 @@ Public Class classFitsIO
                     ReDim Preserve m_sHeaderData(m_nHeaderRecords)
                     m_sHeaderData(m_nHeaderRecords - 1) = sHeaderRecord
                 End If
-                nTempSize += 1
+                nCardsRead += 1
             Next
         End While
         m_nTotalPixels = m_nAxis1 * m_nAxis2
@@ -935,7 +935,7 @@ Public Class classFitsIO
         Dim nColumn As Integer
         Dim nPixel As Integer
         Dim nByteIndex As Integer
-        Dim bValue As Integer
+        Dim nValue As Integer
         Dim nStride As Integer
 
         If m_bImageArrayValid Then
@@ -975,13 +975,13 @@ Public Class classFitsIO
                         For nRow = 0 To Height - 1
                             nByteIndex = nByte
                             For nColumn = 0 To Width - 1
-                                bValue = nData(nPixel)
-                                If bValue < 0 Then
-                                    bValue = 0
-                                ElseIf bValue > 65535 Then
-                                    bValue = 65535
+                                nValue = nData(nPixel)
+                                If nValue < 0 Then
+                                    nValue = 0
+                                ElseIf nValue > 65535 Then
+                                    nValue = 65535
                                 End If
-                                nIndex = bValues(bValue)
+                                nIndex = bValues(nValue)
                                 ' Format32bppArgb is laid out in memory as blue, green, red,
                                 ' alpha, so the grey level fills the first three bytes and
                                 ' nTransparency the fourth.

@@ -69,7 +69,7 @@ Public Class classXmlProxy
 
                 For i As Integer = 0 To Me.List.Count - 1
 
-                    If Me.List(i).sVarName.ToLower = CType(sSettingName.ToLower, String) Then
+                    If Me.List(i).sVarName.ToLower = sSettingName.ToLower Then
 
                         Return CType(Me.List(i), classXmlProxy.Setting)
 
@@ -92,7 +92,7 @@ Public Class classXmlProxy
 
                 For i As Integer = 0 To Me.List.Count - 1
 
-                    If Me.List(i).sVarName.ToLower = CType(sVarName.ToLower, String) Then
+                    If Me.List(i).sVarName.ToLower = sVarName.ToLower Then
 
                         Return CType(Me.List(i).sValue, String)
 
@@ -107,17 +107,17 @@ Public Class classXmlProxy
 
                 For i As Integer = 0 To Me.List.Count - 1
 
-                    If Me.List(i).sVarName.ToLower = CType(sVarName.ToLower, String) Then
+                    If Me.List(i).sVarName.ToLower = sVarName.ToLower Then
 
                         Dim setting As classXmlProxy.Setting
 
                         ' The caller's spelling replaces the stored name, so "Gain" can overwrite
                         ' "gain" and is then saved as "Gain".
                         setting.sVarName = sVarName
-                        setting.sValue = CType(Value, String)
+                        setting.sValue = Value
                         ' Store a new structure, because changing the copy returned by the list
                         ' would not update the stored entry.
-                        Me.List(i) = CType(setting, Object)
+                        Me.List(i) = setting
 
                         Return
 
@@ -127,8 +127,8 @@ Public Class classXmlProxy
 
                 Dim newsetting As classXmlProxy.Setting
                 newsetting.sVarName = sVarName
-                newsetting.sValue = CType(Value, String)
-                Me.Add(CType(newsetting, Setting))
+                newsetting.sValue = Value
+                Me.Add(newsetting)
 
             End Set
         End Property
@@ -139,7 +139,7 @@ Public Class classXmlProxy
         Inherits System.Collections.CollectionBase
         Public Function Add(ByVal cat As Category) As Category
 
-            Dim nIndex As Integer = Me.List.Add(CType(cat, Object))
+            Dim nIndex As Integer = Me.List.Add(cat)
             Return CType(Me.List.Item(nIndex), Category)
 
         End Function
@@ -179,7 +179,7 @@ Public Class classXmlProxy
 
             For i As Integer = 0 To List.Count - 1
 
-                If Me.List(i).sCategoryName.ToLower = CType(sCategoryName.ToLower, String) Then
+                If Me.List(i).sCategoryName.ToLower = sCategoryName.ToLower Then
 
                     Return CType(Me.List(i), classXmlProxy.Category)
 
@@ -306,9 +306,9 @@ Public Class classXmlProxy
 
             Return setting.sValue
 
-        Catch Exception As System.Exception
+        Catch ex As System.Exception
 
-            MsgBox(Exception.Message)
+            MsgBox(ex.Message)
             Return sDefault
 
         End Try
@@ -363,9 +363,9 @@ Public Class classXmlProxy
 
             End If
 
-        Catch Exception As System.Exception
+        Catch ex As System.Exception
 
-            MsgBox(Exception.Message)
+            MsgBox(ex.Message)
             Return False
 
         End Try
@@ -437,7 +437,7 @@ Public Class classXmlProxy
 
                                 cat.sCategoryName = reader.LocalName
                                 cat.Settings = New SettingsCollection
-                                m_Categories.Add(CType(cat, classXmlProxy.Category))
+                                m_Categories.Add(cat)
 
                                 ' A category with no settings may be one empty element.
                                 Dim bVarsRead As Boolean = Not reader.IsEmptyElement
@@ -482,7 +482,7 @@ Public Class classXmlProxy
                                             End If
 
                                             setting.sValue = If(reader.NodeType = XmlNodeType.Text, reader.Value, "")
-                                            cat.Settings.Add(CType(setting, classXmlProxy.Setting))
+                                            cat.Settings.Add(setting)
 
                                         End If
 
@@ -527,10 +527,10 @@ Public Class classXmlProxy
 
             reader.Close()
 
-        Catch Exception As System.Exception
+        Catch ex As System.Exception
 
             reader.Close()
-            MsgBox("Exception reading XML data for file: " + sFilename + vbCrLf + Exception.Message)
+            MsgBox("Exception reading XML data for file: " + sFilename + vbCrLf + ex.Message)
 
         End Try
 
