@@ -36,7 +36,7 @@ namespace Valvinex.Imager
             /// The driver takes exposure in the unit produced by ExposureTime; seconds are
             /// multiplied by 1000 before being sent and divided by 1000 when read back.
             /// </summary>
-            Exposure = 4,         // value (microseconds) | auto flag
+            Exposure = 4,         // value (milliseconds) | auto flag
             ControlDialog = 5,   // ignored
             ResolutionDialog = 6, // ignored
         }
@@ -59,7 +59,7 @@ namespace Valvinex.Imager
         static extern uint InitImagerDirect();
 
         [DllImport(dll, EntryPoint = "ShutdownImager")]
-        static extern new void ShutdownImager();
+        static extern void ShutdownImager();
 
         [DllImport(dll, EntryPoint = "GetImage")]
         unsafe static extern uint GetImage(UInt64* buffer, uint* width, uint* height, uint* bpp);
@@ -381,7 +381,7 @@ namespace Valvinex.Imager
                 CallGetImagerControlRange(ref success, (uint)Control.Gain, out iMin, out iMax);
 
                 // The scale factors must be set before any Gain or Offset access once the status
-                // is no longer NotInitialized; the range calls' success results are not checked,
+                // is no longer NoImager; the range calls' success results are not checked,
                 // so a failing call leaves min and max at 0.
                 gainOs = iMin;
                 gainFac = (iMax - iMin);

@@ -540,8 +540,7 @@ namespace Valvinex.Imager
 			set
 			{
 				colorAlg = value;
-				int ap = (int)colorAlg;
-				userSettings.SetValue(Name + colorAlgStr, ap.ToString());
+				userSettings.SetValue(Name + colorAlgStr, ((int)colorAlg).ToString());
 			}
 		}
 		public int NormReadoutDelay
@@ -613,8 +612,7 @@ namespace Valvinex.Imager
 			catch(Exception){FastReadoutDelay = 3;}
 			try 
 			{
-				int ap = int.Parse(userSettings.GetValue(Name + colorAlgStr));
-				colorAlg = (Valvinex.Imaging.ValvinexImage.mathType)ap;
+				colorAlg = (Valvinex.Imaging.ValvinexImage.mathType)int.Parse(userSettings.GetValue(Name + colorAlgStr));
 			}
 			catch(Exception){ColorAlg = Valvinex.Imaging.ValvinexImage.mathType.ColorNTSC;}
 			try {Gain = double.Parse(userSettings.GetValue(Name + gainStr));}
@@ -649,8 +647,7 @@ namespace Valvinex.Imager
 		{
 			try
 			{
-                byte[] dat = new byte[8];
-                dat = dsi.GetEepromData(serOffset, serLength);
+                byte[] dat = dsi.GetEepromData(serOffset, serLength);
                 serialNum = 0;
                 for (int i = 0; i < serLength; i++)
                     serialNum += (ulong)dat[i] << (8 * i);
@@ -705,8 +702,7 @@ namespace Valvinex.Imager
 		}
 		public void writePTCGain(double g)
 		{
-			string gs = g.ToString();
-			setString(gs, PTCGainOffset, PTCGainLength);
+			setString(g.ToString(), PTCGainOffset, PTCGainLength);
 			if (cntlDlg != null)
 				cntlDlg.updateStatus();
 		}
@@ -716,8 +712,7 @@ namespace Valvinex.Imager
 		}
 		public void writePTCTemp(double g)
 		{
-			string gs = g.ToString();
-			setString(gs, PTCTempOffset, PTCTempLength);
+			setString(g.ToString(), PTCTempOffset, PTCTempLength);
 			if (cntlDlg != null)
 				cntlDlg.updateStatus();
 		}
@@ -727,8 +722,7 @@ namespace Valvinex.Imager
 		}
 		public void writePTCNoise(double n)
 		{
-			string ns = n.ToString();
-			setString(ns, PTCNoiseOffset, PTCNoiseLength);
+			setString(n.ToString(), PTCNoiseOffset, PTCNoiseLength);
 			if (cntlDlg != null)
 				cntlDlg.updateStatus();
 		}
@@ -748,14 +742,13 @@ namespace Valvinex.Imager
 		
 		private string getString(int offset, int length)
 		{
-			byte[] dat = new byte[length];
-			dat = dsi.GetEepromData(offset, length);
+			byte[] dat = dsi.GetEepromData(offset, length);
 			// If user has not set thing, return "None"
 			if (dat[0] == 255 || dat[1] == 255 || dat[2] == 255)
 				return "None";
 			// Layout is a length byte followed by one byte per character. The length byte comes
 			// from the device and is not checked against the requested length.
-			char[] sDat = new Char[(int)dat[0]];
+			char[] sDat = new Char[dat[0]];
 			for (int i = 0; i < dat[0]; i++)
 				sDat[i] = (char)dat[i+1];
 			return new string(sDat);
@@ -825,7 +818,7 @@ namespace Valvinex.Imager
 					if (USB1)
 					{
 						dsi.ReadoutSpeed = DsiReadoutSpeed.Normal;
-						dsi.NormalModeReadoutDelay = (ushort)ccdLength;
+						dsi.NormalModeReadoutDelay = ccdLength;
 					}
 					else if (exposureTime < expLimReadoutSpeed)
 					{
