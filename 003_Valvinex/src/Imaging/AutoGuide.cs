@@ -32,30 +32,30 @@ namespace Valvinex.Imaging
 		private int MaxCorTime = 5000; //ms
 		
 		//events
-		[field: NonSerialized] private RedisplayImageHandler RIE;
+		[field: NonSerialized] private RedisplayImageHandler redisplayEvent;
 		public event RedisplayImageHandler OnRedisplay
 		{
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			add{RIE = (RedisplayImageHandler)System.Delegate.Combine(RIE, value);}
+			add{redisplayEvent += value;}
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove{RIE = (RedisplayImageHandler)System.Delegate.Remove(RIE, value);}
+			remove{redisplayEvent -= value;}
 		}
-		[field: NonSerialized] private ProcessingCompleteHandler PCE;
+		[field: NonSerialized] private ProcessingCompleteHandler completeEvent;
 		public event ProcessingCompleteHandler OnProcessComplete
 		{
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			add{PCE = (ProcessingCompleteHandler)System.Delegate.Combine(PCE, value);}
+			add{completeEvent += value;}
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove{PCE = (ProcessingCompleteHandler)System.Delegate.Remove(PCE, value);}
+			remove{completeEvent -= value;}
 		}
 		
 		[field: NonSerialized] private Valvinex.Imager.AImager.StatusHandler StatEvent;
 		public event Valvinex.Imager.AImager.StatusHandler OnStatus
 		{
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			add{StatEvent = ((Valvinex.Imager.AImager.StatusHandler)(System.Delegate.Combine(StatEvent, value)));}
+			add{StatEvent += value;}
 			[MethodImpl(MethodImplOptions.Synchronized)]
-			remove{StatEvent = ((Valvinex.Imager.AImager.StatusHandler)(System.Delegate.Remove(StatEvent, value)));}
+			remove{StatEvent -= value;}
 		}
 		
 		private ScopeConnect.Autostar theScope = null;
@@ -468,9 +468,9 @@ namespace Valvinex.Imaging
 						curState=state.guide;
 					  	sentCorrection = waitFrames(1000);
 						calibrated = true;
-						if(RIE!=null)
+						if(redisplayEvent!=null)
 						{
-							RIE( null, null);
+							redisplayEvent( null, null);
 						}
 					}
 					break;

@@ -228,12 +228,12 @@ namespace Valvinex.Imaging
 		/// <summary>
 		/// Redisplay the image indicator.
 		/// </summary>
-		private RedisplayImageHandler bj = null;
+		private RedisplayImageHandler redisplayEvent = null;
 
 		/// <summary>
 		/// Event which is called when processing is complete.
 		/// </summary>
-		private ProcessingCompleteHandler bk = null;
+		private ProcessingCompleteHandler completeEvent = null;
 
 		/// <summary>
 		/// Redisplays the image.
@@ -244,14 +244,14 @@ namespace Valvinex.Imaging
 			{
 				lock(this)
 				{
-					bj += value;			
+					redisplayEvent += value;			
 				}
 			}	
 			remove
 			{
 				lock(this)
 				{
-					bj -= value;			
+					redisplayEvent -= value;			
 				}
 			}
 		}
@@ -265,14 +265,14 @@ namespace Valvinex.Imaging
 			{
 				lock(this)
 				{
-					bk += value;			
+					completeEvent += value;			
 				}
 			}	
 			remove
 			{
 				lock(this)
 				{
-					bk -= value;			
+					completeEvent -= value;			
 				}
 			}
 		}
@@ -280,7 +280,7 @@ namespace Valvinex.Imaging
 		/// <summary>
 		/// Status output event.
 		/// </summary>
-		private Valvinex.Imager.AImager.StatusHandler bl = null;
+		private Valvinex.Imager.AImager.StatusHandler statusEvent = null;
 		/// <summary>
 		/// Status output event.
 		/// </summary>
@@ -290,14 +290,14 @@ namespace Valvinex.Imaging
 			{
 				lock(this)
 				{
-					bl += value;			
+					statusEvent += value;			
 				}
 			}
 			remove
 			{
 				lock(this)
 				{
-					bl -= value;			
+					statusEvent -= value;			
 				}
 			}
 		}
@@ -432,7 +432,7 @@ namespace Valvinex.Imaging
 			else
 			{
 				limitTop = Math.Max(limitTrack,(int) centroid.YCentroid - margin);
-				limitBottom = limitBottom = Math.Max(limitTrack,image.Height-(int) centroid.YCentroid - margin);
+				limitBottom = Math.Max(limitTrack,image.Height-(int) centroid.YCentroid - margin);
 				limitLeft = Math.Max(limitTrack,(int) centroid.XCentroid - margin);
 				limitRight = Math.Max(limitTrack,image.Width-(int) centroid.XCentroid - margin);
 			}
@@ -518,10 +518,9 @@ namespace Valvinex.Imaging
 			}
 			if (!calculateShift(image, out dX, out dY, out dA))
 			{
-				if (bl != null)
+				if (statusEvent != null)
 				{
-					double iqual = iQual * 100;
-					bl(iqual.ToString("0")+"% "+imageCount.ToString()+" Skipped");
+					statusEvent((iQual * 100).ToString("0")+"% "+imageCount.ToString()+" Skipped");
 				}
 				// A skipped frame is returned as null so the caller does not show it; an accepted
 				// one is replaced by the mosaic.
@@ -532,10 +531,9 @@ namespace Valvinex.Imaging
 				DOBOX(image,dX,dY,dA);
 				imageCount++;
 				combineImage.theStats.numStacked = imageCount;
-				if (bl != null)
+				if (statusEvent != null)
 				{
-					double iqual = iQual * 100;
-					bl(iqual.ToString("0")+"% "+imageCount.ToString()+" Added");
+					statusEvent((iQual * 100).ToString("0")+"% "+imageCount.ToString()+" Added");
 				}
 				image = combineImage;
 			}
@@ -555,8 +553,8 @@ namespace Valvinex.Imaging
 					else
 					{
 						//Signal that processing is complete
-						if (bk != null)
-							bk(this,null);
+						if (completeEvent != null)
+							completeEvent(this,null);
 					}
 				}
 			}
@@ -854,25 +852,16 @@ namespace Valvinex.Imaging
 				combineImage.IsColor = true;
 			if (imageIn.IsColor)
 			{
-				IntPtr cred = combineImage.ImageDataRed;
-				PIMP = (double*) cred.ToPointer();
-				IntPtr cgrn = combineImage.ImageDataGreen;
-				PIMG = (double*) cgrn.ToPointer();
-				IntPtr cblu = combineImage.ImageDataBlue;
-				PIMB = (double*) cblu.ToPointer();
-				IntPtr eRed = imageIn.ImageDataRed;
-				IMEP = (double*) eRed.ToPointer();
-				IntPtr eGrn = imageIn.ImageDataGreen;
-				IMEG = (double*) eGrn.ToPointer();
-				IntPtr eBlu = imageIn.ImageDataBlue;
-				IMEB = (double*) eBlu.ToPointer();
+				PIMP = (double*) combineImage.ImageDataRed.ToPointer();
+				PIMG = (double*) combineImage.ImageDataGreen.ToPointer();
+				PIMB = (double*) combineImage.ImageDataBlue.ToPointer();
+				IMEP = (double*) imageIn.ImageDataRed.ToPointer();
+				IMEG = (double*) imageIn.ImageDataGreen.ToPointer();
+				IMEB = (double*) imageIn.ImageDataBlue.ToPointer();
 			}
-			IntPtr inData = imageIn.ImageData;
-			IMpix = (double*) inData.ToPointer();
-			IntPtr outData = combineImage.ImageData;
-			IMPIX = (double*) outData.ToPointer();
-			IntPtr weightData = (IntPtr) combineImage.ImageDataWei;
-			IMEGW = (double*) weightData.ToPointer();
+			IMpix = (double*) imageIn.ImageData.ToPointer();
+			IMPIX = (double*) combineImage.ImageData.ToPointer();
+			IMEGW = (double*) combineImage.ImageDataWei.ToPointer();
 
 			// Pixel centres are taken relative to the reference star, so the rotation turns the
 			// frame about that star.
