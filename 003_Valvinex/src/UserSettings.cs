@@ -164,12 +164,12 @@ namespace Valvinex
 		{
 			get
 			{
-				int ro;
+				int port;
 				RegistryKey regConnect = Registry.CurrentUser.OpenSubKey(strRegKey);
 
 				try
 				{
-					ro = (int) regConnect.GetValue(strRemotePort);
+					port = (int) regConnect.GetValue(strRemotePort);
 				}
 				catch
 				{
@@ -177,12 +177,12 @@ namespace Valvinex
 					regConnect = Registry.CurrentUser.OpenSubKey(strRegKey, true);
 					// This default matches the constructor's seed of 5404.
 					regConnect.SetValue(strRemotePort, 5404);
-					ro = 5404;
+					port = 5404;
 				}
 
 				regConnect.Close();
 
-				return ro;
+				return port;
 			}
 
 			set
@@ -201,23 +201,23 @@ namespace Valvinex
 			get
 			{
 				RegistryKey regConnect = Registry.CurrentUser.OpenSubKey(strRegKey);
-				int iDSub;
+				int iMono;
 
 				try
 				{
-					iDSub = (int) regConnect.GetValue(strMono);
+					iMono = (int) regConnect.GetValue(strMono);
 				}
 				catch
 				{
 					regConnect.Close();
 					regConnect = Registry.CurrentUser.OpenSubKey(strRegKey, true);
 					regConnect.SetValue(strMono, 0);
-					iDSub = 0;
+					iMono = 0;
 				}
 
 				regConnect.Close();
 
-				if(iDSub != 0)
+				if(iMono != 0)
 					return true;
 				return false;
 			}

@@ -159,7 +159,7 @@ namespace Valvinex.Imaging
                                 continue;
                     
                             
-                        mono = (double)imData[(j + jj)];
+                        mono = imData[(j + jj)];
 
                         if (mono > maxMonoTableValue) maxMonoTableValue = (int)mono;
 
@@ -168,7 +168,7 @@ namespace Valvinex.Imaging
                 }
                 // The threshold is the mean over NumPix. For example, pixels 10, 10, 10 and 50
                 // give 80 / 4 = 20.
-                threshold = threshold / (double)(myRoi.NumPix);
+                threshold = threshold / myRoi.NumPix;
                 double totalWeight = 0.0, xWeight = 0.0, yWeight = 0.0;
                 int k, kk, l;
                 for (k = myRoi.YMin; k < myRoi.YMax; k++)
@@ -183,9 +183,9 @@ namespace Valvinex.Imaging
                         // Pixels below the threshold are clamped to zero weight. In inverse mode,
                         // pixels darker than the mean carry the weight instead.
                         if (inverse == false)
-                            mono = (double)imData[(l + kk)] - threshold;
+                            mono = imData[(l + kk)] - threshold;
                         else  // inverse subtract from threshold.
-                            mono = (double)threshold - imData[(l + kk)];
+                            mono = threshold - imData[(l + kk)];
 
                         if (mono < 0) mono = 0;
                         
@@ -196,15 +196,11 @@ namespace Valvinex.Imaging
                         yWeight += (k - myRoi.YMin) * mono;
                     }
                 }
-                double x, y;
-
                 if (totalWeight != 0.0)
                 {
-                    x = (double)(xWeight / totalWeight);
-                    double xc = x + myRoi.XMin;
+                    double xc = xWeight / totalWeight + myRoi.XMin;
 
-                    y = (double)(yWeight / totalWeight);
-                    double yc = y + myRoi.YMin;
+                    double yc = yWeight / totalWeight + myRoi.YMin;
 
                     xCentroid = xc;
                     yCentroid = yc;
@@ -212,7 +208,7 @@ namespace Valvinex.Imaging
                     // Quality is how far the pixel at the truncated centroid is from the
                     // threshold, as a percentage of MaxIntensity. For example, 200 above with
                     // MaxIntensity 4000 gives 5.
-                    quality = (int)(Math.Abs((double)imData[((int)xc + (int)yc * image.Pitch)] - threshold) / image.MaxIntensity * 100);
+                    quality = (int)(Math.Abs(imData[((int)xc + (int)yc * image.Pitch)] - threshold) / image.MaxIntensity * 100);
                 }
                 else // everything is zero center it
                 {

@@ -204,7 +204,7 @@ namespace Valvinex.Imaging
 
             try
             {
-                ffuky(fitsPtr, (int)fitsDataType.TLONG, KeyName, (void*)(&lKeyVal), Comment, &fits_status);			// Update keyword in the fits file
+                ffuky(fitsPtr, (int)fitsDataType.TLONG, KeyName, &lKeyVal, Comment, &fits_status);			// Update keyword in the fits file
                 fitsStat = fits_status;
             }
             catch (Exception ex)
@@ -224,7 +224,7 @@ namespace Valvinex.Imaging
 
             try
             {
-                ffuky(fitsPtr, (int)fitsDataType.TDOUBLE, KeyName, (void*)(&dKeyVal), Comment, &fits_status);			// Update keyword in the fits file
+                ffuky(fitsPtr, (int)fitsDataType.TDOUBLE, KeyName, &dKeyVal, Comment, &fits_status);			// Update keyword in the fits file
                 fitsStat = fits_status;
             }
             catch (Exception ex)

@@ -249,16 +249,16 @@ namespace Valvinex.Imaging
 				int sJ = (roi == null ? 0 : roi.YMin);
 				int sI;
 
-				int pitch;
+				int rowOffset;
 				while( sJ < (roi == null ? image.Height : roi.YMax))
 						{
-						pitch = sJ * image.Pitch;
+						rowOffset = sJ * image.Pitch;
 					  sI = (roi == null ? 0 : roi.XMin);
 						while(  sI < (roi == null ? image.Width : roi.XMax))
 								{
 								if(roi == null || roi.IsWithin(sI,sJ))
 										{
-										sVal = ptr[sI+pitch];
+										sVal = ptr[sI+rowOffset];
 										// Negative values land in bin 0 and fractions truncate,
 										// e.g. 12.7 goes to 12. Values above MaxIntensity are left
 										// out of the table and out of min/max.

@@ -165,36 +165,36 @@ namespace Valvinex.Imaging
                     gp = (double*)iCopy.ImageDataGreen.ToPointer();
                     bp = (double*)iCopy.ImageDataBlue.ToPointer();
                 }
-                int x, dIndex;
-                for (x = 0; x < image.Height; x++)
+                int y, x;
+                for (y = 0; y < image.Height; y++)
                 {
-                    int index = x * image.Width;
-                    for (dIndex = 0; dIndex < image.Width; dIndex++)
+                    int index = y * image.Width;
+                    for (x = 0; x < image.Width; x++)
                     {
                         // Border pixels are copied unchanged because their 3x3 neighbourhood would
                         // fall outside the buffer.
-                        if (x == 0 || x == (image.Height - 1) ||
-                            dIndex == 0 || dIndex == (image.Width - 1))
+                        if (y == 0 || y == (image.Height - 1) ||
+                            x == 0 || x == (image.Width - 1))
                         {
                             // on an edge so don't do anything
-                            fp[dIndex + index] = p[dIndex + index];
+                            fp[x + index] = p[x + index];
                             if (image.IsColor)
                             {
-                                rp[dIndex + index] = r[dIndex + index];
-                                gp[dIndex + index] = g[dIndex + index];
-                                bp[dIndex + index] = b[dIndex + index];
+                                rp[x + index] = r[x + index];
+                                gp[x + index] = g[x + index];
+                                bp[x + index] = b[x + index];
                             }
                         }
                         else
                         {
                             // we are at least 1 pixel away from edge
                             // so modifiy the current pixel based on all attached pixels
-                            fp[dIndex + index] = weightedSum(dIndex + index, p);
+                            fp[x + index] = weightedSum(x + index, p);
                             if (image.IsColor)
                             {
-                                rp[dIndex + index] = weightedSum(dIndex + index, r);
-                                gp[dIndex + index] = weightedSum(dIndex + index, g);
-                                bp[dIndex + index] = weightedSum(dIndex + index, b);
+                                rp[x + index] = weightedSum(x + index, r);
+                                gp[x + index] = weightedSum(x + index, g);
+                                bp[x + index] = weightedSum(x + index, b);
                             }
                         }
                     }

@@ -418,17 +418,11 @@ namespace Valvinex.Imaging
                     lin += "\r\n";
                     // Each run appends one CSV line so results from repeated tests and
                     // temperatures build up in one file.
-                    FileStream s = File.Open(Path.Combine(userSettings.ImageDir, "Photo Xfer.txt"),
-                        System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.Read);
-                    try
+                    using (FileStream s = File.Open(Path.Combine(userSettings.ImageDir, "Photo Xfer.txt"),
+                        System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.Read))
                     {
                         Byte[] B = new System.Text.UTF8Encoding(true).GetBytes(lin);
                         s.Write(B, 0, B.Length);
-                    }
-                    finally
-                    {
-                        if (s != null)
-                            ((IDisposable)s).Dispose();
                     }
                     if (Imager is Valvinex.Imager.DSI)
                     {
