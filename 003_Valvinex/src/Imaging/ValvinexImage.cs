@@ -817,8 +817,8 @@ namespace Valvinex.Imaging
                 imageDataP = (double*)(ImageData.ToPointer());
                 //Color Pixel
                 int x, y;
-                double xf = (double)theBitmap.Width / (double)width;
-                double yf = (double)theBitmap.Height / (double)height;
+                double xf = theBitmap.Width / (double)width;
+                double yf = theBitmap.Height / (double)height;
                 Color theColor;
                 double val;
 
@@ -828,14 +828,14 @@ namespace Valvinex.Imaging
                 {
                     for (y = 0; y < height; y++)
                     {
-                        theColor = theBitmap.GetPixel((int)((double)x * xf), (int)((double)y * yf));
+                        theColor = theBitmap.GetPixel((int)(x * xf), (int)(y * yf));
                         // Luminance is the integer mean of the three channels: 10, 11 and 13 give
                         // 11.
-                        val = (double)((theColor.R + theColor.G + theColor.B) / 3);
-                        imageDataP[x + y * pitch] = (double)val;
-                        bRed[x + y * pitch] = (double)theColor.R;
-                        bGreen[x + y * pitch] = (double)theColor.G;
-                        bBlue[x + y * pitch] = (double)theColor.B;
+                        val = (theColor.R + theColor.G + theColor.B) / 3;
+                        imageDataP[x + y * pitch] = val;
+                        bRed[x + y * pitch] = theColor.R;
+                        bGreen[x + y * pitch] = theColor.G;
+                        bBlue[x + y * pitch] = theColor.B;
                     }
                 }
             }
@@ -882,7 +882,7 @@ namespace Valvinex.Imaging
                         // t^(1/gamma); gamma 2 at t 0.25 gives 127.
                         if (gamma != 1.0)
                         {
-                            convTable[i] = (uint)(((Math.Exp(Math.Log((double)(i - loStretch) / lInt) / gamma)) * lInt) * mul);
+                            convTable[i] = (uint)(((Math.Exp(Math.Log((i - loStretch) / lInt) / gamma)) * lInt) * mul);
                         }
                         else
                         {
@@ -945,16 +945,16 @@ namespace Valvinex.Imaging
             double Green;
             double Blue;
 
-            for (int col = 0; col < height; col++)
+            for (int row = 0; row < height; row++)
             {
-                int x = col * width;
-                // The source buffer is bottom-up: output row col reads source row height-1-col, so
+                int rowStart = row * width;
+                // The source buffer is bottom-up: output row reads source row height-1-row, so
                 // with height 480 output row 0 comes from source row 479. Each source pixel is 3
                 // bytes.
-                int y = (height - 1 - col) * width;
-                for (int row = 0; row < width; row++)
+                int srcRowStart = (height - 1 - row) * width;
+                for (int col = 0; col < width; col++)
                 {
-                    int raw = (y + row)*3;
+                    int raw = (srcRowStart + col)*3;
                     if (rawImage != IntPtr.Zero)
                     {
                         // With bayer set, one byte per pixel is picked by its 2x2 position. An
@@ -962,26 +962,26 @@ namespace Valvinex.Imaging
                         // takes byte 1 on even columns and byte 2 on odd ones.
                         if (bayer == true)
                         {
-                            if (col % 2 == 0)
+                            if (row % 2 == 0)
                             {
-                                if (row % 2 == 0)
+                                if (col % 2 == 0)
                                 {
-                                    intent = (double)rawImageP[raw];
+                                    intent = rawImageP[raw];
                                 }
                                 else
                                 {
-                                    intent = (double)rawImageP[raw+1];
+                                    intent = rawImageP[raw + 1];
                                 }
                             }
                             else
                             {
-                                if (row % 2 == 0)
+                                if (col % 2 == 0)
                                 {
-                                    intent = (double)rawImageP[raw+1];
+                                    intent = rawImageP[raw + 1];
                                 }
                                 else
                                 {
-                                    intent = (double)rawImageP[raw+2];
+                                    intent = rawImageP[raw + 2];
                                 }
                             }
                         }
@@ -989,9 +989,9 @@ namespace Valvinex.Imaging
                         {
                             intent = (rawImageP[raw] + rawImageP[raw + 1] + rawImageP[raw + 2]) / 3.0;
                         }
-                        Red = (double)rawImageP[raw];
-                        Green = (double)rawImageP[raw + 1];
-                        Blue = (double)rawImageP[raw + 2];
+                        Blue = rawImageP[raw];
+                        Green = rawImageP[raw + 1];
+                        Red = rawImageP[raw + 2];
                     }
                     else
                     {
@@ -1003,10 +1003,10 @@ namespace Valvinex.Imaging
                     }
                     // The first source byte goes to the blue plane and the third to red, so the
                     // source byte order is blue, green, red.
-                    imageDataP[x + row] = (double)intent;
-                    imageDataRedP[x + row] = (double)Blue;
-                    imageDataGreenP[x + row] = (double)Green;
-                    imageDataBlueP[x + row] = (double)Red;
+                    imageDataP[rowStart + col] = intent;
+                    imageDataRedP[rowStart + col] = Red;
+                    imageDataGreenP[rowStart + col] = Green;
+                    imageDataBlueP[rowStart + col] = Blue;
                 }
             }
         }
@@ -1051,20 +1051,20 @@ namespace Valvinex.Imaging
             byte* rawImageOddP = (byte*)rawImageOdd.ToPointer();
             double val;
 
-            for (int col = 0; col < height; col++)
+            for (int row = 0; row < height; row++)
             {
-                int x = col * width;
+                int rowStart = row * width;
                 // With an even-line buffer the frame is interlaced: each buffer holds every other
                 // sensor line, so the line index is halved before multiplying by rawWidth. Without
                 // it the odd buffer holds all lines. vOffset shifts which line, and so which
                 // buffer, each output row comes from.
-                int rw = (((col + vOffset) / (rawImageEven != IntPtr.Zero ? 2 : 1)) * rawWidth);
-                for (int row = 0; row < width; row++)
+                int srcRowStart = (((row + vOffset) / (rawImageEven != IntPtr.Zero ? 2 : 1)) * rawWidth);
+                for (int col = 0; col < width; col++)
                 {
                     // Each sample is two bytes, so the byte offset is twice the sample index.
                     // hOffset skips columns at the start of each source line.
-                    int raw = (rw + row + hOffset) * 2;
-                    if (rawImageEven != IntPtr.Zero && ((vOffset + col) % 2) == 0)
+                    int raw = (srcRowStart + col + hOffset) * 2;
+                    if (rawImageEven != IntPtr.Zero && ((vOffset + row) % 2) == 0)
                     {
                         // High byte first: bytes 0x12 and 0x34 give 0x1234 (4660).
                         val = rawImageEvenP[raw] * 256 + rawImageEvenP[raw + 1];
@@ -1078,11 +1078,11 @@ namespace Valvinex.Imaging
                     // frames write straight into luminance.
                     if (isColor)
                     {
-                        imageDataRawP[x + row] = (double)val;
+                        imageDataRawP[rowStart + col] = val;
                     }
                     else
                     {
-                        imageDataP[x + row] = (double)val;
+                        imageDataP[rowStart + col] = val;
                     }
                 }
             }
@@ -1197,13 +1197,13 @@ namespace Valvinex.Imaging
                 byte* scan0 = (byte*)ptr.ToPointer();
 
                 UInt32 Green;
-                UInt32 tmpVal;
+                UInt32 grey;
                 UInt32 Red;
                 UInt32 Blue;
                 // Cache this stuff for speed
                 for (int row = 0; row < height; row++)
                 {
-                    int column = row * pitch;
+                    int rowStart = row * pitch;
                     // Bitmap rows start every Stride bytes, which may be more than width*3.
                     byte* pixels = scan0 + row * bitmapData.Stride;
                     for (int x = 0; x < width; x++)
@@ -1212,18 +1212,18 @@ namespace Valvinex.Imaging
                         {
                             // Each sample is clamped to 0..maxIntensity before indexing the table,
                             // which has only maxIntensity + 5 entries.
-                            val = (int)bRed[x + column];
+                            val = (int)bRed[x + rowStart];
                             val = val < 0 ? 0 : val;
                             val = val > (int)maxIntensity ? (int)maxIntensity : val;
-                            Red = ((uint)convTable[val]);
-                            val = (int)bGreen[x + column];
+                            Red = convTable[val];
+                            val = (int)bGreen[x + rowStart];
                             val = val < 0 ? 0 : val;
                             val = val > (int)maxIntensity ? (int)maxIntensity : val;
-                            Green = ((uint)convTable[val]);
-                            val = (int)bBlue[x + column];
+                            Green = convTable[val];
+                            val = (int)bBlue[x + rowStart];
                             val = val < 0 ? 0 : val;
                             val = val > (int)maxIntensity ? (int)maxIntensity : val;
-                            Blue = ((uint)convTable[val]);
+                            Blue = convTable[val];
                             // A pixel with any channel at full scale is drawn pure white.
                             if ((Blue >= 255) || (Green >= 255) || (Red >= 255))
                             {
@@ -1241,12 +1241,12 @@ namespace Valvinex.Imaging
                         }
                         else
                         {
-                            val = (int)imageDataP[x + column];
+                            val = (int)imageDataP[x + rowStart];
                             val = val < 0 ? 0 : val;
                             val = val > (int)maxIntensity ? (int)maxIntensity : val;
-                            tmpVal = ((uint)convTable[val]);
+                            grey = convTable[val];
                             // Mono pixels write the same grey level into all three bytes.
-                            pixels[x * 3] = (byte)(pixels[x * 3 + 1] = (byte)(pixels[x * 3 + 2] = (byte)tmpVal));
+                            pixels[x * 3] = pixels[x * 3 + 1] = pixels[x * 3 + 2] = (byte)grey;
                         }
                     }
                 }
@@ -1296,15 +1296,15 @@ namespace Valvinex.Imaging
 
             for (int row = 0; row < height; row++)
             {
-                int column = row * width;
-                int column2 = (height - 1 - row) * width;
+                int rowStart = row * width;
+                int srcRowStart = (height - 1 - row) * width;
                 for (int x = 0; x < width; x++)
                 {
-                    int raw = (column2 + x) * 3;
+                    int raw = (srcRowStart + x) * 3;
 
                     // Source rows are bottom-up with 3 bytes per pixel. Byte 0 lands in the lowest
                     // byte of the word (blue) and byte 2 in bits 16..23 (red).
-                    pixels[column + x] = (UInt32)(rawDataP[raw + 0] + ((rawDataP[raw + 1]) << 8) + ((rawDataP[raw + 2]) << 16));
+                    pixels[rowStart + x] = (UInt32)(rawDataP[raw + 0] + ((rawDataP[raw + 1]) << 8) + ((rawDataP[raw + 2]) << 16));
                 }
             }
             theBitmap.UnlockBits(bitmapData);
@@ -1486,53 +1486,53 @@ namespace Valvinex.Imaging
         {
             int rtn = 0;
 
-            string a = Path.GetFileNameWithoutExtension(filename);
-            string b = Path.GetDirectoryName(filename);
-            string c = Path.GetExtension(filename);
+            string name = Path.GetFileNameWithoutExtension(filename);
+            string dir = Path.GetDirectoryName(filename);
+            string ext = Path.GetExtension(filename);
 
             // Splits a trailing run of digits and '-' off the name so the channel letter goes in
             // front of it: "shot12" gives "shotR12.fts", "shotG12.fts" and so on. The scan stops
             // on the first other character. If that character is at index 0, as in "M42-003" or an
             // all-digit name, the whole name is kept as the prefix and the letter is appended,
             // giving "M42-003R.fts".
-            int i = a.Length;
+            int i = name.Length;
             while (i > 0)
             {
                 i--;
-                if(char.IsDigit(a[i]) == false && a[i] != '-')
+                if(char.IsDigit(name[i]) == false && name[i] != '-')
                 {
                     break;
                 }
             }
             if(i == 0)
             {
-                i = a.Length - 1;
+                i = name.Length - 1;
             }
-            string p = a.Substring(i + 1);
-            a = Path.Combine(b, a.Substring(0, i + 1));
+            string number = name.Substring(i + 1);
+            name = Path.Combine(dir, name.Substring(0, i + 1));
 
             // A colour frame without lum produces four files: R, G, B, then L from the luminance
             // plane. Any non-zero status stops the remaining files. With lum set only the L file
             // is written, and a mono frame keeps the given file name.
             if (lum == false && isColor)
             {
-                rtn = saveFitsImage(a + "R" + p + c, true, 1, bitPix);
+                rtn = saveFitsImage(name + "R" + number + ext, true, 1, bitPix);
                 if (rtn == 0)
                 {
-                    rtn = saveFitsImage(a + "G" + p + c, true, 2, bitPix);
+                    rtn = saveFitsImage(name + "G" + number + ext, true, 2, bitPix);
                 }
                 if (rtn == 0)
                 {
-                    rtn = saveFitsImage(a + "B" + p + c, true, 3, bitPix);
+                    rtn = saveFitsImage(name + "B" + number + ext, true, 3, bitPix);
                 }
                 if (rtn == 0)
                 {
-                    rtn = saveFitsImage(a + "L" + p + c, false, 0, bitPix);
+                    rtn = saveFitsImage(name + "L" + number + ext, false, 0, bitPix);
                 }
             }
             else if (lum)
             {
-                rtn = saveFitsImage(a + "L" + p + c, false, 0, bitPix);
+                rtn = saveFitsImage(name + "L" + number + ext, false, 0, bitPix);
             }
             else
             {
@@ -1689,7 +1689,7 @@ namespace Valvinex.Imaging
 
         private unsafe int loadFitsImage(string fileName)
         {
-            int h, w, a, b, c;
+            int bitpix, naxis, naxis1, naxis2, naxis3;
 
             mHeaderCards = null;
             mErrorMessage = "";
@@ -1704,7 +1704,7 @@ namespace Valvinex.Imaging
                 isValid = false;
                 return fits.Stat;
             }
-            fits.CallFitsGetImgParam(out h, out w, out a, out b, out c);
+            fits.CallFitsGetImgParam(out bitpix, out naxis, out naxis1, out naxis2, out naxis3);
 
             if(fits.Stat != 0)
             {
@@ -1716,7 +1716,7 @@ namespace Valvinex.Imaging
             }
             // Rejects non-positive sizes and any plane larger than int.MaxValue bytes, since plane
             // sizes are computed in int. For example 20000 x 20000 x 8 = 3.2e9 bytes is refused.
-            if (a <= 0 || b <= 0 || (long)a * (long)b * sizeof(Double) > int.MaxValue)
+            if (naxis1 <= 0 || naxis2 <= 0 || (long)naxis1 * naxis2 * sizeof(Double) > int.MaxValue)
             {
                 fits.CallFitsCloseFile();
                 isValid = false;
@@ -1730,10 +1730,10 @@ namespace Valvinex.Imaging
 
             // Planes are reallocated only when the size changes. A file of the same size reuses
             // the existing buffers and statistics.
-            if(width != a || height != b)
+            if(width != naxis1 || height != naxis2)
             {
-                width = pitch = a;
-                height = b;
+                width = pitch = naxis1;
+                height = naxis2;
                 if (imageData != IntPtr.Zero)
                 {
                     System.Runtime.InteropServices.Marshal.FreeHGlobal(imageData);
@@ -1749,9 +1749,9 @@ namespace Valvinex.Imaging
                 }
             }
             Double* imageDataP = (double*)ImageData.ToPointer();
-            // Colour is assumed when w is 3 and c is at least 3; otherwise a single luminance
+            // Colour is assumed when naxis is 3 and naxis3 is at least 3; otherwise a single luminance
             // plane is read.
-            if (w == 3 && c >= 3)
+            if (naxis == 3 && naxis3 >= 3)
             {
                 isColor = true;
                 bRed = (double*)ImageDataRed.ToPointer();
@@ -1770,7 +1770,7 @@ namespace Valvinex.Imaging
                 fits.CallFitsReadImg(Csfitsio.fitsDataType.TDOUBLE, 1 + frameSize * 2, frameSize, bBlue);
                 // With a fourth plane the luminance is read from the file; otherwise it is rebuilt
                 // as the mean of red, green and blue.
-                if (c > 3)
+                if (naxis3 > 3)
                 {
                     fits.CallFitsReadImg(Csfitsio.fitsDataType.TDOUBLE, 1 + frameSize*3, frameSize, imageDataP);
                 }
@@ -1846,7 +1846,7 @@ namespace Valvinex.Imaging
             Double* ptr = null;
             double val, avg, sum;
             int num;
-            int x, y, t;
+            int y, x, t;
 
             // Reading a plane through its accessor allocates a missing plane zeroed, so the result
             // is then 0.
@@ -1884,16 +1884,16 @@ namespace Valvinex.Imaging
                     return 0;
                 }
             }
-            for (x = 0; x < height; x++)
+            for (y = 0; y < height; y++)
             {
-                // x walks rows and y walks columns, with rows stepped by pitch.
-                t = x * pitch;
-                for (y = 0; y < width; y++)
+                // Rows are stepped by pitch.
+                t = y * pitch;
+                for (x = 0; x < width; x++)
                 {
                     switch (type)
                     {
                         case calcType.avg:
-                            val = ptr[y + t];
+                            val = ptr[x + t];
                             if (val >= 0)
                             {
                                 num++;
@@ -1901,10 +1901,10 @@ namespace Valvinex.Imaging
                             }
                             break;
                         case calcType.sd:
-                            val = ptr[y + t];
+                            val = ptr[x + t];
                             if (val >= 0)
                             {
-                                sum += Math.Pow((double)ptr[y + t] - avg, 2);
+                                sum += Math.Pow(ptr[x + t] - avg, 2);
                                 num++;
                             }
                             break;
@@ -2084,16 +2084,16 @@ namespace Valvinex.Imaging
                         case mathType.Add:
                             if (i >= iBeg && i < iEnd && j >= jBeg && j < jEnd)
                             {
-                                imageDataP[i + row1] += (Double)m1DataP[i - xOffset + (j - yOffset) * width];
+                                imageDataP[i + row1] += m1DataP[i - xOffset + (j - yOffset) * width];
                                 if (mI1.IsColor && IsColor)
                                 {
-                                    imageDataPRed[i + row1] += (Double)m1DataPRed[i - xOffset + (j - yOffset) * width];
-                                    imageDataPGreen[i + row1] += (Double)m1DataPGreen[i - xOffset + (j - yOffset) * width];
-                                    imageDataPBlue[i + row1] += (Double)m1DataPBlue[i - xOffset + (j - yOffset) * width];
+                                    imageDataPRed[i + row1] += m1DataPRed[i - xOffset + (j - yOffset) * width];
+                                    imageDataPGreen[i + row1] += m1DataPGreen[i - xOffset + (j - yOffset) * width];
+                                    imageDataPBlue[i + row1] += m1DataPBlue[i - xOffset + (j - yOffset) * width];
                                 }
                                 if(hasRaw())
                                 {
-                                    imageDataRawP[i + row1] += (Double)m1DataRawP[i - xOffset + (j - yOffset) * width];
+                                    imageDataRawP[i + row1] += m1DataRawP[i - xOffset + (j - yOffset) * width];
                                 }
                             }
                             else
@@ -2139,10 +2139,10 @@ namespace Valvinex.Imaging
                                 }
                                 else if (mI1.IsColor && IsColor)
                                 {
-                                        imageDataPRed[i + row1] -= (Double)m1DataPRed[i - xOffset + (j - yOffset) * width];
-                                        imageDataPGreen[i + row1] -= (Double)m1DataPGreen[i - xOffset + (j - yOffset) * width];
-                                        imageDataPBlue[i + row1] -= (Double)m1DataPBlue[i - xOffset + (j - yOffset) * width];
-                                        imageDataP[i + row1] -= (Double)m1DataP[i - xOffset + (j - yOffset) * width];
+                                        imageDataPRed[i + row1] -= m1DataPRed[i - xOffset + (j - yOffset) * width];
+                                        imageDataPGreen[i + row1] -= m1DataPGreen[i - xOffset + (j - yOffset) * width];
+                                        imageDataPBlue[i + row1] -= m1DataPBlue[i - xOffset + (j - yOffset) * width];
+                                        imageDataP[i + row1] -= m1DataP[i - xOffset + (j - yOffset) * width];
                                         lastVal = thisVal ;
                                 }
                                 else
@@ -2203,42 +2203,42 @@ namespace Valvinex.Imaging
 
                         }
                         case mathType.Sub:
-                            imageDataP[i + row1] -= (Double)m1DataP[i - xOffset + (j - yOffset) * width];
+                            imageDataP[i + row1] -= m1DataP[i - xOffset + (j - yOffset) * width];
                             if (mI1.IsColor && IsColor)
                             {
-                                imageDataPRed[i + row1] -= (Double)m1DataPRed[i - xOffset + (j - yOffset) * width];
-                                imageDataPGreen[i + row1] -= (Double)m1DataPGreen[i - xOffset + (j - yOffset) * width];
-                                imageDataPBlue[i + row1] -= (Double)m1DataPBlue[i - xOffset + (j - yOffset) * width];
+                                imageDataPRed[i + row1] -= m1DataPRed[i - xOffset + (j - yOffset) * width];
+                                imageDataPGreen[i + row1] -= m1DataPGreen[i - xOffset + (j - yOffset) * width];
+                                imageDataPBlue[i + row1] -= m1DataPBlue[i - xOffset + (j - yOffset) * width];
                             }
                             if(hasRaw())
                             {
-                                imageDataRawP[i + row1] -= (Double)m1DataRawP[i - xOffset + (j - yOffset) * width];
+                                imageDataRawP[i + row1] -= m1DataRawP[i - xOffset + (j - yOffset) * width];
                             }
                             break;
                         case mathType.Mul:
-                            imageDataP[i + row1] *= (Double)m1DataP[i - xOffset + (j - yOffset) * width];
+                            imageDataP[i + row1] *= m1DataP[i - xOffset + (j - yOffset) * width];
                             if (mI1.IsColor && IsColor)
                             {
-                                imageDataPRed[i + row1] *= (Double)m1DataPRed[i - xOffset + (j - yOffset) * width];
-                                imageDataPGreen[i + row1] *= (Double)m1DataPGreen[i - xOffset + (j - yOffset) * width];
-                                imageDataPBlue[i + row1] *= (Double)m1DataPBlue[i - xOffset + (j - yOffset) * width];
+                                imageDataPRed[i + row1] *= m1DataPRed[i - xOffset + (j - yOffset) * width];
+                                imageDataPGreen[i + row1] *= m1DataPGreen[i - xOffset + (j - yOffset) * width];
+                                imageDataPBlue[i + row1] *= m1DataPBlue[i - xOffset + (j - yOffset) * width];
                             }
                             if(hasRaw())
                             {
-                                imageDataRawP[i + row1] *= (Double)m1DataRawP[i - xOffset + (j - yOffset) * width];
+                                imageDataRawP[i + row1] *= m1DataRawP[i - xOffset + (j - yOffset) * width];
                             }
                             break;
                         case mathType.Div:
-                            imageDataP[i + row1] /= (Double)m1DataP[i - xOffset + (j - yOffset) * width];
+                            imageDataP[i + row1] /= m1DataP[i - xOffset + (j - yOffset) * width];
                             if (mI1.IsColor && IsColor)
                             {
-                                imageDataPRed[i + row1] /= (Double)m1DataPRed[i - xOffset + (j - yOffset) * width];
-                                imageDataPGreen[i + row1] /= (Double)m1DataPGreen[i - xOffset + (j - yOffset) * width];
-                                imageDataPBlue[i + row1] /= (Double)m1DataPBlue[i - xOffset + (j - yOffset) * width];
+                                imageDataPRed[i + row1] /= m1DataPRed[i - xOffset + (j - yOffset) * width];
+                                imageDataPGreen[i + row1] /= m1DataPGreen[i - xOffset + (j - yOffset) * width];
+                                imageDataPBlue[i + row1] /= m1DataPBlue[i - xOffset + (j - yOffset) * width];
                             }
                             if(hasRaw())
                             {
-                                imageDataRawP[i + row1] /= (Double)m1DataRawP[i - xOffset + (j - yOffset) * width];
+                                imageDataRawP[i + row1] /= m1DataRawP[i - xOffset + (j - yOffset) * width];
                             }
                             break;
                         case mathType.Copy:
@@ -2263,7 +2263,6 @@ namespace Valvinex.Imaging
                             // capped at 1. With HScale 0.5, pixel 3 adds its full value to columns
                             // 6 and 7. With HScale 2, pixel 3 adds half its value to column 1.
                             // HScale must be non-zero.
-                            if (true==true)
                             {
                                 double offs = i / HScale;
                                 int c = (int)(offs);
@@ -2453,16 +2452,16 @@ namespace Valvinex.Imaging
                 raw = false;
             }
 
-            bool var = false;
+            bool hasWeight = false;
             Double* imageDataWeiP = null;
             if(imageDataWei != IntPtr.Zero)
             {
                 imageDataWeiP = (double*)imageDataWei.ToPointer();
-                var = true;
+                hasWeight = true;
             }
             else
             {
-                var = false;
+                hasWeight = false;
             }
             
             int tot = height * width;
@@ -2488,7 +2487,7 @@ namespace Valvinex.Imaging
                             }
                             // Scalar operations apply to every plane that exists, the weight plane
                             // included.
-                            if (var)
+                            if (hasWeight)
                             {
                                 imageDataWeiP[i + row] += X;
                             }
@@ -2505,7 +2504,7 @@ namespace Valvinex.Imaging
                             {
                                 imageDataRawP[i + row] -= X;
                             }
-                            if (var)
+                            if (hasWeight)
                             {
                                 imageDataWeiP[i + row] -= X;
                             }
@@ -2522,7 +2521,7 @@ namespace Valvinex.Imaging
                             {
                                 imageDataRawP[i + row] *= X;
                             }
-                            if (var)
+                            if (hasWeight)
                             {
                                 imageDataWeiP[i + row] *= X;
                             }
@@ -2539,7 +2538,7 @@ namespace Valvinex.Imaging
                             {
                                 imageDataRawP[i + row] /= X;
                             }
-                            if (var)
+                            if (hasWeight)
                             {
                                 imageDataWeiP[i + row] /= X;
                             }
@@ -2556,7 +2555,7 @@ namespace Valvinex.Imaging
                             {
                                 imageDataRawP[i + row] = X;
                             }
-                            if (var)
+                            if (hasWeight)
                             {
                                 imageDataWeiP[i + row] = X;
                             }
@@ -2647,22 +2646,22 @@ namespace Valvinex.Imaging
                             // Example with cy 100, ye 120, g 60 and mg 80: the sum is 360, so red
                             // is (360 - 200) / 2 = 80, green is 1.5 * 60 = 90, and blue is (360 -
                             // 240) / 2 = 60.
-                            double avg = (mg + ye + g + cy);
+                            double sum = (mg + ye + g + cy);
                             // While balancing, unscaled values are summed for the end-of-pass
                             // ratios. Otherwise red and blue are divided by the stored scales.
                             if(colorBalNextImage)
                             {
-                                redAvg += imageDataPRed[pos] = (avg - 2.0 * cy) / 2.0;
+                                redAvg += imageDataPRed[pos] = (sum - 2.0 * cy) / 2.0;
                                 greenAvg += imageDataPGreen[pos] = (1.5 * g);
-                                blueAvg += imageDataPBlue[pos] = (avg - 2.0 * ye) / 2.0;
+                                blueAvg += imageDataPBlue[pos] = (sum - 2.0 * ye) / 2.0;
                                 imageDataP[pos] = ((imageDataPRed[pos] + imageDataPGreen[pos] + imageDataPBlue[pos]) / 3.0);
                                 colorBalCount+=1.0;
                             }
                             else
                             {
-                                imageDataPRed[pos] = ((avg - 2.0 * cy) / 2.0) / redGreenScl;
+                                imageDataPRed[pos] = ((sum - 2.0 * cy) / 2.0) / redGreenScl;
                                 imageDataPGreen[pos] = (1.5 * g);
-                                imageDataPBlue[pos] = ((avg - 2.0 * ye) / 2.0) / blueGreenScl;
+                                imageDataPBlue[pos] = ((sum - 2.0 * ye) / 2.0) / blueGreenScl;
                                 imageDataP[pos] = ((imageDataPRed[pos] + imageDataPGreen[pos] + imageDataPBlue[pos]) / 3.0);
                             }
                             break;
@@ -3011,7 +3010,7 @@ namespace Valvinex.Imaging
             }
             double offset = 0.28;
             orgAngle += angle + offset;
-            Mag *= (double) mag * 1.1;
+            Mag *= mag * 1.1;
             X = Mag * Math.Cos(orgAngle);
             Y = Mag * Math.Sin(orgAngle);
             
@@ -3034,7 +3033,7 @@ namespace Valvinex.Imaging
                 colCnt = colCnt + 1;
                 return colVal;
             }
-            if (Math.Abs(colVal - curVal / (double)colCnt) < 5000.0)
+            if (Math.Abs(colVal - curVal / colCnt) < 5000.0)
             {
                 colCnt = colCnt + 1;
                 return colVal;
@@ -3132,7 +3131,7 @@ namespace Valvinex.Imaging
             double maxSemi = MaxIntensity * 0.8;
             for (int x = 0; x < Width * Height; x++)
             {
-                if ((double)((double)data[x]) < (double)maxSemi)
+                if (data[x] < maxSemi)
                 {
                     ret = false;
                     break;
@@ -3201,16 +3200,16 @@ namespace Valvinex.Imaging
         {
            string ret = "";
            
-           string tmp = cardFor("OBJECT");
+           string card = cardFor("OBJECT");
 
-           if (tmp.Length > 0)
+           if (card.Length > 0)
            {
                // Splitting "OBJECT  = 'M42     ' / comment" on '=', the quote and '/' yields the
                // name as piece 2, with trailing blanks kept ("M42     ").
-               string[] xx = tmp.Split(new char[] { '=', '\'', '/' });
-               if (xx.Length > 2)
+               string[] parts = card.Split(new char[] { '=', '\'', '/' });
+               if (parts.Length > 2)
                {
-                   ret = xx[2];
+                   ret = parts[2];
                }
            }
            return ret;
@@ -3220,14 +3219,14 @@ namespace Valvinex.Imaging
         {
             string ret = "";
 
-            string tmp = cardFor("CTRRA");
+            string card = cardFor("CTRRA");
 
-            if (tmp.Length > 0)
+            if (card.Length > 0)
             {
-                string[] xx = tmp.Split(new char[] { '=', '\'', '/' });
-                if (xx.Length > 2)
+                string[] parts = card.Split(new char[] { '=', '\'', '/' });
+                if (parts.Length > 2)
                 {
-                    ret = xx[2];
+                    ret = parts[2];
                 }
             }
             return ret;
@@ -3254,13 +3253,13 @@ namespace Valvinex.Imaging
         {
             double ret = 0;
 
-            string tmp = cardFor(tag);
-            if (tmp.Length > 0)
+            string card = cardFor(tag);
+            if (card.Length > 0)
             {
-                string[] xx = tmp.Split(new char[] { '=', '\'', '/' });
-                if (xx.Length > 1)
+                string[] parts = card.Split(new char[] { '=', '\'', '/' });
+                if (parts.Length > 1)
                 {
-                    ret = Convert.ToDouble(xx[1]);
+                    ret = Convert.ToDouble(parts[1]);
                 }
             }
 
@@ -3275,14 +3274,14 @@ namespace Valvinex.Imaging
         {
             string ret = "";
 
-            string tmp = cardFor("CTRDEC");
+            string card = cardFor("CTRDEC");
 
-            if (tmp.Length > 0)
+            if (card.Length > 0)
             {
-                string[] xx = tmp.Split(new char[] { '=', '\'', '/' });
-                if (xx.Length > 2)
+                string[] parts = card.Split(new char[] { '=', '\'', '/' });
+                if (parts.Length > 2)
                 {
-                    ret = xx[2];
+                    ret = parts[2];
                 }
             }
             return ret;
