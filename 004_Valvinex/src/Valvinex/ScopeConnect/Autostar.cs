@@ -336,18 +336,18 @@ namespace Valvinex.ScopeConnect
 		
 		private string spdStr(int spd)
 		{
-			string x = "";
+			string rate = "";
 			// The rate prefix follows the speed band, and the trailing ":R" digit is kept only for
 			// 1 to 9, else 1; speed 7 gives ":RM#:R7#", speed 0 gives ":RG#:R1#".
 			if(spd < 5)
-				x = ":RG#";
+				rate = ":RG#";
 			else if(spd < 6)
-				x = ":RC#";
+				rate = ":RC#";
 			else if(spd < 9)
-				x = ":RM#";
+				rate = ":RM#";
 			else
-				x = ":RS#";
-			return String.Format("{1}:R{0}#",  (spd > 0 && spd < 10 ? spd : 1), x);
+				rate = ":RS#";
+			return String.Format("{1}:R{0}#",  (spd > 0 && spd < 10 ? spd : 1), rate);
 		}
 
 		private string dirStr(Direction dir)

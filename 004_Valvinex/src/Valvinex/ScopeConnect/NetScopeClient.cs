@@ -178,8 +178,7 @@ namespace Valvinex.ScopeConnect
                 if (sndr.Available > 0)
                 {
                     int bytesRec = sndr.Receive(bytes);
-                    string ret = Encoding.ASCII.GetString(bytes, 0, bytesRec);
-                    return ret;
+                    return Encoding.ASCII.GetString(bytes, 0, bytesRec);
                 }
             }
 

@@ -51,7 +51,7 @@ namespace Valvinex.ScopeConnect
                 serPort.Open(port.ToUpper());
                 }
             serPort.SetTimeouts(100, 100, 500, 100, 100);
-            serPort.SetPortSettings(9600, SerialStream.FlowControl.None, SerialStream.Parity.None, (byte)8, SerialStream.StopBits.One);
+            serPort.SetPortSettings(9600, SerialStream.FlowControl.None, SerialStream.Parity.None, 8, SerialStream.StopBits.One);
             // Success is judged by whether the stream ended up open, not by an exception.
             if (serPort.Closed)
                 {
