@@ -263,21 +263,14 @@ namespace OblaTra.welnoRix
                 using (SQLiteCommand dbCmd = _DbConnection.CreateCommand())
                 {
                     List<string> existTables = new List<string>();
-                    try
+                    //Get list of existing tables - if any
+                    dbCmd.CommandText = "SELECT name FROM sqlite_master WHERE type = \"table\"";
+                    using (SQLiteDataReader reader = dbCmd.ExecuteReader())
                     {
-                        //Get list of existing tables - if any
-                        dbCmd.CommandText = "SELECT name FROM sqlite_master WHERE type = \"table\"";
-                        using (SQLiteDataReader reader = dbCmd.ExecuteReader())
+                        while (reader.Read())
                         {
-                            while (reader.Read())
-                            {
-                                existTables.Add(Convert.ToString(reader[0]));
-                            }
+                            existTables.Add(Convert.ToString(reader[0]));
                         }
-                    }
-                    catch (Exception)
-                    {
-                        throw;
                     }
                     //Create default tables if missing
                     foreach (CreateTableDef tdef in this._Tables)
