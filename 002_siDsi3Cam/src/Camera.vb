@@ -582,7 +582,6 @@ Public Class Camera
         If starteven > 0 Then
             'Exposure time was over 100 ms (1 sec so far) use these arrays
             Try
-
                 ' VB array sizes are upper bounds, so each buffer holds one element more than the
                 ' expression. The extra startVertical + 1 rows leave room for the row offset
                 ' applied when reading.

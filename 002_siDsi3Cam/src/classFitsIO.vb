@@ -869,7 +869,6 @@ Public Class classFitsIO
             Dim nBytesPerPixel As Integer = CInt(m_nBitPix / 8)
             If m_nBitPix <> 16 OrElse m_nAxis1 < 0 OrElse m_nAxis2 < 0 OrElse
                 CLng(m_nAxis1) * CLng(m_nAxis2) * nBytesPerPixel > sr.Length - sr.Position Then
-                sr.Close()
                 Return False
             End If
 
@@ -912,7 +911,6 @@ Public Class classFitsIO
                 nBytesReadTotal += nBytesRead
             Loop
             Console.WriteLine("Total Data Bytes read = " & CStr(nBytesReadTotal) & ", Pix=" & nPixelsRead)
-            sr.Close()
         End Using
 
         m_bImageArrayValid = True
